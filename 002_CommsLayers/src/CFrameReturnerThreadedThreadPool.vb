@@ -1,0 +1,127 @@
+Imports System
+Imports System.Threading
+Imports System.Collections
+Imports Objects
+Imports System.Collections.Queue
+Imports Singletons.CErrorManager
+
+''' <summary>
+''' Queues frames and hands each to OnNewFrameData, in queue order, on a thread-pool thread.
+''' </summary>
+Public Class CFrameReturnerThreadedThreadPool
+
+
+#Region "Public Declarations"
+
+    Public Delegate Sub NewFrameData(ByVal myFrame As CFrame)
+
+#End Region
+
+#Region "Class Variables"
+
+    ''' <summary>
+    ''' _FrameQueue and _Running are Shared, so all instances use one queue and one flag, and each
+    ''' new instance replaces the queue with an empty one.
+    ''' </summary>
+    Private Shared _FrameQueue As CThreadSafeQueue
+    Private _isCancelled As New CThreadSafeBoolean(False)
+
+#End Region
+
+#Region "Public Fields"
+
+    Public OnNewFrameData As NewFrameData
+
+#End Region
+
+#Region "Constructors"
+
+    Public Sub New()
+        _FrameQueue = New CThreadSafeQueue
+        _Running = New CThreadSafeBoolean(False)
+    End Sub
+
+    Public Sub New(ByVal pCommPort As Integer)
+        Me.New()
+        commPort = pCommPort
+    End Sub
+
+#End Region
+
+#Region "Public Methods"
+
+    Public Sub Cancel()
+        _isCancelled.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Internal)
+    End Sub
+
+    Public Sub AppendQueue(ByVal Value As System.Collections.Queue)
+        Try
+            While Value.Count > 0
+                Dim objFrame As CFrame = Value.Dequeue
+                ' Nothing entries are dropped, and the passed queue is left empty.
+                If Not objFrame Is Nothing Then _FrameQueue.Enqueue(objFrame, CThreadSafeMember.ChangeSourceEnum.Internal)
+            End While
+
+            'If we get new frames outside of the thread, then start the process of returning them
+            'only if the thread is not running already
+            If Not _Running.GetValue Then ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
+        Catch Ex As Exception
+            ' Errors go to a fixed log file and are not rethrown to the caller.
+            WriteToFile(Ex.Message & " » " & Ex.StackTrace, "C:\ServiceErrors.txt")
+        Finally
+        End Try
+
+    End Sub
+
+#End Region
+
+#Region "Properties"
+
+    Public WriteOnly Property AppendFrame() As CFrame
+        Set(ByVal Value As CFrame)
+            Try
+                _FrameQueue.Enqueue(Value, CThreadSafeMember.ChangeSourceEnum.Internal)
+                'If we get new frames outside of the thread, then start the process of returning them
+                'only if the thread is not running already
+                If Not _Running.GetValue Then ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
+            Catch ex As Exception
+                WriteToFile(ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
+            End Try
+        End Set
+    End Property
+
+#End Region
+
+#Region "Private Methods"
+
+    Private Sub ReturnFrames(ByVal state As Object)
+        Try
+            While _FrameQueue.Count > 0
+                _Running.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Internal)
+                ' Once cancelled, each pass exits here, leaving unreturned frames in the queue.
+                If _isCancelled.GetValue Then Exit Sub
+
+                Dim objFrame As CFrame = _FrameQueue.Dequeue
+
+                ' The listener runs on the pool thread; if it throws, this pass ends and the
+                ' remaining frames wait for the next append.
+                If Not objFrame Is Nothing Then OnNewFrameData.Invoke(objFrame)
+            End While
+        Catch ex As Exception
+            WriteToFile(ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
+        Finally
+            ' Cleared even after an exception, so the next append can start a new pass.
+            _Running.SetValue(False, CThreadSafeMember.ChangeSourceEnum.Internal)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Private Fields"
+
+    Private commPort As Integer = 0
+    Private Shared _Running As CThreadSafeBoolean
+
+#End Region
+
+End Class

@@ -1,0 +1,172 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class dlgCreateVersionsFile
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(dlgCreateVersionsFile))
+        Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
+        Me.OK_Button = New System.Windows.Forms.Button()
+        Me.Cancel_Button = New System.Windows.Forms.Button()
+        Me.Label1 = New System.Windows.Forms.Label()
+        Me.txtSelectedFolder = New System.Windows.Forms.TextBox()
+        Me.chkIncludeSubDirectories = New System.Windows.Forms.CheckBox()
+        Me.btnBrowseForDirectory = New System.Windows.Forms.Button()
+        Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
+        Me.FolderBrowserDialog1 = New System.Windows.Forms.FolderBrowserDialog()
+        Me.chkCreateSummaryFile = New System.Windows.Forms.CheckBox()
+        Me.TableLayoutPanel1.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'TableLayoutPanel1
+        '
+        Me.TableLayoutPanel1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.TableLayoutPanel1.ColumnCount = 2
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Controls.Add(Me.OK_Button, 0, 0)
+        Me.TableLayoutPanel1.Controls.Add(Me.Cancel_Button, 1, 0)
+        Me.TableLayoutPanel1.Location = New System.Drawing.Point(208, 98)
+        Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
+        Me.TableLayoutPanel1.RowCount = 1
+        Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 29)
+        Me.TableLayoutPanel1.TabIndex = 0
+        '
+        'OK_Button
+        '
+        Me.OK_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.OK_Button.Location = New System.Drawing.Point(3, 3)
+        Me.OK_Button.Name = "OK_Button"
+        Me.OK_Button.Size = New System.Drawing.Size(67, 23)
+        Me.OK_Button.TabIndex = 0
+        Me.OK_Button.Text = "OK"
+        '
+        'Cancel_Button
+        '
+        Me.Cancel_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.Cancel_Button.Location = New System.Drawing.Point(76, 3)
+        Me.Cancel_Button.Name = "Cancel_Button"
+        Me.Cancel_Button.Size = New System.Drawing.Size(67, 23)
+        Me.Cancel_Button.TabIndex = 1
+        Me.Cancel_Button.Text = "Cancel"
+        '
+        'Label1
+        '
+        Me.Label1.AutoSize = True
+        Me.Label1.Location = New System.Drawing.Point(13, 13)
+        Me.Label1.Name = "Label1"
+        Me.Label1.Size = New System.Drawing.Size(36, 13)
+        Me.Label1.TabIndex = 1
+        Me.Label1.Text = "Folder"
+        '
+        'txtSelectedFolder
+        '
+        Me.txtSelectedFolder.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
+            Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.txtSelectedFolder.Location = New System.Drawing.Point(12, 29)
+        Me.txtSelectedFolder.Name = "txtSelectedFolder"
+        Me.txtSelectedFolder.Size = New System.Drawing.Size(311, 20)
+        Me.txtSelectedFolder.TabIndex = 2
+        '
+        'chkIncludeSubDirectories
+        '
+        Me.chkIncludeSubDirectories.AutoSize = True
+        Me.chkIncludeSubDirectories.Location = New System.Drawing.Point(12, 55)
+        Me.chkIncludeSubDirectories.Name = "chkIncludeSubDirectories"
+        Me.chkIncludeSubDirectories.Size = New System.Drawing.Size(131, 17)
+        Me.chkIncludeSubDirectories.TabIndex = 3
+        Me.chkIncludeSubDirectories.Text = "Include Subdirectories"
+        Me.chkIncludeSubDirectories.UseVisualStyleBackColor = True
+        '
+        'btnBrowseForDirectory
+        '
+        Me.btnBrowseForDirectory.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.btnBrowseForDirectory.ImageIndex = 0
+        Me.btnBrowseForDirectory.ImageList = Me.ImageList1
+        Me.btnBrowseForDirectory.Location = New System.Drawing.Point(329, 27)
+        Me.btnBrowseForDirectory.Name = "btnBrowseForDirectory"
+        Me.btnBrowseForDirectory.Size = New System.Drawing.Size(22, 22)
+        Me.btnBrowseForDirectory.TabIndex = 4
+        Me.btnBrowseForDirectory.UseVisualStyleBackColor = True
+        '
+        'ImageList1
+        '
+        Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
+        Me.ImageList1.Images.SetKeyName(0, "OpenFolder.ico")
+        '
+        'FolderBrowserDialog1
+        '
+        Me.FolderBrowserDialog1.Description = "Browse for the folder in which to create the Peldenix.NET Versions file"
+        Me.FolderBrowserDialog1.ShowNewFolderButton = False
+        '
+        'chkCreateSummaryFile
+        '
+        Me.chkCreateSummaryFile.AutoSize = True
+        Me.chkCreateSummaryFile.Enabled = False
+        Me.chkCreateSummaryFile.Location = New System.Drawing.Point(12, 78)
+        Me.chkCreateSummaryFile.Name = "chkCreateSummaryFile"
+        Me.chkCreateSummaryFile.Size = New System.Drawing.Size(122, 17)
+        Me.chkCreateSummaryFile.TabIndex = 5
+        Me.chkCreateSummaryFile.Text = "Create Summary File"
+        Me.chkCreateSummaryFile.UseVisualStyleBackColor = True
+        '
+        'dlgCreateVersionsFile
+        '
+        Me.AcceptButton = Me.OK_Button
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.CancelButton = Me.Cancel_Button
+        Me.ClientSize = New System.Drawing.Size(366, 139)
+        Me.Controls.Add(Me.chkCreateSummaryFile)
+        Me.Controls.Add(Me.btnBrowseForDirectory)
+        Me.Controls.Add(Me.chkIncludeSubDirectories)
+        Me.Controls.Add(Me.txtSelectedFolder)
+        Me.Controls.Add(Me.Label1)
+        Me.Controls.Add(Me.TableLayoutPanel1)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "dlgCreateVersionsFile"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "Create Versions.XML file"
+        Me.TableLayoutPanel1.ResumeLayout(False)
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents OK_Button As System.Windows.Forms.Button
+    Friend WithEvents Cancel_Button As System.Windows.Forms.Button
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents txtSelectedFolder As System.Windows.Forms.TextBox
+    Friend WithEvents chkIncludeSubDirectories As System.Windows.Forms.CheckBox
+    Friend WithEvents btnBrowseForDirectory As System.Windows.Forms.Button
+    Friend WithEvents FolderBrowserDialog1 As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+    Friend WithEvents chkCreateSummaryFile As System.Windows.Forms.CheckBox
+
+End Class

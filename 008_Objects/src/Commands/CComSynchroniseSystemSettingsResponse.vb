@@ -1,0 +1,46 @@
+Option Strict On
+Namespace Commands
+''' <summary>
+''' Sent From A Controller To a PC to confirm the synchronise system setting send
+''' </summary>
+<Serializable()> Public Class CComSynchroniseSystemSettingsResponse
+    Inherits CComGeneralSynchroniseCommand
+
+
+#Region "Construction"
+    Public Sub New()
+        MyBase.New()
+    End Sub
+    Public Sub New(ByVal response As CCommandFrame.Responses)
+        MyBase.New()
+        ' The response is pushed as one byte, so Responses values must fit in 0 to 255.
+        PushPayload(CInt(response), 1)
+    End Sub
+    Public Sub New(ByVal FrameBytes As CFrame)
+        ' Unlike the reply class, this constructor pushes no payload of its own.
+        MyBase.New(FrameBytes)
+    End Sub
+#End Region
+
+#Region "Properties"
+    Public Overrides ReadOnly Property CommandByte() As CCommandFrame.CommandBytes
+        Get
+            ' Reports the same command byte as CComSynchroniseSystemSettings, so CommandByte alone
+            ' does not tell the two apart.
+            Return CCommandFrame.CommandBytes.cbSynchroniseSystemSettings
+        End Get
+    End Property
+    Public ReadOnly Property Response() As CCommandFrame.Responses
+        Get
+            Return CType(_Payload(CommandInformation.ciSynchroniseSystemSettingsResponse).FrameValue, CCommandFrame.Responses)
+        End Get
+    End Property
+
+#End Region
+#Region "Command Information"
+    Private Enum CommandInformation
+        ciSynchroniseSystemSettingsResponse = 0
+    End Enum
+#End Region
+End Class
+End Namespace

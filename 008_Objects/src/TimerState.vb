@@ -1,0 +1,4 @@
+Public Class TimerState
+    Public counter As Integer = 0
+    Public tmr As System.Threading.Timer
+End Class
