@@ -43,7 +43,7 @@ Imports Singletons
     Friend Sub ConnectionLost(ByVal ex As Exception)
         State = ConnectionStatus.Lost
         If Not _ErrorShown Then
-            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Severe)
+            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Major)
             _ErrorShown = True
         End If
     End Sub
@@ -63,7 +63,7 @@ Imports Singletons
                     Dim connectAttempts As Integer = 2
                     Dim gotNewDbInfo As Boolean = False
                     Do Until connected Or (connectAttempts = 0)
-                        If (sm.GetSetting(CSettingsManager.SettingTypes.database, "") = String.Empty) OrElse (sm.GetSetting(CSettingsManager.SettingTypes.databaseserver, "") = String.Empty) OrElse gotNewDbInfo Then
+                        If (sm.GetSetting(CSettingsManager.SettingTypes.DatabaseLocation, "") = String.Empty) OrElse (sm.GetSetting(CSettingsManager.SettingTypes.databaseserver, "") = String.Empty) OrElse gotNewDbInfo Then
                             Dim dc As New frmDatabaseChooser(True)
                             dc.ShowDialog()
                         End If
@@ -552,7 +552,7 @@ Imports Singletons
             Return rsMember
         Catch ex As Exception
             Dim err As CErrorManager = CErrorManager.GetInstance()
-            CErrorManager.ReportError(CErrorManager.ErrorLevels.Severe, ex.Message & vbCrLf & ex.StackTrace)
+            CErrorManager.ReportError(CErrorManager.ErrorLevels.Major, ex.Message & vbCrLf & ex.StackTrace)
         End Try
     End Function
     Public Function getCommand(ByVal commandType As CommandTypes, _

@@ -36,7 +36,7 @@ Public Class CDatabaseManagerFireBird
         Dim bTryUDF As Boolean
         Try
             ' A missing or unparsable sUDF_Enabled setting counts as False.
-            bTryUDF = Boolean.Parse(CStr(Singletons.CSettingsManager.GetInstance.GetSetting(Singletons.CSettingsManager.SettingTypes.sUDF_Enabled, "")))
+            bTryUDF = Boolean.Parse(CStr(Singletons.CSettingsManager.GetInstance.GetSetting(Singletons.CSettingsManager.SettingTypes.UsesEmbeddedFirebirdServer, "")))
         Catch ex As Exception
             bTryUDF = False
         End Try

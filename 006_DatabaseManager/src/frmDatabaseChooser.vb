@@ -52,8 +52,8 @@ Public Class frmDatabaseChooser
                             ' With SaveSettings False, the choice is only exposed through the
                             ' properties.
                             If _SaveSettings Then
-                                SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.sDB_Server, _strServer)
-                                SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.sDB_Name, _strLocation)
+                                SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.DatabaseServer, _strServer)
+                                SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.DatabaseLocation, _strLocation)
                             End If
                             Me.DialogResult = DialogResult.OK
                         End If
