@@ -72,9 +72,12 @@ Imports Singletons
                                 _databaseManager = New CDatabaseManagerFireBird
                             Case "MYSQL"
                                 _databaseManager = New CDatabaseManagerMySQL
+                            Case Else
+                                Throw New ApplicationException("Unknown database type """ & CStr(sm.GetSetting(CSettingsManager.SettingTypes.databasetype, "")) & """")
                         End Select
                         Try
                             connected = _databaseManager.Open
+                            If Not connected Then connectAttempts -= 1
                         Catch ex As CDatabaseManager.CDatabaseOpeningException
                             connectAttempts -= 1
                             If connectAttempts = 0 Then
@@ -148,7 +151,7 @@ Imports Singletons
             rs = Nothing
         End Try
     End Function
-    Private Function RenameField(ByVal OldName As String, ByVal NewName As String, ByVal TableName As String) As BookmarkEnum
+    Protected Overridable Function RenameField(ByVal OldName As String, ByVal NewName As String, ByVal TableName As String) As BookmarkEnum
         Try
             Return CType(Me.Execute("ALTER TABLE " & TableName & " ALTER COLUMN " & OldName & " TO " & NewName), BookmarkEnum)
         Catch
@@ -167,7 +170,7 @@ Imports Singletons
                 strNull = " not null "
             End If
             If Not FieldExists(FieldName, TableName) Then
-                Me.Execute("alter table " & TableName & " add " & FieldName & " " & FieldType & strNull)
+                Return Me.Execute("alter table " & TableName & " add " & FieldName & " " & FieldType & strNull)
             End If
             Return True
         Catch ex As Exception
@@ -290,8 +293,9 @@ Imports Singletons
                     Try
                         If Not FieldExists("timebarringenabledfortag", "emptags") Then
                             DBUpdated = 0 <> Me.RenameField("timebarringenabled", "timebarringenabledfortag", "emptags")
+                        Else
+                            DBUpdated = True
                         End If
-                        DBUpdated = True
                     Catch ex As Exception
                         DBUpdated = False
                     End Try
@@ -386,7 +390,7 @@ Imports Singletons
     End Sub
     Public Function Execute(ByVal SQL As String) As Boolean
         Try
-            dbConnection.Execute(SQL)
+            getConnection.Execute(SQL)
             Return True
         Catch ex As Exception
             ConnectionLost(ex)

@@ -69,6 +69,13 @@ Public Class CDatabaseManagerMySQL
 
     End Function
 
+    ''' <summary>
+    ''' MySQL renames a column with RENAME COLUMN; the base form is Firebird's.
+    ''' </summary>
+    Protected Overrides Function RenameField(ByVal OldName As String, ByVal NewName As String, ByVal TableName As String) As ADODB.BookmarkEnum
+        Return CType(Me.Execute("ALTER TABLE " & TableName & " RENAME COLUMN " & OldName & " TO " & NewName), ADODB.BookmarkEnum)
+    End Function
+
     Public Overrides Function DatabaseType() As CDatabaseManager.DatabaseTypes
 
         Return DatabaseTypes.MySQL

@@ -19,7 +19,11 @@ Public Class CRecordSet
     ''' </summary>
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
         MyBase.New()
-        MyBase.Open(CStr(info.GetString("data")))
+        Dim strm As New ADODB.Stream
+        strm.Open()
+        strm.WriteText(info.GetString("data"))
+        strm.Position = 0
+        MyBase.Open(strm)
     End Sub
     Public Sub New()
         MyBase.New()

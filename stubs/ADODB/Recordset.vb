@@ -116,7 +116,7 @@ Public Class RecordsetClass
             connection = TryCast(Me.ActiveConnection, Connection)
         End If
         If connection Is Nothing Then Throw New COMException("The connection cannot be used to perform this operation. It is either closed or invalid in this context.", &H800A0E7D)
-        Dim columns As New List(Of Column)
+        Dim loadedColumns As New List(Of Column)
         Dim rows As New List(Of Row)
         Using db = connection.Borrow()
             Using command = Provider.CreateCommand(db, sql, values)
@@ -125,7 +125,7 @@ Public Class RecordsetClass
                         Dim schema As DataTable = reader.GetSchemaTable()
                         For i As Integer = 0 To reader.FieldCount - 1
                             Dim info As DataRow = If(schema IsNot Nothing AndAlso i < schema.Rows.Count, schema.Rows(i), Nothing)
-                            columns.Add(New Column With {
+                            loadedColumns.Add(New Column With {
                                 .Name = reader.GetName(i),
                                 .BaseName = SchemaText(info, "BaseColumnName"),
                                 .AdoType = Field.AdoTypeOf(reader.GetDataTypeName(i), reader.GetFieldType(i)),
@@ -136,7 +136,8 @@ Public Class RecordsetClass
                             Dim rowValues(reader.FieldCount - 1) As Object
                             reader.GetValues(rowValues)
                             For i As Integer = 0 To rowValues.Length - 1
-                                If TypeOf rowValues(i) Is String AndAlso columns(i).AdoType = DataTypeEnum.adChar Then rowValues(i) = CStr(rowValues(i))
+                                ' ADO gives a time of day as a date on 30 December 1899.
+                                If TypeOf rowValues(i) Is TimeSpan Then rowValues(i) = New Date(1899, 12, 30).Add(CType(rowValues(i), TimeSpan))
                             Next
                             rows.Add(New Row With {.Values = rowValues, .Original = CType(rowValues.Clone, Object())})
                         End While
@@ -146,7 +147,7 @@ Public Class RecordsetClass
                 End Try
             End Using
         End Using
-        Columns = columns
+        Columns = loadedColumns
         _Rows = rows
         _Position = 0
         _State = ObjectStateEnum.adStateOpen
@@ -271,7 +272,6 @@ Public Class RecordsetClass
         If element.Attribute("null") IsNot Nothing Then Return DBNull.Value
         Dim type As System.Type = System.Type.GetType(element.Attribute("type").Value)
         If type Is GetType(Date) Then Return Date.Parse(element.Value, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind)
-        If type Is GetType(TimeSpan) Then Return TimeSpan.Parse(element.Value, CultureInfo.InvariantCulture)
         If type Is Nothing OrElse Not GetType(IConvertible).IsAssignableFrom(type) Then Return element.Value
         Return Convert.ChangeType(element.Value, type, CultureInfo.InvariantCulture)
     End Function

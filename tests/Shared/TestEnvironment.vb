@@ -30,14 +30,28 @@ Public Module TestEnvironment
     ''' once shown. Returns the caption and texts of each form closed.
     ''' </summary>
     Public Function CloseDialogs(ByVal action As Action, Optional ByVal result As DialogResult = DialogResult.OK) As List(Of String)
+        Return HandleDialogs(action, Function(f) False, result)
+    End Function
+
+    ''' <summary>
+    ''' Like CloseDialogs, but each modal form is first handed to the handler, which may fill it in
+    ''' and close it itself (returning True); otherwise it is closed with the result.
+    ''' </summary>
+    Public Function HandleDialogs(ByVal action As Action, ByVal handler As Func(Of Form, Boolean), Optional ByVal result As DialogResult = DialogResult.OK) As List(Of String)
         Dim seen As New List(Of String)
+        Dim handled As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
                                    For Each f As Form In New ArrayList(Application.OpenForms)
-                                       If f.Modal AndAlso f.Visible Then
+                                       If f.Modal AndAlso f.Visible AndAlso handled.Add(f) Then
                                            seen.Add(f.Text & ": " & MessageOf(f) & TextsOf(f))
-                                           f.DialogResult = result
-                                           f.Close()
+                                           ' Handled outside the timer's tick, so a handler may open another dialog.
+                                           f.BeginInvoke(Sub()
+                                                             If Not handler(f) Then
+                                                                 f.DialogResult = result
+                                                                 f.Close()
+                                                             End If
+                                                         End Sub)
                                        End If
                                    Next
                                End Sub
@@ -49,6 +63,16 @@ Public Module TestEnvironment
             timer.Dispose()
         End Try
         Return seen
+    End Function
+
+    ''' <summary>The first control of the given type (and text, when given) inside c.</summary>
+    Public Function FindControl(Of T As Control)(ByVal c As Control, Optional ByVal text As String = Nothing) As T
+        For Each child As Control In c.Controls
+            If TypeOf child Is T AndAlso (text Is Nothing OrElse child.Text = text) Then Return CType(child, T)
+            Dim inner As T = FindControl(Of T)(child, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>Mono's message box draws its text itself; it keeps it in a private field.</summary>

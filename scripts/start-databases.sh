@@ -1,0 +1,34 @@
+#!/usr/bin/env bash
+# Starts Firebird 3 and MariaDB and makes them answer as the code expects (run as root):
+# Firebird: SYSDBA / masterkey on localhost.
+# MariaDB: lower_case_table_names=1, root over TCP with an empty password, database "tanda",
+# and the host name "tanda" for this machine.
+set -euo pipefail
+
+if ! grep -qE '^[^#]*[[:space:]]tanda([[:space:]]|$)' /etc/hosts; then
+    echo "127.0.0.1 tanda" >> /etc/hosts
+fi
+
+service firebird3.0 start || true
+for i in $(seq 1 30); do
+    if fbsvcmgr localhost:service_mgr -user SYSDBA -password masterkey info_server_version >/dev/null 2>&1; then
+        break
+    fi
+    # The package sets a random SYSDBA password; the code uses masterkey. Set it through an
+    # embedded connection to the security database.
+    echo "alter user SYSDBA password 'masterkey'; commit;" | isql-fb -q -user SYSDBA /var/lib/firebird/3.0/system/security3.fdb >/dev/null 2>&1 || true
+    sed -i 's/^ISC_PASSWORD=.*/ISC_PASSWORD="masterkey"/' /etc/firebird/3.0/SYSDBA.password
+    sleep 1
+done
+
+cat > /etc/mysql/mariadb.conf.d/99-tanda.cnf <<'CNF'
+[mysqld]
+lower_case_table_names = 1
+bind-address = 127.0.0.1
+CNF
+service mariadb start || service mariadb restart
+for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
+mysql -uroot <<'SQL'
+ALTER USER 'root'@'localhost' IDENTIFIED VIA unix_socket OR mysql_native_password USING PASSWORD('');
+CREATE DATABASE IF NOT EXISTS tanda;
+SQL
