@@ -11,7 +11,7 @@ Public Class frmUpdateControllerSettings
     ''' Apply is disabled only after the property is set, because loading the controls raises the
     ''' change handlers, which enable Apply again.
     ''' </summary>
-    Public Sub New(ByVal UpdateController As Kjs.AppLife.Update.Controller.UpdateController)
+    Public Sub New(ByVal UpdateController As PersistedUpdater.CPersistedUpdateController)
 
         ' Call the default constructor.
         Me.New()
@@ -145,14 +145,14 @@ Public Class frmUpdateControllerSettings
         ' Set the host.
         uriAddress.Host = txtAddress.Text
 
-        ' Set the port.
-        Integer.TryParse(txtPort.Text, uriAddress.Port)
+        ' Set the port; an empty or unparsable one leaves the scheme's default port.
+        Dim port As Integer
+        If Integer.TryParse(txtPort.Text, port) Then uriAddress.Port = port
 
         ' Set the proxy address.
         Try
             ' If building the address or assigning it throws, the controller keeps its previous
-            ' proxy address. A port that does not parse is written back as 0 through the ByRef
-            ' property.
+            ' proxy address.
             UpdateController.ProxyAddress = uriAddress.Uri
         Catch ex As Exception
 
@@ -168,6 +168,9 @@ Public Class frmUpdateControllerSettings
 
         ' Recombines the two boxes, so 1 day 12 hours gives 1.5 days.
         UpdateController.UpdateIntervalInDays = New TimeSpan(CInt(nudUpdateIntervalDays.Value), CInt(nudUpdateIntervalHours.Value), 0, 0).TotalDays
+
+        ' Keep the settings.
+        UpdateController.Save()
 
     End Sub
 
