@@ -1,5 +1,8 @@
 Imports System.IO
 
+' Windows Forms under Mono is not safe on several threads at once: each assembly runs its tests one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Test helper: gives each test run its own registry folder, settings folder and log folder, and
 ''' closes the message boxes and dialogs that the code under test opens, keeping their texts.
@@ -7,13 +10,14 @@ Imports System.IO
 Public Module TestEnvironment
     Private _Folder As String
 
-    ''' <summary>The run's own folder; MONO_REGISTRY_PATH and XDG_CONFIG_HOME point inside it.</summary>
+    ''' <summary>The run's own folder; MONO_REGISTRY_PATH, XDG_CONFIG_HOME and XDG_DATA_HOME (user.config) point inside it.</summary>
     Public Function Prepare() As String
         If _Folder Is Nothing Then
             _Folder = Path.Combine(Path.GetTempPath(), "tests-" & Process.GetCurrentProcess.Id.ToString)
             Directory.CreateDirectory(_Folder)
             Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(_Folder, "registry"))
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(_Folder, "config"))
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(_Folder, "data"))
         End If
         Return _Folder
     End Function
