@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports DatabaseManager
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class UpgradeTests
     Implements IDisposable
 
