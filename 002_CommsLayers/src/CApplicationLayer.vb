@@ -248,7 +248,7 @@ Public Class CApplicationLayer
 
     Private Sub myDLLLayer_RawDataReceived(ByVal Input() As System.Byte) Handles myDLLLayer.RawDataReceived
         If _HandleRawData Then
-            RawDataToReturn.AddRange(Input, CThreadSafeMember.ChangeSourceEnum.Internal)
+            RawDataToReturn.AddRange(Input, CThreadSafeMember.ChangeSourceEnum.Neither)
             ' The event is set as soon as the buffer reaches the required length. With the
             ' default of 1, the first received chunk completes the wait.
             If RawDataToReturn.GetValue.Count >= RawDataRequiredLength.GetValue Then
@@ -265,12 +265,12 @@ Public Class CApplicationLayer
         End If
 
         With RawDataToReturn
-            .SetValue(New CFrame, CThreadSafeMember.ChangeSourceEnum.Internal)
+            .SetValue(New CFrame, CThreadSafeMember.ChangeSourceEnum.Neither)
         End With
 
         ' The buffer is cleared and the required length is set before Reset and SendData. The
         ' raw handler then counts only reply bytes from this send.
-        RawDataRequiredLength.SetValue(MinimumBytesInReply, CThreadSafeMember.ChangeSourceEnum.Internal)
+        RawDataRequiredLength.SetValue(MinimumBytesInReply, CThreadSafeMember.ChangeSourceEnum.Neither)
 
         RawDataWaitEvent.Reset()
 
@@ -478,7 +478,7 @@ Public Class CApplicationLayer
                 If myDongleVerifier IsNot Nothing Then
                     ' Connect replies are also handed to the dongle verifier, so verification
                     ' can run alongside normal traffic.
-                    If Command.CommandByte = Objects.CCommandFrame.CommandBytes.Connect Then
+                    If Command.CommandByte = Objects.CCommandFrame.CommandBytes.cbConnectToController Then
                         myDongleVerifier.CompareConnectCommands(CType(Command, Commands.CComConnectToController))
                     End If
                 End If
@@ -505,7 +505,7 @@ Public Class CApplicationLayer
 
                 ' check command is allowed eg we have a valid dongle
                 If myDongleVerifier Is Nothing OrElse
-                          Command.CommandByte = CCommandFrame.CommandBytes.DongleInfo OrElse
+                          Command.CommandByte = CCommandFrame.CommandBytes.cbDongleInfo OrElse
                           myDongleVerifier.DongleVerification Then
                     RaiseEvent NewDataAvailable(Command)
                 End If

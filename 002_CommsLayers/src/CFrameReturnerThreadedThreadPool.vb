@@ -51,7 +51,7 @@ Public Class CFrameReturnerThreadedThreadPool
 #Region "Public Methods"
 
     Public Sub Cancel()
-        _isCancelled.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Internal)
+        _isCancelled.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Neither)
     End Sub
 
     Public Sub AppendQueue(ByVal Value As System.Collections.Queue)
@@ -59,7 +59,7 @@ Public Class CFrameReturnerThreadedThreadPool
             While Value.Count > 0
                 Dim objFrame As CFrame = Value.Dequeue
                 ' Nothing entries are dropped, and the passed queue is left empty.
-                If Not objFrame Is Nothing Then _FrameQueue.Enqueue(objFrame, CThreadSafeMember.ChangeSourceEnum.Internal)
+                If Not objFrame Is Nothing Then _FrameQueue.Enqueue(objFrame, CThreadSafeMember.ChangeSourceEnum.Neither)
             End While
 
             'If we get new frames outside of the thread, then start the process of returning them
@@ -80,7 +80,7 @@ Public Class CFrameReturnerThreadedThreadPool
     Public WriteOnly Property AppendFrame() As CFrame
         Set(ByVal Value As CFrame)
             Try
-                _FrameQueue.Enqueue(Value, CThreadSafeMember.ChangeSourceEnum.Internal)
+                _FrameQueue.Enqueue(Value, CThreadSafeMember.ChangeSourceEnum.Neither)
                 'If we get new frames outside of the thread, then start the process of returning them
                 'only if the thread is not running already
                 If Not _Running.GetValue Then ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
@@ -97,7 +97,7 @@ Public Class CFrameReturnerThreadedThreadPool
     Private Sub ReturnFrames(ByVal state As Object)
         Try
             While _FrameQueue.Count > 0
-                _Running.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Internal)
+                _Running.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Neither)
                 ' Once cancelled, each pass exits here, leaving unreturned frames in the queue.
                 If _isCancelled.GetValue Then Exit Sub
 
@@ -111,7 +111,7 @@ Public Class CFrameReturnerThreadedThreadPool
             WriteToFile(ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
         Finally
             ' Cleared even after an exception, so the next append can start a new pass.
-            _Running.SetValue(False, CThreadSafeMember.ChangeSourceEnum.Internal)
+            _Running.SetValue(False, CThreadSafeMember.ChangeSourceEnum.Neither)
         End Try
     End Sub
 

@@ -51,7 +51,7 @@ Public Class CTestCommPort
         Set(ByVal Value As Boolean)
             ' Setting False leaves the event as it was, so a port that has signalled stays
             ' signalled.
-            _DataReceived.SetValue(Value, CThreadSafeMember.ChangeSourceEnum.Internal)
+            _DataReceived.SetValue(Value, CThreadSafeMember.ChangeSourceEnum.Neither)
             'Only reset if true!!!
             If DataReceived Then _manualReset.Set()
         End Set

@@ -296,7 +296,7 @@ Public Class CDeviceInterface
         ' When the reply is not an ack, the sender is dropped. When an ack carries an error code,
         ' the sender is kept and the method returns False.
         If Not SentFrame Is Nothing AndAlso TypeOf (SentFrame) Is CComBootloaderAck Then
-            If CType(SentFrame, CComBootloaderAck).AckResponse = CComBootloaderAck.AckResponses.OK Then
+            If CType(SentFrame, CComBootloaderAck).AckResponse = CComBootloaderAck.AckResponses.arSuccess Then
                 Return True
             Else
                 Return False
@@ -379,10 +379,10 @@ Public Class CDeviceInterface
                     If TypeOf (returnFrame) Is CComBootloaderEEPROMAddressOrder Then
                         x = CType(returnFrame, CComBootloaderEEPROMAddressOrder).EEPROMAddressOrder
                     Else
-                        x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.Undefined
+                        x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.NotSpecified
                     End If
                 Else
-                    x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.Undefined
+                    x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.NotSpecified
                 End If
             ' On no reply x keeps the enum's default value and is not set to Undefined explicitly.
             Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
@@ -457,11 +457,11 @@ Public Class CDeviceInterface
             ' The reply is cast to an ack without a check, and any ack code other than OK or
             ' Undefined gives False.
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
-                Case CComBootloaderAck.AckResponses.OK
+                Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
                 ' An Undefined ack is not taken as failure. After 100 ms the value is read back,
                 ' and success is reported if it matches.
-                Case CComBootloaderAck.AckResponses.Undefined
+                Case CComBootloaderAck.AckResponses.arSuccessButConfirmLater
                     Thread.Sleep(100)
                     If RequestEEPROMString() = Version.ToString Then
                         bResult = True
@@ -490,9 +490,9 @@ Public Class CDeviceInterface
 
         If Not sentFrame Is Nothing Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
-                Case CComBootloaderAck.AckResponses.OK
+                Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
-                Case CComBootloaderAck.AckResponses.Undefined
+                Case CComBootloaderAck.AckResponses.arSuccessButConfirmLater
                     Thread.Sleep(100)
                     ' Byte concatenation gives "2" & "." & "1" = "2.1", the same form as
                     ' RequestHardwareString.
@@ -522,9 +522,9 @@ Public Class CDeviceInterface
 
         If Not sentFrame Is Nothing Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
-                Case CComBootloaderAck.AckResponses.OK
+                Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
-                Case CComBootloaderAck.AckResponses.Undefined
+                Case CComBootloaderAck.AckResponses.arSuccessButConfirmLater
                     Thread.Sleep(100)
                     If RequestProductCode() = Version Then
                         bResult = True
@@ -553,9 +553,9 @@ Public Class CDeviceInterface
 
         If Not sentFrame Is Nothing Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
-                Case CComBootloaderAck.AckResponses.OK
+                Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
-                Case CComBootloaderAck.AckResponses.Undefined
+                Case CComBootloaderAck.AckResponses.arSuccessButConfirmLater
                     Thread.Sleep(100)
                     Dim currentVersion As String = RequestFirmwareString()
                     ' With 1, 4 and 12 this builds "1.4.12", the same form as
@@ -596,9 +596,9 @@ Public Class CDeviceInterface
 
             Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
                 ' an Ack was received but we should assume that if we're getting a connection status change, that it succeeded.
-                If Status = CComBootloaderEnableDisable.DeviceStatusEnum.Enabled Then
+                If Status = CComBootloaderEnableDisable.DeviceStatusEnum.Enable Then
                     _Connected = True
-                ElseIf Status = CComBootloaderEnableDisable.DeviceStatusEnum.Disabled Then
+                ElseIf Status = CComBootloaderEnableDisable.DeviceStatusEnum.Disable Then
                     _Connected = False ' if we've just disabled the bootloader, don't expect to be able to talk to it
                 End If
                 ' The content of the reply is not inspected. Any OK result counts as success.
@@ -655,10 +655,10 @@ Public Class CDeviceInterface
 
             Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
                 If TypeOf (returnFrame) Is CComBootloaderAck Then
-                    If CType(returnFrame, CComBootloaderAck).AckResponse = CComBootloaderAck.AckResponses.OK Then
-                        If Status = CComBootloaderTargetBootup.DeviceStatusEnum.Powered Then
+                    If CType(returnFrame, CComBootloaderAck).AckResponse = CComBootloaderAck.AckResponses.arSuccess Then
+                        If Status = CComBootloaderTargetBootup.DeviceStatusEnum.DeviceOn Then
                             _Powered = True
-                        ElseIf Status = CComBootloaderTargetBootup.DeviceStatusEnum.Unpowered Then
+                        ElseIf Status = CComBootloaderTargetBootup.DeviceStatusEnum.DeviceOff Then
                             _Powered = False
                         End If
                     ElseIf CType(returnFrame, CComBootloaderAck).AckResponse = &HF8 Then
@@ -775,30 +775,30 @@ Public Class CDeviceInterface
                     Dim AckResponse As CComBootloaderAck = returnFrame
                     If Not AckResponse Is Nothing Then
                         Select Case AckResponse.AckResponse
-                            Case CComBootloaderAck.AckResponses.ChecksumFailure
+                            Case CComBootloaderAck.AckResponses.arChecksumFailure
                                 OnMessage(New CSendData.MessageEventArgs("Checksum failure!"))
                                 ' Callers in this class pass no SentFrame, so only a line break is
                                 ' emitted after the message.
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.DiscriminatorFailure
+                            Case CComBootloaderAck.AckResponses.arDiscriminatorFailure
                                 OnMessage(New CSendData.MessageEventArgs("Discriminator failure!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.IncorrectArgument
+                            Case CComBootloaderAck.AckResponses.arIncorrectArgument
                                 OnMessage(New CSendData.MessageEventArgs("Incorrect Argument!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.IncorrectCommand
+                            Case CComBootloaderAck.AckResponses.arIncorrectCommand
                                 OnMessage(New CSendData.MessageEventArgs("Incorrect Command!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.IncorrectMemoryAddress
+                            Case CComBootloaderAck.AckResponses.arIncorrectMemoryAddress
                                 OnMessage(New CSendData.MessageEventArgs("Incorrect Memory Address!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.LockingFailure
+                            Case CComBootloaderAck.AckResponses.arBootloaderUnlocked
                                 OnMessage(New CSendData.MessageEventArgs("Writing to bootloader in unlocked state!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.WritingFailure
+                            Case CComBootloaderAck.AckResponses.arWriteFailure
                                 OnMessage(New CSendData.MessageEventArgs("Writing failed!"))
                                 PrintBytes(SentFrame)
-                            Case CComBootloaderAck.AckResponses.OK
+                            Case CComBootloaderAck.AckResponses.arSuccess
                         End Select
                     End If
             End Select

@@ -298,7 +298,7 @@ Public Class CSendData
                         ' The cast assumes a CComBootloaderAck reply; a reply of another type
                         ' throws InvalidCastException.
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
-                            Case Objects.Commands.CComBootloaderAck.AckResponses.Success
+                            Case Objects.Commands.CComBootloaderAck.AckResponses.arSuccess
                                 _BootloaderLocked = True 'Flag to indicate that the bootloader has been locked
                                 myResponse = True
                             Case Else 'Some other error code
@@ -334,7 +334,7 @@ Public Class CSendData
                 Select Case Response
                     Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
-                            Case Objects.Commands.CComBootloaderAck.AckResponses.Success
+                            Case Objects.Commands.CComBootloaderAck.AckResponses.arSuccess
                                 _BootloaderLocked = False 'Flag to indicate that the bootloader is unlocked
                                 myResponse = True
                             Case Else 'Some other error code
@@ -472,7 +472,7 @@ Public Class CSendData
         Static _IncorrectCommandCount As Integer = 0 'Count of badly formed command failures
         Try
             Select Case myBootloaderAck.AckResponse
-                Case Objects.Commands.CComBootloaderAck.AckResponses.IncorrectArgument
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arIncorrectArgument
                     DataPointer = _ResendData(DataPointer, "Incorrect argument")
                     _IncorrectArgumentCount += 1
                     ' By the time the fifth failure stops the send, _ResendData has already moved
@@ -482,7 +482,7 @@ Public Class CSendData
                         Exit Sub
                     End If
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.IncorrectCommand
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arIncorrectCommand
                     DataPointer = _ResendData(DataPointer, "Incorrect command")
                     _IncorrectCommandCount += 1
                     If _IncorrectCommandCount >= 5 Then
@@ -490,7 +490,7 @@ Public Class CSendData
                         Exit Sub
                     End If
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.ChecksumFailure
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arChecksumFailure
                     DataPointer = _ResendData(DataPointer, "Checksum Failure")
                     _ChecksumFailureCount += 1
                     If _ChecksumFailureCount >= 5 Then
@@ -498,7 +498,7 @@ Public Class CSendData
                         Exit Sub
                     End If
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.BusyDevice
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arBootloaderUnlocked
                     _AckBusy += 1
                     ' The count is never reset. The first two BusyDevice replies restart from
                     ' frame 0, and the third stops the send.
@@ -510,7 +510,7 @@ Public Class CSendData
                         Exit Sub
                     End If
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.AckDiscriminantFailure
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arDiscriminatorFailure
                     DataPointer = _ResendData(DataPointer, "Discriminator Failure")
                     _DiscriminatorFailureCount += 1
                     If _DiscriminatorFailureCount >= 5 Then
@@ -518,7 +518,7 @@ Public Class CSendData
                         Exit Sub
                     End If
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.WrongMemoryLocation
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arIncorrectMemoryAddress
                     _WrongMemoryLocationCount += 1
                     ' Every third failure restarts from frame 0 instead of rolling back, and the
                     ' ninth stops the send and clears the count. So 1 and 2 roll back, 3 restarts,
@@ -541,7 +541,7 @@ Public Class CSendData
                     RollBackOccurred = True
                     Exit Sub
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.WriteFailure
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arWriteFailure
                     System.Threading.Thread.Sleep(500) 'Don't retry fast, give 500mS for eeprom write to complete (possibly possible that the erase command times out on comms layer)
                     _WriteFailureCount += 1
                     ' Same pattern as the wrong-address case: roll back, restart on every third,
@@ -562,7 +562,7 @@ Public Class CSendData
                     RollBackOccurred = True
                     Exit Sub
 
-                Case Objects.Commands.CComBootloaderAck.AckResponses.Success 'Ack was successful
+                Case Objects.Commands.CComBootloaderAck.AckResponses.arSuccess 'Ack was successful
                     Select Case CType(_alData(DataPointer), Objects.CFrame).GetByte(1)
                         Case (CType(Objects.Commands.CComBootloaderSendHexFileData.SendHexFileCommand.SendNextRecord_Main, Byte)) 'Send a complete record success, so next roll-back point is current datapointer
                             ' The rollback point is kept one below this frame, so a later rollback
@@ -637,7 +637,7 @@ Public Class CSendData
                     ' skips the send and this locally built Success ack is left as the reply.
                     ' After a rollback the record is sent and waits for the device ack.
                     If RollBackOccurred = False AndAlso CType(_alData(i), Objects.CFrame).GetByte(1) = Objects.Commands.CComBootloaderSendHexFileData.SendHexFileCommand.SendNextRecord_Main Then 'Send single frame with dummy Ack
-                        myReturnCommand = New Objects.Commands.CComBootloaderAck(Objects.Commands.CComBootloaderAck.AckResponses.Success)  'Used as the transmitter already sent an Ack, so send our dummy return Ack.
+                        myReturnCommand = New Objects.Commands.CComBootloaderAck(Objects.Commands.CComBootloaderAck.AckResponses.arSuccess)  'Used as the transmitter already sent an Ack, so send our dummy return Ack.
                         myReturn = SendFrame(_alData(i), myReturnCommand, True)
                     Else 'Send frames with Ack function
                         myReturn = SendFrame(_alData(i), myReturnCommand)

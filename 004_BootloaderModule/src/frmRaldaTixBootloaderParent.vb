@@ -138,7 +138,7 @@ Partial Public Class frmRaldaTixBootloaderParent
         Dim frmMultiples As frmMultipleDevices = Nothing
         Dim readers As ArrayList = Nothing
 
-        readers = GetReaders(Objects.CReadersSingleton.ListType.OnlyPresentDevices)
+        readers = GetReaders(Objects.CReadersSingleton.ListType.OnlineReaders)
         frmMultiples = New frmMultipleDevices( _
             System.Convert.ToInt32(nudAddress.Minimum), _
             System.Convert.ToInt32(nudAddress.Maximum), _

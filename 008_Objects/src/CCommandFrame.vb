@@ -13,6 +13,11 @@ Imports System.Timers
 		CommandByte = 6
 
 	End Enum
+	''' <summary>
+	''' Index of the command byte in the frame a receiving constructor is handed once the base
+	''' constructor has stripped the header: the first payload byte is at CommandStartPosition + 1.
+	''' </summary>
+	Public Const CommandStartPosition As Integer = 0
 
 	Public Enum CommandBytes
 		cbNullCommand = 0

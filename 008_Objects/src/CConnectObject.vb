@@ -350,7 +350,7 @@ Public Class CConnectObject
     ''' </summary>
     Private Function SynchroniseSettings(ByVal comSyncSettings As Commands.CComSynchroniseSystemSettings) As CCommandFrame.Responses
         _SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.TimedTagsFailToOpen, comSyncSettings.TimedTagsFailToOpen.ToString)
-        _SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.ControllerAttachRS485Connection, _
+        _SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.ControllerAttachesToPC, _
                                 comSyncSettings.ControllerAttachesToPC)
         RaiseEvent SendMessageToClients(comSyncSettings)
         Return CCommandFrame.Responses.Ack
@@ -360,19 +360,19 @@ Public Class CConnectObject
         'get out if there are no settings to send to Controller
         If Not comSyncSettingsReply Is Nothing Then
             If comSyncSettingsReply.AckNAck = CCommandFrame.Responses.Ack Then
-                _SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.ControllerSettingsRequireSyncronising, False)
+                _SettingsMan.SaveSetting(Singletons.CSettingsManager.SettingTypes.SyncSystemSettingsToController, False)
                 ' Leaving SystemSync_SendingInfoToController for NormalExecution makes the State
                 ' setter send SynchroniseDone.
                 State = StatesEnum.NormalExecution
             Else
                 ' A NAck resends the settings through the Nothing path. This repeats for each NAck
-                ' while ControllerSettingsRequireSyncronising is still set.
+                ' while SyncSystemSettingsToController is still set.
                 SendSettingsToController(Nothing)
             End If
         Else
-            If CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerSettingsRequireSyncronising), Boolean) Then
+            If CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.SyncSystemSettingsToController), Boolean) Then
                 Dim comSyncSettings As New Commands.CComSynchroniseSystemSettings( _
-                                                  CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerAttachRS485Connection), Boolean), _
+                                                  CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerAttachesToPC), Boolean), _
                                                   CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.TimedTagsFailToOpen), Boolean))
                 RaiseEvent SendMessageToAppLayer(comSyncSettings, 0)
             Else
@@ -388,7 +388,7 @@ Public Class CConnectObject
         Try
             ' Only the value 1 lets the controller overwrite PC changes that have not been sent
             ' yet.
-            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerTrumpsPC), Integer) = 1
+            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ContentionResolution), Integer) = 1
             Dim boolNewZeroRemoteHeads As Boolean = conZeroRemoteHeads
             Dim boolSyncToController As Boolean
 
@@ -402,7 +402,7 @@ Public Class CConnectObject
                         ' reflect deletion in PC database
                         Dim currTag As CTagObject = _TagObjects.getTagByIndex(comSyncTag.TagIndex)
                         ' The same trump rule as below: the deletion is applied unless the PC tag
-                        ' has an unsent change and ControllerTrumpsPC is not 1. An index with no
+                        ' has an unsent change and ContentionResolution is not 1. An index with no
                         ' PC tag is ignored.
                         If Not currTag Is Nothing AndAlso _
                            (currTag.SyncToController(CThreadSafeMember.ChangeSourceEnum.NotSet) And blnTrumpPC Or _
@@ -436,7 +436,7 @@ Public Class CConnectObject
                     boolSyncToController = TagObject.SyncToController(CThreadSafeMember.ChangeSourceEnum.NotSet)
                     ' And binds tighter than Or, so this reads (pending And trump) Or Not pending.
                     ' The controller's data is applied unless the PC tag has an unsent change and
-                    ' ControllerTrumpsPC is not 1.
+                    ' ContentionResolution is not 1.
                     If boolSyncToController And blnTrumpPC Or Not boolSyncToController Then
                         'Copy info from Controller into PC tag object
                         TagObject.TagRights(CThreadSafeMember.ChangeSourceEnum.Controller) = comSyncTag.TagRights
@@ -444,7 +444,7 @@ Public Class CConnectObject
                         TagObject.TagIndex(CThreadSafeMember.ChangeSourceEnum.Controller) = comSyncTag.TagIndex
                         TagObject.CurrentAPBLevel(CThreadSafeMember.ChangeSourceEnum.Controller) = comSyncTag.APBZoneStatus
                         ' No suspension or free pass if not supporting Time Zones
-                        If _SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerSupportsTimeZones) = True Then
+                        If _SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.SendSuspendInfoToController) = True Then
                             TagObject.Suspended(CThreadSafeMember.ChangeSourceEnum.Controller) = comSyncTag.ControllerInterfaceTagSuspended
                             TagObject.OneFreeAPBPass(CThreadSafeMember.ChangeSourceEnum.Controller) = comSyncTag.ControllerInterfaceOneFreePass
                         End If
@@ -536,11 +536,11 @@ Public Class CConnectObject
     End Function
     ''' <summary>
     ''' Each reader overload follows the same rule as tags: controller data is applied unless the PC
-    ''' has an unsent change and ControllerTrumpsPC is not 1.
+    ''' has an unsent change and ContentionResolution is not 1.
     ''' </summary>
     Private Function SynchroniseReader(ByVal comSyncReader As Commands.CComSynchroniseReaderV1) As CCommandFrame.Responses
         Try
-            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerTrumpsPC), Integer) = 1
+            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ContentionResolution), Integer) = 1
             Dim boolSyncToController As Boolean
             ' A head with no reader object gets a new one from CReaderFactory.
             Dim ReaderObject As CReader = _Readers.GetReader(CType(comSyncReader, Commands.CComSynchroniseReaderParent).HeadAddress)
@@ -602,7 +602,7 @@ Public Class CConnectObject
     ''' </summary>
     Private Function SynchroniseReader(ByVal comSyncReader As Commands.CComSynchroniseReaderV2) As CCommandFrame.Responses
         Try
-            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerTrumpsPC), Integer) = 1
+            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ContentionResolution), Integer) = 1
             Dim boolSyncToController As Boolean
             Dim ReaderObject As CReader = _Readers.GetReader(CType(comSyncReader, Commands.CComSynchroniseReaderParent).HeadAddress)
             'Create new reader object if it does not exist
@@ -666,7 +666,7 @@ Public Class CConnectObject
     ''' </summary>
     Private Function SynchroniseReader(ByVal comSyncReader As Commands.CComSynchroniseReaderV3) As CCommandFrame.Responses
         Try
-            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ControllerTrumpsPC), Integer) = 1
+            Dim blnTrumpPC As Boolean = CType(_SettingsMan.GetSetting(Singletons.CSettingsManager.SettingTypes.ContentionResolution), Integer) = 1
             Dim boolSyncToController As Boolean
             Dim ReaderObject As CReader = _Readers.GetReader(CType(comSyncReader, Commands.CComSynchroniseReaderParent).HeadAddress)
             'Create new reader object if it does not exist

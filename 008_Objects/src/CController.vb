@@ -5,7 +5,6 @@ Imports System
 Imports System.Runtime.Serialization
 Imports ADODB.LockTypeEnum
 Imports ADODB.CursorTypeEnum
-Imports CommonDBFunctions
 Imports Singletons
 Imports Singletons.CErrorManager
 

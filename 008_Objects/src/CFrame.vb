@@ -129,7 +129,7 @@ Imports Singletons
             RollUpWord = Long.Parse(ByteStr, Globalization.NumberStyles.HexNumber)
 
         Catch ex As Exception
-            Singletons.CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.STD_WARNING)
+            Singletons.CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Minor)
         End Try
     End Function
 
@@ -305,7 +305,7 @@ Imports Singletons
                 If aShift < &H1000000 Then aShift = aShift * &H100
             Next
         Catch ex As Exception
-            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.STD_WARNING)
+            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Minor)
         End Try
     End Function
 

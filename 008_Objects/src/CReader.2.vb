@@ -1,7 +1,6 @@
 Option Strict On
 Option Explicit On
 
-Imports CDatabaseManager.DatabaseManager
 
 Imports System.Data.SqlClient
 Imports System.Threading

@@ -137,7 +137,7 @@ Partial Public Class CReader
         anyChanges = False
         ' Read from the backing field so the old state is captured before the property is
         ' written below.
-        oldIsOnline = Me._IsOnline.Value
+        oldIsOnline = Me._IsOnline.GetValue
 
         ' Any response other than Ack, not only a timeout, marks the reader offline.
         If comPing.Response = Responses.Ack Then

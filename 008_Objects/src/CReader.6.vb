@@ -4,8 +4,6 @@ Option Strict On
 Imports System.ComponentModel
 Imports System.Runtime.Serialization
 
-Imports CDBNull = CDatabaseManager.CDBNull
-Imports DBConnection = CDatabaseManager.DBConnection
 Imports Reader = Objects.CReader
 
 Imports Singletons

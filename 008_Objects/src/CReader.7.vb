@@ -647,7 +647,7 @@ Partial Public Class CReader
 				_UseOfflineTimer.SetValue(value, CThreadSafeMember.ChangeSourceEnum.NotSet)
 
 				'Set/Reset the timer
-				OfflineTimer.Enabled = UseOfflineTimer And Me(CThreadSafeMember.ChangeSourceEnum.NotSet)
+				OfflineTimer.Enabled = UseOfflineTimer And Me.IsOnline(CThreadSafeMember.ChangeSourceEnum.NotSet)
 			End If
 
 		End Set
@@ -667,10 +667,10 @@ Partial Public Class CReader
 		' The check stops a tick from changing anything once UseOfflineTimer reads False, and also
 		' when _UseOfflineTimer is unset, because the getter then returns False.
 		If UseOfflineTimer Then
-			' This writes False to the default property with NotSet as the change source. That is
+			' This writes False to IsOnline with NotSet as the change source. That is
 			' the same value which, together with UseOfflineTimer, decides whether OfflineTimer is
 			' enabled.
-			Me(CThreadSafeMember.ChangeSourceEnum.NotSet) = False
+			Me.IsOnline(CThreadSafeMember.ChangeSourceEnum.NotSet) = False
 		End If
 
 	End Sub

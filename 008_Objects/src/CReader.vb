@@ -1,9 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Imports CDatabaseManager
 Imports System.Runtime.Serialization
-Imports NetTools
 
 <Serializable()> _
 Partial Public Class CReader

@@ -97,7 +97,7 @@ Public Class CWriteToEmpTagsTable
             ' This is reached only when no exception was thrown.
             _Tag.SyncToDatabase(ChangeSourceEnum.Neither) = False
         Catch ex As Exception
-            ReportError(ErrorLevels.Error, ex.Message & vbCrLf & ex.StackTrace)
+            ReportError(ErrorLevels.Major, ex.Message & vbCrLf & ex.StackTrace)
         End Try
     End Sub
 
@@ -149,7 +149,7 @@ Public Class CWriteToTagsReadersTable
             While Not RS.EOF
                 ' A reader this tag has no record for returns Nothing, and its row is left as
                 ' it is.
-                Dim TagReader As CTagReaderRecord = _Tag.Reader(RS.FieldValue("ReaderID"))
+                Dim TagReader As CTagReaderRecord = _Tag.TagReaderRecords(RS.FieldValue("ReaderID"))
                 TagReadersList.Remove(RS.FieldValue("ReaderID"))
                 If TagReader IsNot Nothing Then
                     'need to check with records that have been updated, that no extra updates have been made
@@ -224,7 +224,7 @@ Public Class CWriteToTagsReadersTable
 
             For Each I As Integer In TagReadersList
                 ' Readers missing from the table that this tag has no record for get no row.
-                Dim TagReader As CTagReaderRecord = _Tag.Reader(I)
+                Dim TagReader As CTagReaderRecord = _Tag.TagReaderRecords(I)
                 If TagReader IsNot Nothing Then
                     bUpdate = True
                     ' Calling AddNew while a new record is pending makes ADO save that record
@@ -256,7 +256,7 @@ Public Class CWriteToTagsReadersTable
             RS.Close()
             RS = Nothing
         Catch ex As Exception
-            ReportError(ErrorLevels.Error, ex.Message & vbCrLf & ex.StackTrace)
+            ReportError(ErrorLevels.Major, ex.Message & vbCrLf & ex.StackTrace)
         End Try
     End Sub
 End Class
@@ -339,7 +339,7 @@ Public Class CWriteToTagsCountersTable
 
             RS = Nothing
         Catch ex As Exception
-            ReportError(ErrorLevels.Error, ex.Message & vbCrLf & ex.StackTrace)
+            ReportError(ErrorLevels.Major, ex.Message & vbCrLf & ex.StackTrace)
         End Try
     End Sub
 End Class

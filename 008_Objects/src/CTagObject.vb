@@ -209,9 +209,9 @@ Imports Objects.CThreadSafeMember
 
                 For intCount = 0 To 3
                     _Counters(intCount).CurrentValue(ChangeSourceEnum.Database) = .FieldValue("Counter" & (intCount + 1) & "CurrentValue")
-                    ' The counter's default property holds the previous value, the same one
+                    ' This is the counter's previous value, the same one
                     ' CounterPreviousValue reads and writes.
-                    _Counters(intCount)(ChangeSourceEnum.Database) = .FieldValue("Counter" & (intCount + 1) & "PreviousValue")
+                    _Counters(intCount).PreviousValue(ChangeSourceEnum.Database) = .FieldValue("Counter" & (intCount + 1) & "PreviousValue")
                     _Counters(intCount).CounterName(ChangeSourceEnum.Database) = .FieldValue("Counter" & (intCount + 1) & "Name")
                 Next intCount
 
@@ -261,7 +261,7 @@ Imports Objects.CThreadSafeMember
 
             For intCount = 0 To 3
                 _Counters(intCount).CurrentValue(ChangeSourceEnum.NotSet) = rsRecordset.FieldValue("Counter" & (intCount + 1) & "CurrentValue")
-                _Counters(intCount)(ChangeSourceEnum.NotSet) = rsRecordset.FieldValue("Counter" & (intCount + 1) & "PreviousValue")
+                _Counters(intCount).PreviousValue(ChangeSourceEnum.NotSet) = rsRecordset.FieldValue("Counter" & (intCount + 1) & "PreviousValue")
                 _Counters(intCount).CounterName(ChangeSourceEnum.NotSet) = rsRecordset.FieldValue("Counter" & (intCount + 1) & "Name")
             Next intCount
             Dim objReaderRecord As New CTagReaderRecord(rsRecordset, ChangeSourceEnum.Database)
@@ -710,6 +710,18 @@ Imports Objects.CThreadSafeMember
         End Get
     End Property
 
+    ''' <summary>
+    ''' The record this tag holds for a head, or Nothing when it holds none. Unlike
+    ''' GetReaderSettings, this never creates a record.
+    ''' </summary>
+    Public ReadOnly Property TagReaderRecords(ByVal HeadNumber As Integer) As CTagReaderRecord
+        Get
+            Dim ReaderRecord As CTagReaderRecord = Nothing
+            _ReaderSettings.TryGetValue(HeadNumber, ReaderRecord)
+            Return ReaderRecord
+        End Get
+    End Property
+
     Private Sub RecordChangedSyncToDB()
         SyncToDatabase(ChangeSourceEnum.Neither) = True
     End Sub
@@ -1047,18 +1059,18 @@ Imports Objects.CThreadSafeMember
         End Set
     End Property
     ''' <summary>
-    ''' Same 1..4 rule as CounterCurrentValue, applied to the counter's default property.
+    ''' Same 1..4 rule as CounterCurrentValue, applied to the counter's previous value.
     ''' </summary>
     Public Property CounterPreviousValue(ByVal CounterNumber As Integer, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Integer
         Get
             If (CounterNumber >= 1) AndAlso (CounterNumber <= 4) Then
-                Return _Counters(CounterNumber - 1)(ChangeSourceEnum.NotSet)
+                Return _Counters(CounterNumber - 1).PreviousValue(ChangeSourceEnum.NotSet)
             End If
         End Get
         Set(ByVal Value As Integer)
 
             If (CounterNumber >= 1) AndAlso (CounterNumber <= 4) Then
-                _Counters(CounterNumber - 1)(ChangeSource) = Value
+                _Counters(CounterNumber - 1).PreviousValue(ChangeSource) = Value
             End If
         End Set
     End Property
@@ -1114,12 +1126,12 @@ Imports Objects.CThreadSafeMember
     Public Property ReaderCounterPreviousValue(ByVal HeadNumber As Integer, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Integer
         Get
             If (ReaderSettings(HeadNumber).LimitedUsesCounter >= 1) AndAlso (ReaderSettings(HeadNumber).LimitedUsesCounter <= 4) Then
-                Return _Counters(ReaderSettings(HeadNumber).LimitedUsesCounter - 1)(ChangeSourceEnum.NotSet)
+                Return _Counters(ReaderSettings(HeadNumber).LimitedUsesCounter - 1).PreviousValue(ChangeSourceEnum.NotSet)
             End If
         End Get
         Set(ByVal Value As Integer)
             If (ReaderSettings(HeadNumber).LimitedUsesCounter >= 1) AndAlso (ReaderSettings(HeadNumber).LimitedUsesCounter <= 4) Then
-                _Counters(ReaderSettings(HeadNumber).LimitedUsesCounter - 1)(ChangeSource) = Value
+                _Counters(ReaderSettings(HeadNumber).LimitedUsesCounter - 1).PreviousValue(ChangeSource) = Value
             End If
         End Set
     End Property
@@ -1143,7 +1155,7 @@ Imports Objects.CThreadSafeMember
 
         For Each ReaderObj In _ReaderSettings.Values
             If ReaderObj.OfflineAssociation Then
-                BitVector.Item(ReaderObj.HeadNumber) = True
+                BitVector.Value(ReaderObj.HeadNumber) = True
             End If
         Next
         Return BitVector.ReverseByteArray
@@ -1157,7 +1169,7 @@ Imports Objects.CThreadSafeMember
 
         For Each ReaderObj In _ReaderSettings.Values
             If ReaderObj.AllowAccess Then
-                BitVector.Item(ReaderObj.HeadNumber) = True
+                BitVector.Value(ReaderObj.HeadNumber) = True
             End If
         Next
         Return BitVector.ReverseByteArray
@@ -1245,14 +1257,14 @@ Imports Objects.CThreadSafeMember
     End Function
     ''' <summary>
     ''' The relay bits come first. The suspended, free-pass and timed-function flags are added only
-    ''' when the ModuleReaders setting is on; otherwise the byte carries the relay alone.
+    ''' when the SendSuspendInfoToController setting is on; otherwise the byte carries the relay alone.
     ''' </summary>
     Private Function ToControllerInterfaceByte() As Byte
         Dim ControllerInterfaceByte As Byte
 
         ControllerInterfaceByte = Bytes.SetBits(1, ControllerRelay(), 2)
 
-        If (Singletons.CSettingsManager.GetInstance.GetSetting(Singletons.CSettingsManager.SettingTypes.ModuleReaders, "") = True) Then
+        If (Singletons.CSettingsManager.GetInstance.GetSetting(Singletons.CSettingsManager.SettingTypes.SendSuspendInfoToController, "") = True) Then
             ControllerInterfaceByte = ControllerInterfaceByte + Bytes.SetBits(2, Suspended())
             ControllerInterfaceByte = ControllerInterfaceByte + Bytes.SetBits(3, OneFreeAPBPass())
             ControllerInterfaceByte = ControllerInterfaceByte + Bytes.SetBits(4, IsTimedFunctionEnabled())
@@ -1444,7 +1456,7 @@ Imports Objects.CThreadSafeMember
                             APBAccessAllowedBool = True
                             myHeadStatusRequest.SetAccessAllowedReason(Commands.CComHeadStatusRequest.AccessAllowedInfoEnum.Timed_APB_Enabled, "")
                         Else
-                            APBAccessAllowedBool = myHeadStatusRequest.SetAccessDeniedReason(Commands.CComHeadStatusRequest.AccessDeniedReasonEnum.Violated_Timed_APB, "Tag " & TagNumber() & " at APB Level " & CurrentAPBLevel() & " tried to access Reader " & TagReaderSettings.HeadNumber() & " at APB Level " & TagReaderSettings.APBLevel())
+                            APBAccessAllowedBool = myHeadStatusRequest.SetAccessDeniedReason(Commands.CComHeadStatusRequest.AccessDeniedReasonEnum.Timed_APB_Violated, "Tag " & TagNumber() & " at APB Level " & CurrentAPBLevel() & " tried to access Reader " & TagReaderSettings.HeadNumber() & " at APB Level " & TagReaderSettings.APBLevel())
                         End If
                     Else
                         APBAccessAllowedBool = CheckStructuredFreefallAPB(myHeadStatusRequest, TagReaderSettings)
@@ -1497,7 +1509,7 @@ Imports Objects.CThreadSafeMember
             If dateTimeOfTransaction.Subtract(TagReaderSettings.LastSuccessfulTransactionTime).Subtract(dteTimeLockTime.TimeOfDay()).TotalSeconds > 0 Then
                 Return True
             Else
-                myHeadStatusRequest.SetAccessDeniedReason(Commands.CComHeadStatusRequest.AccessDeniedReasonEnum.Timed_Lock_Enabled, "Tag " & Me.TagNumber() & " tried to access reader " & TagReaderSettings.HeadNumber() & " after " & TimeSpanToString(myHeadStatusRequest.TransactionTime.Subtract(TagReaderSettings.LastSuccessfulTransactionTime())) & ". Time Lock ends after " & TimeSpanToString(TagReaderSettings.TimeLockTime.TimeOfDay()))
+                myHeadStatusRequest.SetAccessDeniedReason(Commands.CComHeadStatusRequest.AccessDeniedReasonEnum.Time_Locked, "Tag " & Me.TagNumber() & " tried to access reader " & TagReaderSettings.HeadNumber() & " after " & TimeSpanToString(myHeadStatusRequest.TransactionTime.Subtract(TagReaderSettings.LastSuccessfulTransactionTime())) & ". Time Lock ends after " & TimeSpanToString(TagReaderSettings.TimeLockTime.TimeOfDay()))
                 Return False
             End If
 

@@ -425,7 +425,7 @@ Public Class CTagObjects
                     Dim objSettingsManager As CSettingsManager = CSettingsManager.GetInstance
                     ' The setting decides whether tags load on a separate thread. In that case
                     ' this returns before loading ends.
-                    _TagObjects = New CTagObjects(objSettingsManager.GetSetting(CSettingsManager.SettingTypes.InstantiateTagsInBackground, ""))
+                    _TagObjects = New CTagObjects(objSettingsManager.GetSetting(CSettingsManager.SettingTypes.StartTagObjectsInBackgroundThread, ""))
                 End If
                 Return _TagObjects
             Else

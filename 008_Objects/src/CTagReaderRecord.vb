@@ -244,7 +244,7 @@ Public Class CTagReaderRecord
         Return If(_TimePeriods IsNot Nothing AndAlso _TimePeriods.Update(newTimePeriods, ChangeSource), True, False)
     End Function
     'Returns the time periods record
-    Default Public Property TimePeriods(ByVal Optional ChangeSource As CThreadSafeMember.ChangeSourceEnum = CThreadSafeMember.ChangeSourceEnum.NotSet) As CTagReaderTimePeriodsArrayList
+    Default Public Property TimePeriods(ByVal ChangeSource As CThreadSafeMember.ChangeSourceEnum) As CTagReaderTimePeriodsArrayList
         Get
             Return _TimePeriods
         End Get

@@ -52,7 +52,7 @@ Public Class CThreadSafeInteger
         Me.new
         _myInt = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As Integer, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As Integer, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             ' The lock is created in a field initializer, but derived code can set the
             ' protected field to Nothing, so it is re-created here before use.
@@ -141,7 +141,7 @@ Public Class CThreadSafeDate
         Me.new
         _myDate = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As System.DateTime, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As System.DateTime, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -188,7 +188,7 @@ Public Class CThreadSafeTimeSpan
         Me.new
         _myTimeSpan = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As System.TimeSpan, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As System.TimeSpan, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -235,7 +235,7 @@ Public Class CThreadSafeBoolean
         Me.new
         _myBool = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As Boolean, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As Boolean, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         ' If the lock has been cleared, the call returns False without storing the value. The
         ' re-creation on the next line is therefore never reached in this method.
         If _RWLock Is Nothing Then Exit Function
@@ -284,7 +284,7 @@ Public Class CThreadSafeTristate
         Me.new
         _myTristate = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As Microsoft.VisualBasic.TriState, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As Microsoft.VisualBasic.TriState, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         ' As in the Boolean holder, a cleared lock makes this return False with the value
         ' unchanged.
         If _RWLock Is Nothing Then Exit Function
@@ -332,7 +332,7 @@ Public Class CThreadSafeLong
         Me.new
         _myLong = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As Long, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As Long, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -377,7 +377,7 @@ Public Class CThreadSafeUInt32
         Me.new
         _myUInt32 = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As UInt32, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As UInt32, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -427,7 +427,7 @@ Public Class CThreadSafeString
     ''' This is a Sub, so callers get no indication of whether the value changed or the call
     ''' failed.
     ''' </summary>
-    Sub SetValue(ByVal NewValue As String, ByVal ChangeSource As ChangeSourceEnum)
+    Sub SetValue(ByVal NewValue As String, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet)
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -471,7 +471,7 @@ Public Class CThreadSafeByte
         Me.new
         _myByte = InitialValue
     End Sub
-    Function SetValue(ByVal NewValue As Byte, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As Byte, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -523,7 +523,7 @@ Public Class CThreadSafeFrame
     ''' Unlike the simple holders, there is no equality check here. Every call raises the event,
     ''' even when the same frame is passed again.
     ''' </summary>
-    Function SetValue(ByVal NewValue As CFrame, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function SetValue(ByVal NewValue As CFrame, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)
@@ -591,7 +591,7 @@ Public Class CThreadSafeQueue
     Sub New()
         MyBase.New()
     End Sub
-    Function Enqueue(ByVal NewValue As Object, ByVal ChangeSource As ChangeSourceEnum) As Boolean
+    Function Enqueue(ByVal NewValue As Object, Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Boolean
         Try
             If _RWLock Is Nothing Then _RWLock = New System.Threading.ReaderWriterLock
             _RWLock.AcquireWriterLock(Timeout)

@@ -309,7 +309,7 @@ Imports Singletons
             Return True
 
         Catch ex As Exception
-            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Medium)
+            CErrorManager.ReportError(ex, CErrorManager.ErrorLevels.Major)
         Finally
             rs.Close()
             rs = Nothing
@@ -343,7 +343,7 @@ Imports Singletons
                 Case "DESCRIPTION"
                     itm.SubItems.Add(Me.Description)
                 Case "TYPE"
-                    itm.SubItems.Add(VariousFunctions.EnumToString(GetType(TimePeriodType), Me.Type))
+                    itm.SubItems.Add(Singletons.VariousFunctions.EnumToString(GetType(TimePeriodType), Me.Type))
                 Case "APPLIES FROM"
                     ' Formatting of the bounds and days depends on the kind of period.
                     SetListViewSubItems(itm, col)

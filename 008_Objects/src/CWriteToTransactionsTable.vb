@@ -74,9 +74,9 @@ Public Class CWriteToTransactionsTable
                                & "(-1," & TagNumber & ", '" _
                                & TransactionTimeString & "','Remote Slave Head Number " _
                                & DeviceAddress & " not found in database. " & Replace(_HeadStatusRequest.ShortAccessDeniedReason, "'", "''") & "', " _
-                               & "0,'',0,'" & BoolCharConversion(_HeadStatusRequest.AccessAllowed) & "','" _
+                               & "0,'',0,'" & CObject.BoolCharConversion(_HeadStatusRequest.AccessAllowed) & "','" _
                                & _HeadStatusRequest.AckStatus.ToString.Replace("_", " ") & "'," _
-                               & CObject.TransactionTypesEnum.Tag & "," _
+                               & CWriteReaderInfoToTransactionsTable.TransactionTypesEnum.Tag & "," _
                                & EmployeeID & ", '" & Replace(LastName, "'", "''") & "','" & Replace(FirstName, "'", "''") & "','" _
                                & Replace(KnownAs, "'", "''") & "','" & Replace(EmployeeNumber, "'", "''") & "'," & DeviceAddress & ")"
                 End If
@@ -94,9 +94,9 @@ Public Class CWriteToTransactionsTable
                            & ReaderID & "," _
                            & TagNumber & ", '" & TransactionTimeString & "','" _
                            & Replace(_HeadStatusRequest.VerboseAccessDeniedReason, "'", "''") & "', " _
-                           & "0,'',0,'" & BoolCharConversion(_HeadStatusRequest.AccessAllowed) & "','" _
+                           & "0,'',0,'" & CObject.BoolCharConversion(_HeadStatusRequest.AccessAllowed) & "','" _
                            & _HeadStatusRequest.AckStatus.ToString.Replace("_", " ") & "'," _
-                           & CObject.TransactionTypesEnum.Tag & "," _
+                           & CWriteReaderInfoToTransactionsTable.TransactionTypesEnum.Tag & "," _
                            & EmployeeID & ", '" & Replace(LastName, "'", "''") & "','" & Replace(FirstName, "'", "''") & "','" _
                            & Replace(KnownAs, "'", "''") & "','" & Replace(EmployeeNumber, "'", "''") & "'," & DeviceAddress & ")"
             End If

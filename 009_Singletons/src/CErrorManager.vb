@@ -16,6 +16,9 @@ Public Class CErrorManager
         Minor = 0
         Major = 1
         Critical = 2
+        ' The two levels below are only logged; ReportError shows no message box for them.
+        NoInform = 3
+        Debug = 4
     End Enum
     Private Sub New()
         _SettingsMan = CSettingsManager.GetInstance

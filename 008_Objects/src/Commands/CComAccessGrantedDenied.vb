@@ -29,7 +29,7 @@ Namespace Commands
             PushPayload(0, 1)
             ' This head's limited-uses counter number is sent and also picks which counter value
             ' follows it.
-            Dim i As Integer = myTagRecord.Head(myHeadStatusRequest.HeadAddress).LimitedUsesCounter
+            Dim i As Integer = myTagRecord.GetReaderSettings(myHeadStatusRequest.HeadAddress).LimitedUsesCounter
             PushPayload(i, 1)
             Dim f As CFrame = New CFrame(Bytes.WordToBytes(myTagRecord.CounterCurrentValue(i), 2))
             ' The counter value and the tag index each go as two bytes, in the reverse order of

@@ -24,9 +24,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbActivateFireAlarm
+            Return Objects.CCommandFrame.CommandBytes.cbActivateFireAlarm
         End Get
     End Property
 

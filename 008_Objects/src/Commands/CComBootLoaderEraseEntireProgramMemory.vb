@@ -15,7 +15,7 @@ Namespace Commands
             MyBase.New()
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderEraseEntireProgramMemory
             End Get

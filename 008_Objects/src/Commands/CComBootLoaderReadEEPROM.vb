@@ -1,4 +1,4 @@
-Imports Objects.Commands.CCommandFrame
+Imports Objects.CCommandFrame
 Imports Objects.Commands
 
 Namespace Commands
@@ -54,7 +54,7 @@ Namespace Commands
 
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderReadEEPROM
             End Get

@@ -34,7 +34,7 @@ Namespace Commands
 
 #Region " Abstract Members "
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderReplyReadEEPROM
             End Get

@@ -45,7 +45,7 @@ Namespace Commands
 
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderWriteEEPROM
             End Get

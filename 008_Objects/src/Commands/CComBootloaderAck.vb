@@ -20,6 +20,10 @@ Namespace Commands
         arBootloaderUnlocked = &HFA
         arWriteFailure = &HF9
         arPowerOnFailure = &HF8
+        ' The two replies to the bootloader status query (cbBootloaderQueryBootloaderStatus): the
+        ' next free success code and the next free failure code.
+        Requested_Information_Succeeded = &H2
+        Failed = &HF7
     End Enum
 
 #Region "Construction"

@@ -31,7 +31,7 @@ Namespace Commands
             'non existant
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderUpdateEEPROMVersion
             End Get
@@ -81,7 +81,7 @@ Namespace Commands
             'non existant
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderReplyEEPROMVersion
             End Get

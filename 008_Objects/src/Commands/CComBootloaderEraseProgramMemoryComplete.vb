@@ -34,7 +34,7 @@ Namespace Commands
 
 #Region " Private members "
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderEraseProgramMemoryComplete
             End Get

@@ -87,7 +87,7 @@ Namespace Commands
             'non exist
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderUpdateFirmwareVersion
             End Get
@@ -188,7 +188,7 @@ Namespace Commands
             'non exist
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CCommandFrame.CommandBytes.cbBootloaderReplyFirmwareVersion
             End Get

@@ -74,7 +74,7 @@ Namespace Commands
             End If
         End Sub
 
-        Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+        Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
             Get
                 Return CommandBytes.cbConnectToController
             End Get

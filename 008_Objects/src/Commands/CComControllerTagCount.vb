@@ -22,7 +22,7 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
             Return CommandBytes.cbControllerTagCount
         End Get

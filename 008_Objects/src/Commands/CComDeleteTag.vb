@@ -23,9 +23,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbDeleteTag
+            Return Objects.CCommandFrame.CommandBytes.cbDeleteTag
         End Get
     End Property
 

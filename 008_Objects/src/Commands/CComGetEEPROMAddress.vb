@@ -40,9 +40,9 @@ Namespace Commands
 		End Get
 	End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbGetInteralEEPROMLocation
+			Return Objects.CCommandFrame.CommandBytes.cbGetInteralEEPROMLocation
 		End Get
 	End Property
 

@@ -29,9 +29,9 @@ Namespace Commands
         End Get
     End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbGetFirmwareVersion
+			Return Objects.CCommandFrame.CommandBytes.cbGetFirmwareVersion
 		End Get
 	End Property
 

@@ -109,7 +109,7 @@ Namespace Commands
             End Get
 		End Property
 
-		Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+		Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 			Get
 				Return CommandBytes.cbGetOnlineVersions
 			End Get

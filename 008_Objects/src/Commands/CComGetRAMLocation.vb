@@ -36,9 +36,9 @@ Namespace Commands
 		End Get
 	End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbGetRAMLocation
+			Return Objects.CCommandFrame.CommandBytes.cbGetRAMLocation
 		End Get
 	End Property
 

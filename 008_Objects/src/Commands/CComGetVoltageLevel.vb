@@ -34,9 +34,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbGetVoltageLevel
+            Return Objects.CCommandFrame.CommandBytes.cbGetVoltageLevel
         End Get
     End Property
 

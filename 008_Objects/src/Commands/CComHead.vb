@@ -232,7 +232,7 @@ Namespace Commands
 
         Public Overrides ReadOnly Property CommandByte() As CCommandFrame.CommandBytes
             Get
-                Return CommandBytes.cbActivateAuxiliaryOutputNormal
+                Return CommandBytes.cbDeactivateAuxiliaryOutputNormal
             End Get
         End Property
 
@@ -413,6 +413,13 @@ Namespace Commands
             ciGetHeadParamsControllerZone = 3
         End Enum
 
+        ''' <summary>
+        ''' Positions within one payload entry, counted from 1 as CFrame.GetByte counts them.
+        ''' </summary>
+        Private Enum positions As Integer
+            pos1 = 1
+        End Enum
+
 
 
 #End Region
@@ -503,7 +510,7 @@ Namespace Commands
 
         Public ReadOnly Property FRXFirePanic() As FRXFireInputs
             Get
-                Return CInt(_Payload(CommandInformation.ciGetHeadParamsFlags + Relay1TimeIncluded).GetByte(positions.pos1) And 6) '1 = FRX, 2 = Fire, 3 = Panic  //controllers set this to 1
+                Return CInt((_Payload(CommandInformation.ciGetHeadParamsFlags + Relay1TimeIncluded).GetByte(positions.pos1) And 6) \ 2) '1 = FRX, 2 = Fire, 3 = Panic  //controllers set this to 1
                 'bit2 bit1 connected to Fire and Panic inputs
             End Get
         End Property

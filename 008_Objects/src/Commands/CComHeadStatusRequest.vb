@@ -482,6 +482,7 @@ Namespace Commands
             Time_Locked = 32
             Tag_Suspended = 16
             Tag_Expired = 8
+            Timed_APB_Expired = 4 ' within the timed APB time, and the structured or freefall rule refused the tag
         End Enum
 
         ''' <summary>

@@ -1,5 +1,4 @@
 Imports System
-Imports CDatabaseManager
 
 Namespace Commands
 ''' <summary>
@@ -8,6 +7,14 @@ Namespace Commands
 <Serializable()> _
 Public Class CComNullCommand
     Inherits CCommandFrame
+
+    ''' <summary>
+    ''' Upgrade-file lines that carry no record: NextFlashPage erases the next flash page before
+    ''' its records are written.
+    ''' </summary>
+    Public Enum NullCommands As Byte
+        NextFlashPage = CCommandFrame.CommandBytes.cbBootloaderEraseProgramRow
+    End Enum
 
     Public Sub New()
         MyBase.New()

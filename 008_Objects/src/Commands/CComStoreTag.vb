@@ -26,9 +26,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbStoreTag
+            Return Objects.CCommandFrame.CommandBytes.cbStoreTag
         End Get
     End Property
 

@@ -1,4 +1,4 @@
-Imports CDatabaseManager.CDBConversions
+Imports Objects.Bytes
 Imports Singletons
 
 Namespace Commands

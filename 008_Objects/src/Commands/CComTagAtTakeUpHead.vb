@@ -11,19 +11,19 @@ Namespace Commands
         PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1, -1))
     End Sub
 
-    Public Overrides ReadOnly Property CommandByte() As Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
             Return CommandBytes.cbTagAtTakeUpHead
         End Get
     End Property
 
     ''' <summary>
-    ''' Returns the frame serial after Objects.EncryptTagSerial, not the raw value.
+    ''' Returns the frame serial after EncryptTagSerial, not the raw value.
     ''' </summary>
     Public ReadOnly Property TagSerialNumber() As Long
         Get
             Dim Tag As Long = CType(_Payload.Item(CommandInformation.ciTagAtTakeUpHeadSerialNumber).FrameValue, Long)
-            Return Objects.EncryptTagSerial(Tag)
+            Return EncryptTagSerial(Tag)
         End Get
     End Property
 

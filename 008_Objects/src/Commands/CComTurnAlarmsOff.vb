@@ -25,9 +25,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbTurnAlarmsOff
+            Return Objects.CCommandFrame.CommandBytes.cbTurnAlarmsOff
         End Get
     End Property
 

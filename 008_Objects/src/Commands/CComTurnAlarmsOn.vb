@@ -41,9 +41,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbTurnAlarmsOn
+            Return Objects.CCommandFrame.CommandBytes.cbTurnAlarmsOn
         End Get
     End Property
 

@@ -29,9 +29,9 @@ Namespace Commands
 		End Get
 	End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbWriteInteralEEPROMLocation
+			Return Objects.CCommandFrame.CommandBytes.cbWriteInteralEEPROMLocation
 		End Get
 	End Property
 
