@@ -43,7 +43,7 @@ Public Class CBitVector
         Get
             Dim i As Integer
             Dim myHarvest As Long = 0
-            For i = _value(StartBit) To _value(StartBit + Length)
+            For i = StartBit To StartBit + Length - 1
                 If _value(i) Then
                     myHarvest += 2 ^ i
                 End If

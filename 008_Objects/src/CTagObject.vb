@@ -838,11 +838,11 @@ Imports Objects.CThreadSafeMember
     ''' </summary>
     Public ReadOnly Property ControllerRelay(Optional ByVal ChangeSource As ChangeSourceEnum = ChangeSourceEnum.NotSet) As Integer
         Get
-            If ReaderSettings(0) Is Nothing Then
+            If TagReaderRecords(0) Is Nothing Then
                 'default setting is to first relay for controller operation
                 Return 1
             Else
-                Return ReaderSettings(0).Relay()
+                Return TagReaderRecords(0).Relay()
             End If
         End Get
     End Property

@@ -66,12 +66,11 @@ Public Class CTagReaderTimePeriodsArrayList
         _TagNo = TagNo
         _HeadNumber = HeadNumber
 
-        Dim MyDatabaseManager As CDatabaseManager = CDatabaseManager.GetInstance
-        
         'We can optionally call the constructor and not load everything from the database
         'Used when we want to stream an object containing a collection, without actually connecting
         'to a database.
         If LoadFromDatabase Then
+            Dim MyDatabaseManager As CDatabaseManager = CDatabaseManager.GetInstance
             Dim MyRecordSet As CRecordSet = MyDatabaseManager.GetRecordSet
             ' Loaded items start with both flags False, so nothing is pending right after
             ' construction.
@@ -108,7 +107,7 @@ Public Class CTagReaderTimePeriodsArrayList
     End Sub
 
     Public Sub UpdateDatabase()
-        Dim MyDatabaseManager As CDatabaseManager = CDatabaseManager.GetInstance
+            Dim MyDatabaseManager As CDatabaseManager = CDatabaseManager.GetInstance
 
         Dim I As Integer = 0
         Do While I < Me.Count

@@ -153,7 +153,7 @@ Public Class EncryptDecrypt
         DecryptStreamWrite.Write(EData, 0, EData.Length - 1)
         DecryptStreamWrite.FlushFinalBlock()
         MStream.Position = 0
-        ReDim ByteOutputArray(CInt(MStream.Length))
+        ReDim ByteOutputArray(CInt(MStream.Length) - 1)
         MStream.Read(ByteOutputArray, 0, CInt(MStream.Length))
         DecryptStreamWrite.Close()
         MStream.Close()

@@ -51,7 +51,7 @@ Namespace Commands
 
     Public Sub New(ByVal FrameBytes As CFrame)
         MyBase.New(FrameBytes)
-        PushPayload(FrameBytes.GetByteArray(1))
+        PushPayload(FrameBytes.GetByteArray(1, 1))
     End Sub
 
     Public Overrides ReadOnly Property HeadAddress() As Integer

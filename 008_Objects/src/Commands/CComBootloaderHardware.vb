@@ -10,10 +10,9 @@ Namespace Commands
 
         Public Sub New(ByVal FrameBytes As CFrame)
             MyBase.New(FrameBytes, False)
-            ' Here major takes two frame bytes, offsets 1 and 2, and minor starts at offset 3. The
-            ' reply class uses one byte each at offsets 1 and 2. ciMinorStart must stay equal to
-            ' ciMajorStart plus the major width.
-            PushPayLoad(FrameBytes.GetByteArray(CommandInformation.ciMajorStart, 2))
+            ' Major and minor take one frame byte each, as the sending constructor pushes them.
+            ' ciMinorStart must stay equal to ciMajorStart plus the major width.
+            PushPayLoad(FrameBytes.GetByteArray(CommandInformation.ciMajorStart, 1))
             PushPayLoad(FrameBytes.GetByteArray(CommandInformation.ciMinorStart, -1))
         End Sub
 
@@ -83,14 +82,13 @@ Namespace Commands
         End Property
 
         ''' <summary>
-        ''' The *Revision values are payload indices. The *Start values are frame offsets, and they
-        ''' reflect the two-byte major field.
+        ''' The *Revision values are payload indices. The *Start values are frame offsets.
         ''' </summary>
         Private Enum CommandInformation
             ciMajorRevision = 0
             ciMinorRevision = 1
             ciMajorStart = 1
-            ciMinorStart = 3
+            ciMinorStart = 2
         End Enum
 
 #End Region

@@ -63,10 +63,10 @@ Namespace Commands
             ' Any frame passing this test also passed the counter test, so the product code always
             ' lands at index 2 as CommandInformation expects.
             If FrameBytes.GetByteLength > 9 Then
-                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 9)) 'Push the controller product code, first character
-                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 10)) 'Push the controller product code, second character
-                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 11)) 'Push the controller product code, third character
-                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 12)) 'Push the controller major version
+                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 9, 1)) 'Push the controller product code, first character
+                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 10, 1)) 'Push the controller product code, second character
+                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 11, 1)) 'Push the controller product code, third character
+                PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 12, 1)) 'Push the controller major version
                 PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 13)) 'Push the controller eeprom version
                 ' Every reply carrying these fields overwrites the stored settings.
                 CSettingsManager.GetInstance.SaveSetting(SettingTypes.ControllerMajorVersion, Me.ControllerMajorVersion)

@@ -5,7 +5,7 @@ Namespace Commands
 
     Public Sub New(ByVal HeadNumber As Integer, ByVal CenturionSerialToDelete As Long)
         PushPayload(HeadNumber)
-        PushPayload(CenturionSerialToDelete)
+        PushPayload(CenturionSerialToDelete, 4)
     End Sub
 
     ''' <summary>

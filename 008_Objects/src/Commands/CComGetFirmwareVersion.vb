@@ -13,7 +13,7 @@ Namespace Commands
 	''' </summary>
 	Public Sub New(ByVal FrameBytes As CFrame)
 		MyBase.New(FrameBytes)
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1, 1))
         PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2))
     End Sub
 

@@ -18,7 +18,7 @@ Namespace Commands
         ''' </summary>
         Public Sub New(ByVal FrameBytes As CFrame)
             MyBase.New(FrameBytes)
-            PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 1)) 'head address on the controller
+            PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 1, 1)) 'head address on the controller
             PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 2, 3)) '3 characters long device type
             PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 5, 3)) '3 bytes contains the firmware version of the device, i.e. Major.Minor.Revision
             PushPayload(FrameBytes.GetByteArray(CCommandFrame.CommandStartPosition + 8, 2)) '2 bytes contains the hardware version of the device, i.e. Major.Minor

@@ -13,8 +13,8 @@ Namespace Commands
 	''' </summary>
 	Public Sub New(ByVal FrameBytes As CFrame)
 		MyBase.New(FrameBytes)
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1))
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1, 1))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2, 1))
 		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 3))
 	End Sub
 

@@ -8,7 +8,7 @@ Namespace Commands
     ''' </summary>
     Public Sub New(ByVal HeadNumber As Integer, ByVal CenturionSerialToDelete As Long)
         PushPayload(HeadNumber)
-        PushPayload(CenturionSerialToDelete)
+        PushPayload(CenturionSerialToDelete, 4)
     End Sub
 
     ''' <summary>

@@ -14,10 +14,9 @@ Namespace Commands
         ' layout.
         _HeadNumber = FrameBytes.GetByte(2)
         PushPayload(_HeadNumber)
-        ' MyBase bypasses this class's HeadAddress override, so the test uses the base class's
-        ' head address, not _HeadNumber. It must run here, before the subclass constructor body
-        ' reads the controller bytes.
-        If MyBase.HeadAddress = 0 Then
+        ' The test must run here, before the subclass constructor body reads the controller
+        ' bytes.
+        If _HeadNumber = 0 Then
             isController = True
         End If
     End Sub
@@ -53,7 +52,7 @@ Namespace Commands
     Protected _ControllerFlagByte1 As Byte
     Protected _ControllerFlagByte2 As Byte
     ''' <summary>
-    ''' Set True by the frame constructor when the base head address is zero. Otherwise it stays
+    ''' Set True by the frame constructor when the head number is zero. Otherwise it stays
     ''' False.
     ''' </summary>
     Protected isController As Boolean = False

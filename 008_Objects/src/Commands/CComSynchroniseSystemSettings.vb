@@ -17,13 +17,13 @@ Namespace Commands
     ''' <summary>
     ''' Creates a new command object 
     ''' </summary>
-    Public Sub New(ByVal ControllerConnectsToPCValue As Boolean, ByVal TimedTagsFailToLocked As Boolean)
+    Public Sub New(ByVal ControllerConnectsToPCValue As Boolean, ByVal TimedTagsFailToOpen As Boolean)
         MyBase.New()
         ' Bit 0 is the connects-to-PC flag and bit 1 the timed-tags flag. Bit 7 is forced clear.
         ' Example: True, False gives a byte of 1.
         Dim ByteValue As CBitVector = New CBitVector(1)
         ByteValue(0) = ControllerConnectsToPCValue
-        ByteValue(1) = TimedTagsFailToLocked
+        ByteValue(1) = TimedTagsFailToOpen
         ByteValue(7) = False
         PushPayload(ByteValue.ByteArray)
     End Sub
@@ -46,7 +46,7 @@ Namespace Commands
     End Property
     Public ReadOnly Property TimedTagsFailToOpen() As Boolean
         Get
-            ' Reads bit 1, the same bit the constructor sets from TimedTagsFailToLocked.
+            ' Reads bit 1, the same bit the constructor sets from TimedTagsFailToOpen.
             If (PayLoad(CommandInformation.SettingsByte).FrameValue And 2) > 0 Then
                 Return True
             End If

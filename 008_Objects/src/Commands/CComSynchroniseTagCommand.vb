@@ -42,10 +42,10 @@ Namespace Commands
     PushPayload(FrameBytes.GetByteArray(18, 1))
     PushPayload(FrameBytes.GetByteArray(19, 1))
     PushPayload(FrameBytes.GetByteArray(20, 1))
-    PushPayload(FrameBytes.GetByteArray(21, 1))
-    PushPayload(FrameBytes.GetByteArray(23, 1))
-    PushPayload(FrameBytes.GetByteArray(25, 1))
-    PushPayload(FrameBytes.GetByteArray(27, 1))
+    PushPayload(FrameBytes.GetByteArray(21, 2))
+    PushPayload(FrameBytes.GetByteArray(23, 2))
+    PushPayload(FrameBytes.GetByteArray(25, 2))
+    PushPayload(FrameBytes.GetByteArray(27, 2))
     PushPayload(FrameBytes.GetByteArray(29, 1))
     PushPayload(FrameBytes.GetByteArray(30, 1))
     PushPayload(FrameBytes.GetByteArray(31, 1))
@@ -198,7 +198,7 @@ Namespace Commands
   End Enum
   Public ReadOnly Property TagIndex() As Integer
     Get
-      Return CType(_Payload(CommandInformationEnum.ciSyncTagTagIndex).FrameValue, Integer)
+      Return CType(_Payload(CommandInformationEnum.ciSyncTagTagIndex).ReverseFrameValue, Integer)
     End Get
   End Property
 

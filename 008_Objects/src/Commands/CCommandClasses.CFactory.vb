@@ -103,6 +103,10 @@ Namespace Commands
                     CommandFrame = New CComActivateFireAlarm(FrameBytes)
                 Case CCommandFrame.CommandBytes.cbDeactivateFireAlarm
                     CommandFrame = New CComDeactivateFireAlarm(FrameBytes)
+                Case CCommandFrame.CommandBytes.cbTurnAlarmsOn
+                    CommandFrame = New CComTurnAlarmsOn(FrameBytes)
+                Case CCommandFrame.CommandBytes.cbTurnAlarmsOff
+                    CommandFrame = New CComTurnAlarmsOff(FrameBytes)
                 Case CCommandFrame.CommandBytes.cbTagAtTakeUpHead
                     CommandFrame = New CComTagAtTakeUpHead(FrameBytes)
                 Case CCommandFrame.CommandBytes.cbConnectToController
@@ -185,6 +189,10 @@ Namespace Commands
                     CommandFrame = New CComBootLoaderWriteEEPROM(FrameBytes)
                 Case CCommandFrame.CommandBytes.cbBootloaderEraseProgramMemoryComplete
                     CommandFrame = New CComBootloaderEraseProgramMemoryComplete(FrameBytes)
+                Case CCommandFrame.CommandBytes.cbBootloaderEraseEntireProgramMemory
+                    CommandFrame = New CComBootloaderEraseEntireProgramMemory(FrameBytes)
+                Case CCommandFrame.CommandBytes.cbBootloaderTargetPowerUp
+                    CommandFrame = New CComBootloaderTargetBootup(FrameBytes)
 
                 ' Gives callers an object for bytes no case handles; the frame is still passed to
                 ' its constructor.
