@@ -5,7 +5,7 @@ Namespace Commands
 
     Public Sub New(ByVal HeadNumber As Integer, ByVal CenturionSerialToDelete As Long)
         PushPayload(HeadNumber)
-        PushPayload(CenturionSerialToDelete)
+        PushPayload(CenturionSerialToDelete, 4)
     End Sub
 
     ''' <summary>
@@ -23,9 +23,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbDeleteTag
+            Return Objects.CCommandFrame.CommandBytes.cbDeleteTag
         End Get
     End Property
 

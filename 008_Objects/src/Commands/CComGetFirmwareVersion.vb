@@ -13,7 +13,7 @@ Namespace Commands
 	''' </summary>
 	Public Sub New(ByVal FrameBytes As CFrame)
 		MyBase.New(FrameBytes)
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1, 1))
         PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2))
     End Sub
 
@@ -29,9 +29,9 @@ Namespace Commands
         End Get
     End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbGetFirmwareVersion
+			Return Objects.CCommandFrame.CommandBytes.cbGetFirmwareVersion
 		End Get
 	End Property
 

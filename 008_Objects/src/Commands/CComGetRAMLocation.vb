@@ -13,8 +13,8 @@ Namespace Commands
 	''' </summary>
 	Public Sub New(ByVal FrameBytes As CFrame)
 		MyBase.New(FrameBytes)
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1))
-		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 1, 1))
+		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 2, 1))
 		PushPayload(FrameBytes.GetByteArray(CommandStartPosition + 3))
 	End Sub
 
@@ -36,9 +36,9 @@ Namespace Commands
 		End Get
 	End Property
 
-	Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+	Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
 		Get
-			Return Commands.CCommandFrame.CommandBytes.cbGetRAMLocation
+			Return Objects.CCommandFrame.CommandBytes.cbGetRAMLocation
 		End Get
 	End Property
 

@@ -8,7 +8,7 @@ Namespace Commands
     ''' </summary>
     Public Sub New(ByVal HeadNumber As Integer, ByVal CenturionSerialToDelete As Long)
         PushPayload(HeadNumber)
-        PushPayload(CenturionSerialToDelete)
+        PushPayload(CenturionSerialToDelete, 4)
     End Sub
 
     ''' <summary>
@@ -26,9 +26,9 @@ Namespace Commands
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CommandByte() As Objects.Commands.CCommandFrame.CommandBytes
+    Public Overrides ReadOnly Property CommandByte() As Objects.CCommandFrame.CommandBytes
         Get
-            Return Commands.CCommandFrame.CommandBytes.cbStoreTag
+            Return Objects.CCommandFrame.CommandBytes.cbStoreTag
         End Get
     End Property
 
