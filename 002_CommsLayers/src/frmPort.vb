@@ -114,7 +114,7 @@ Partial Public Class frmPort
                 If lngPort >= 0 Then
                     Dim objTestCommPort As New CommsLayers.CTestCommPort
                     If objTestCommPort.TestPort(objListMember.Value, _GUID) Then
-                        Dim objPort As New CPort(objListMember.Value)
+                        Dim objPort As New CPort(CInt(objListMember.Value))
                         If System.Windows.Forms.MessageBox.Show("A device appears to be attached to port " & objPort.Name & ". Do you want to accept this setting?", "Data received!", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question, System.Windows.Forms.MessageBoxDefaultButton.Button1) = System.Windows.Forms.DialogResult.Yes Then
                             FindPortInComboBox(objListMember.Value)
                             blnDataFound = True

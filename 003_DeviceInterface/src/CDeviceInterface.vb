@@ -270,17 +270,17 @@ Public Class CDeviceInterface
         ' The timeout is 1000 and NumberOfRequestRetries is 3. 176 is the same value the SendData
         ' overloads pass as the sender address.
         Select Case _AppLayer.SendDataWaitForAck(New CComBootLoaderReadEEPROM(EEPROMLocation, EEPROMAddressOrder), returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     If TypeOf (returnFrame) Is CComBootLoaderReplyReadEEPROM Then
                         DataByte = CType(returnFrame, CComBootLoaderReplyReadEEPROM).DataByte
                     Else
                         ' A reply of any other type is treated as an ack and reported through
                         ' Ack_Result. The method then returns 0.
-                        Ack_Result(CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK, returnFrame)
+                        Ack_Result(CommsLayers.CApplicationLayer.AppLayerMessages.Success, returnFrame)
                     End If
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & vbCrLf))
         End Select
         ' Returns 0 on no reply, on an empty reply or on a non-read reply, so a failed read cannot
@@ -292,7 +292,7 @@ Public Class CDeviceInterface
         ' Replaces any sender still held, including one that is transferring an image.
         _DataSender = New CSendData(_AppLayer, TargetAddress, _PerformErase)
 
-        Dim SentFrame As CFrame = _DataSender.SendFrame(New CComBootLoaderWriteEEPROM(Address, Data, 2, EEPROMAddressOrder))
+        Dim SentFrame As CCommandFrame = _DataSender.SendFrame(New CComBootLoaderWriteEEPROM(Address, Data, 2, EEPROMAddressOrder))
         ' When the reply is not an ack, the sender is dropped. When an ack carries an error code,
         ' the sender is kept and the method returns False.
         If Not SentFrame Is Nothing AndAlso TypeOf (SentFrame) Is CComBootloaderAck Then
@@ -311,15 +311,15 @@ Public Class CDeviceInterface
         Dim returnFrame As Objects.CCommandFrame
         Dim x As String
         Select Case _AppLayer.SendDataWaitForAck(New Commands.CComBootloaderRequestProductCode, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     If TypeOf (returnFrame) Is CComBootloaderReplyProductCode Then
                         x = CType(returnFrame, CComBootloaderReplyProductCode).ProductCode
                     Else
-                        Ack_Result(CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK, returnFrame)
+                        Ack_Result(CommsLayers.CApplicationLayer.AppLayerMessages.Success, returnFrame)
                     End If
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting product code." & vbCrLf))
         End Select
         ' Returns Nothing when there is no reply or the reply is not a product code frame.
@@ -342,13 +342,13 @@ Public Class CDeviceInterface
         Dim returnFrame As Objects.CCommandFrame
         Dim x As System.Version
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestHardwareVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     ' This cast is not guarded by a type check, so a reply of another frame type
                     ' throws InvalidCastException.
                     x = CType(returnFrame, CComBootloaderReplyHardwareVersion).Version
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting hardware version." & vbCrLf))
         End Select
         Return x
@@ -359,11 +359,11 @@ Public Class CDeviceInterface
         Dim x As String = String.Empty
         Dim returnFrame As Objects.CCommandFrame
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestSerialNumber, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     x = CType(returnFrame, CComBootloaderReplySerialNumber).SerialNumber
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting serial number." & vbCrLf))
         End Select
         Return x
@@ -374,7 +374,7 @@ Public Class CDeviceInterface
         Dim x As CComBootloaderEEPROMAddressOrder.AddressOrderEnum
         ' Uses a 100 ms timeout where the other requests use 1000.
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderEEPROMAddressOrder, returnFrame, _TargetAddress, 100, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     If TypeOf (returnFrame) Is CComBootloaderEEPROMAddressOrder Then
                         x = CType(returnFrame, CComBootloaderEEPROMAddressOrder).EEPROMAddressOrder
@@ -385,7 +385,7 @@ Public Class CDeviceInterface
                     x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.NotSpecified
                 End If
             ' On no reply x keeps the enum's default value and is not set to Undefined explicitly.
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting EEPROM address order." & vbCrLf))
         End Select
         Return x
@@ -407,11 +407,11 @@ Public Class CDeviceInterface
         Dim returnFrame As Objects.CCommandFrame
         Dim x As System.Version
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestFirmwareVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     x = CType(returnFrame, CComBootloaderReplyFirmwareVersion).Version
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting firmware version." & vbCrLf))
         End Select
         Return x
@@ -433,11 +433,11 @@ Public Class CDeviceInterface
         Dim returnFrame As Objects.CCommandFrame
         Dim x As System.Version
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestEEPROMVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
                     x = CType(returnFrame, CComBootloaderReplyEEPROMVersion).EEPROMVersion
                 End If
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting EEPROM version." & vbCrLf))
         End Select
         Return x
@@ -447,7 +447,7 @@ Public Class CDeviceInterface
     Public Function UpdateEEPROMVersion(ByVal Version As Byte) As Boolean
 
         Dim bResult As Boolean = False
-        Dim sentFrame As CFrame
+        Dim sentFrame As CCommandFrame
 
         _DataSender = New CSendData(_AppLayer, TargetAddress, _PerformErase)
 
@@ -482,7 +482,7 @@ Public Class CDeviceInterface
     Public Function UpdateHardwareVersion(ByVal MajorVersion As Byte, ByVal MinorVersion As Byte) As Boolean
 
         Dim bResult As Boolean = False
-        Dim sentFrame As CFrame
+        Dim sentFrame As CCommandFrame
 
         _DataSender = New CSendData(_AppLayer, TargetAddress, _PerformErase)
 
@@ -514,7 +514,7 @@ Public Class CDeviceInterface
     Public Function UpdateProductCode(ByVal Version As String) As Boolean
 
         Dim bResult As Boolean = False
-        Dim sentFrame As CFrame
+        Dim sentFrame As CCommandFrame
 
         _DataSender = New CSendData(_AppLayer, TargetAddress, _PerformErase)
 
@@ -545,7 +545,7 @@ Public Class CDeviceInterface
     Public Function UpdateFirmwareVersion(ByVal MajorVersion As Byte, ByVal MinorVersion As Byte, ByVal BuildVersion As Byte) As Boolean
 
         Dim bResult As Boolean = False
-        Dim sentFrame As CFrame
+        Dim sentFrame As CCommandFrame
 
         _DataSender = New CSendData(_AppLayer, TargetAddress, _PerformErase)
 
@@ -590,11 +590,11 @@ Public Class CDeviceInterface
 
         ' Any result other than NoReply or OK leaves _Connected unchanged and returns False.
         Select Case SelectResult
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 _Connected = False
                 OnMessageBox(New MessageBoxEventArgs("No reply received from device at address " & _TargetAddress & vbCrLf, "Enable/Disable Bootloader Failed"))
 
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 ' an Ack was received but we should assume that if we're getting a connection status change, that it succeeded.
                 If Status = CComBootloaderEnableDisable.DeviceStatusEnum.Enable Then
                     _Connected = True
@@ -636,7 +636,7 @@ Public Class CDeviceInterface
             ' and nothing sent. The 24 to 64 range is not checked. At 24 the formula gives (128 -
             ' 24) * 2.8 / 128 = 2.275 V.
             OnMessageBox(New MessageBoxEventArgs("Target Power On Voltage was not set." & vbCrLf, "Failure"))
-            Return CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Return CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
         End If
 
 
@@ -650,10 +650,10 @@ Public Class CDeviceInterface
             SelectResult = _AppLayer.SendData(New CComBootloaderTargetBootup(Status, Voltage), 240, 176)
         End If
         Select Case SelectResult
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessageBox(New MessageBoxEventArgs("No reply received from device at address " & _TargetAddress, "Enable/Disable Target Failed"))
 
-            Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If TypeOf (returnFrame) Is CComBootloaderAck Then
                     If CType(returnFrame, CComBootloaderAck).AckResponse = CComBootloaderAck.AckResponses.arSuccess Then
                         If Status = CComBootloaderTargetBootup.DeviceStatusEnum.DeviceOn Then
@@ -767,9 +767,9 @@ Public Class CDeviceInterface
     Private Sub Ack_Result(ByVal Ack As CommsLayers.CApplicationLayer.AppLayerMessages, ByVal returnFrame As Objects.CCommandFrame, Optional ByVal SentFrame As CFrame = Nothing)
         Try
             Select Case Ack
-                Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerNoReply
+                Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                     OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & vbCrLf))
-                Case CommsLayers.CApplicationLayer.AppLayerMessages.AppLayerOK
+                Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                     ' This is an implicit conversion, so a non-ack frame throws
                     ' InvalidCastException here. The catch below rethrows it.
                     Dim AckResponse As CComBootloaderAck = returnFrame

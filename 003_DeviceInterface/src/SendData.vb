@@ -294,7 +294,7 @@ Public Class CSendData
                 Response = _AppLayer.SendDataWaitForAck(myLockCommand, myReturnCommand, __TargetAddress, 1000, 3, _SenderAddress)
                 'No response
                 Select Case Response
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         ' The cast assumes a CComBootloaderAck reply; a reply of another type
                         ' throws InvalidCastException.
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
@@ -304,7 +304,7 @@ Public Class CSendData
                             Case Else 'Some other error code
                                 _Continue(False, CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse.ToString, -1)
                         End Select
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         _Continue(False, "No ACK received from Device during lock attempt", -1)
                 End Select
                 ' Responses other than CompareOK and NoReply return False with no message; callers
@@ -332,7 +332,7 @@ Public Class CSendData
                 Response = _AppLayer.SendDataWaitForAck(myUnLockCommand, myReturnCommand, __TargetAddress, 1000, 3, _SenderAddress)
                 'No response
                 Select Case Response
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
                             Case Objects.Commands.CComBootloaderAck.AckResponses.arSuccess
                                 _BootloaderLocked = False 'Flag to indicate that the bootloader is unlocked
@@ -340,7 +340,7 @@ Public Class CSendData
                             Case Else 'Some other error code
                                 _Continue(False, CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse.ToString, -1)
                         End Select
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         _Continue(False, "No ACK Received from Device", -1)
                 End Select
                 Return myResponse
@@ -400,12 +400,12 @@ Public Class CSendData
                     counter -= 1
                     OnBusyErasing(New BusyErasingEventArgs(mySendCount - counter, mySendCount))
                     OnMessage(New MessageEventArgs("."))
-                Loop While counter <> 0 AndAlso response <> CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                Loop While counter <> 0 AndAlso response <> CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 ' Returns True only for a CompareOK whose reply is an erase-complete frame with
                 ' EraseComplete set. A reply of another type, or any other final response, returns
                 ' False without a message here.
                 Select Case response
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         If TypeOf (myReturnCommand) Is Objects.Commands.CComBootloaderEraseProgramMemoryComplete Then
                             myBootloaderComplete = CType(myReturnCommand, Objects.Commands.CComBootloaderEraseProgramMemoryComplete).EraseComplete
                             If myBootloaderComplete Then
@@ -414,7 +414,7 @@ Public Class CSendData
                                 OnMessage(New MessageEventArgs("Erase not completed." & vbNewLine))
                             End If
                         End If
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         _Continue(False, "No ACK received from Device during erase attempt", -1)
                 End Select
             Else
@@ -434,14 +434,14 @@ Public Class CSendData
             If _BootloaderLocked = True Then
                 Dim myReturnCommand As Objects.CCommandFrame
                 Select Case _AppLayer.SendDataWaitForAck(New Objects.Commands.CComBootloaderEraseEntireProgramMemory, myReturnCommand, __TargetAddress, 1000, 1, _SenderAddress)
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
                             Case 0, 1 'Written ok or loopback already exists
                                 myBootloaderComplete = True 'Erase command was successful. 
                             Case Else 'Some other error code
                                 _Continue(False, CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse.ToString, -1)
                         End Select
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         _Continue(False, "No ACK received from Device during erase attempt", -1)
                 End Select
                 'If the erase entire memory command was successfully sent, then call checkforerasecomplete().
@@ -651,11 +651,11 @@ Public Class CSendData
 
                     If __Continue Then
                         Select Case myReturn
-                            Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                            Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                                 _IncorrectArgumentCount = 0 '*attempting to fix bug preventing RestartBootloader() losing datapointer when continuing after cancel in resend()
                                 _IncorrectCommandCount = 0 '*add this also. Must be preventing _RestartBootloader() from acheiving it's thing!
                                 SuccessfulAckReceived(myReturnCommand, i, _RestartDeviceBootloadAttempt, RollBackOccurred)
-                            Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                            Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                                 ' Counts missed acks, and any CompareOK clears it. The first four
                                 ' misses roll back. From the fifth on, each further miss restarts
                                 ' from frame 0, because the restart does not clear the count.
@@ -698,11 +698,11 @@ Public Class CSendData
             ' ReturnFrame comes back as passed in. Ack is still raised.
             If Not DummySend Then myResponse = _AppLayer.SendDataWaitForAck(myFrame, ReturnFrame, __TargetAddress, 1000, 0, _SenderAddress)
             Select Case myResponse
-                Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                     ' True records the error text without stopping the send. The loop's own
                     ' NoReply handling decides whether to roll back or restart.
                     _Continue(True, "No ACK received from device during send", myFrame.PrintHexBytes(" "))
-                Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                     'Nothing to do, ACK received and comes back at the end of this function
             End Select
             OnAck(New AckEventArgs(myResponse, ReturnFrame, myFrame))
@@ -731,16 +731,16 @@ Public Class CSendData
                 Do
                     myReturn = _AppLayer.SendDataWaitForAck(myCommand, ReturnFrame, __TargetAddress, 500, 1, _SenderAddress)
                     mySendAttemps -= 1
-                Loop Until mySendAttemps = 0 Or myReturn = CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                Loop Until mySendAttemps = 0 Or myReturn = CommsLayers.CApplicationLayer.AppLayerMessages.Success
             End If
 
             If (__Continue) Then 'Carry on to send successful, nothing went wrong with the last attempted send
                 Select Case myReturn
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.NoReply
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         ' The flag goes False here, but the sleep and unlock below still run
                         ' because they sit inside the block already entered.
                         _Continue(False, "No ACK received from device during send", myCommand.PrintHexBytes(True, True))
-                    Case CommsLayers.CApplicationLayer.AppLayerMessages.CompareOK
+                    Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         'Nothing to do, ACK received and comes back at the end of this function
                 End Select
 
