@@ -128,8 +128,10 @@ Public Class CApplicationLayer
         End If
         If bOpen Then
             ' Status is reported only after a successful open, because the query needs an open
-            ' link.
-            RaiseEvent USBDeviceStatus(_CheckBootloaderStatus)
+            ' link. The query is sent even when nobody handles the event (RaiseEvent evaluates its
+            ' argument only for a handler): a port test waits for the device's answer to it.
+            Dim status As BootloaderStatusEnum = _CheckBootloaderStatus()
+            RaiseEvent USBDeviceStatus(status)
         End If
         Return bOpen
     End Function
@@ -384,6 +386,8 @@ Public Class CApplicationLayer
             End If
         Catch ex As Exception
             CErrorManager.WriteToFile(ex.Message & vbNewLine & ex.StackTrace, "c:\DebuggingOutput.txt")
+            ' A send that failed got no reply.
+            Return AppLayerMessages.No_Reply_Received
         End Try
     End Function
 

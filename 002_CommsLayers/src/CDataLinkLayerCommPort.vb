@@ -52,9 +52,8 @@ Public Class CDataLinkLayerCommPort
 #Region "CommPort Properties"
 
     ''' <summary>
-    ''' Returns the shared instance and creates one only when none exists or the current one is
-    ''' another subclass. An existing port instance is returned as it is, and the passed settings
-    ''' are ignored.
+    ''' Creates a new instance with the passed settings, which becomes the shared one. A link made
+    ''' to test a port (Auto Detect) so never takes over, or closes, the link already open.
     ''' </summary>
     Public Shared Function GetInstance(ByVal Port As Integer, _
                                        ByVal Address As Long, _
@@ -69,7 +68,6 @@ Public Class CDataLinkLayerCommPort
         ' time.
         _mu.WaitOne() 'Waiting for other thread to release the dlllayer object
         Try
-            If (_dllLayer Is Nothing) OrElse (Not TypeOf (_dllLayer) Is CDataLinkLayerCommPort) Then
                 _dllLayer = New CDataLinkLayerCommPort(Port, _
                                                        Address, _
                                                        BaudRate, _
@@ -77,7 +75,6 @@ Public Class CDataLinkLayerCommPort
                                                        DataBit, _
                                                        Parity, _
                                                        StopBit)
-            End If
         Catch ex As Exception
             Throw ex
         Finally

@@ -4,8 +4,7 @@ Imports System.Threading
 Imports MadWizard.WinUSBNet
 
 ''' <summary>
-''' USB transport for the data link layer. Only GetInstance creates it, so one shared instance
-''' exists behind the base class.
+''' USB transport for the data link layer. Only GetInstance creates it.
 ''' </summary>
 Public Class CDataLinkLayerUSB
 
@@ -125,10 +124,9 @@ Public Class CDataLinkLayerUSB
     Public Overloads Shared Function GetInstance(ByVal Address As Long, ByVal GUID As String, ByVal control As System.Windows.Forms.Control) As CDataLinkLayerNew
         _mu.WaitOne()
         Try
-            ' An existing instance of another link layer type is replaced by a USB one.
-            If _dllLayer Is Nothing OrElse Not TypeOf _dllLayer Is CDataLinkLayerUSB Then
+            ' A new instance each time, as for the serial port: a link made to test the port
+            ' never takes over, or closes, the one already open.
                 _dllLayer = New CDataLinkLayerUSB(Address, GUID, control)
-            End If
         Catch ex As Exception
             Throw ex
         Finally

@@ -24,7 +24,7 @@ Public Class CPort
 #Region "Private Functions"
 
     Private Function TextToPort(ByVal CurrentlySelectedPort As String) As Integer
-        Dim strCommPort As String = CurrentlySelectedPort.TrimStart("CO" & "M" & " "c)
+        Dim strCommPort As String = CurrentlySelectedPort.TrimStart(("CO" & "M" & " "c).ToCharArray)
         ' A numeric remainder is returned as the port number, and any other text that is not "USB"
         ' gives -1.
         If IsNumeric(strCommPort) Then Return strCommPort

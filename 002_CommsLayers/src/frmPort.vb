@@ -38,7 +38,7 @@ Partial Public Class frmPort
         Dim strPortName As String
         Dim intPort As Integer
         For Each strPortName In strPortNames
-            intPort = CInt(strPortName.TrimStart("CO" & "M"))
+            intPort = CInt(strPortName.TrimStart(("CO" & "M").ToCharArray))
             objList.Add(New CListControlMember("COM " & intPort, intPort))
         Next
         ' USB goes last with value 0, the value CPort maps to "USB".

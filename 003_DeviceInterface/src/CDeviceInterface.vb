@@ -344,9 +344,8 @@ Public Class CDeviceInterface
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestHardwareVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
             Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
-                    ' This cast is not guarded by a type check, so a reply of another frame type
-                    ' throws InvalidCastException.
-                    x = CType(returnFrame, CComBootloaderReplyHardwareVersion).Version
+                    ' A reply of another frame type gives no version.
+                    x = TryCast(returnFrame, CComBootloaderReplyHardwareVersion)?.Version
                 End If
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting hardware version." & vbCrLf))
@@ -360,7 +359,7 @@ Public Class CDeviceInterface
         Dim returnFrame As Objects.CCommandFrame
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestSerialNumber, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
             Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
-                If Not returnFrame Is Nothing Then
+                If TypeOf returnFrame Is CComBootloaderReplySerialNumber Then
                     x = CType(returnFrame, CComBootloaderReplySerialNumber).SerialNumber
                 End If
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
@@ -409,7 +408,7 @@ Public Class CDeviceInterface
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestFirmwareVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
             Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
-                    x = CType(returnFrame, CComBootloaderReplyFirmwareVersion).Version
+                    x = TryCast(returnFrame, CComBootloaderReplyFirmwareVersion)?.Version
                 End If
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting firmware version." & vbCrLf))
@@ -435,7 +434,7 @@ Public Class CDeviceInterface
         Select Case _AppLayer.SendDataWaitForAck(New CComBootloaderRequestEEPROMVersion, returnFrame, _TargetAddress, 1000, NumberOfRequestRetries, 176)
             Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                 If Not returnFrame Is Nothing Then
-                    x = CType(returnFrame, CComBootloaderReplyEEPROMVersion).EEPROMVersion
+                    x = TryCast(returnFrame, CComBootloaderReplyEEPROMVersion)?.EEPROMVersion
                 End If
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting EEPROM version." & vbCrLf))
@@ -453,9 +452,9 @@ Public Class CDeviceInterface
 
         sentFrame = _DataSender.SendFrame(New CComBootloaderUpdateEEPROMVersion(Version))
 
-        If Not sentFrame Is Nothing Then
-            ' The reply is cast to an ack without a check, and any ack code other than OK or
-            ' Undefined gives False.
+        If TypeOf sentFrame Is CComBootloaderAck Then
+            ' Any reply other than an ack, and any ack code other than OK or Undefined, gives
+            ' False.
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
                 Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
@@ -488,7 +487,7 @@ Public Class CDeviceInterface
 
         sentFrame = _DataSender.SendFrame(New CComBootloaderUpdateHardwareVersion(MajorVersion, MinorVersion))
 
-        If Not sentFrame Is Nothing Then
+        If TypeOf sentFrame Is CComBootloaderAck Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
                 Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
@@ -520,7 +519,7 @@ Public Class CDeviceInterface
 
         sentFrame = _DataSender.SendFrame(New CComBootloaderUpdateProductCode(Version))
 
-        If Not sentFrame Is Nothing Then
+        If TypeOf sentFrame Is CComBootloaderAck Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
                 Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
@@ -551,7 +550,7 @@ Public Class CDeviceInterface
 
         sentFrame = _DataSender.SendFrame(New CComBootloaderUpdateFirmwareVersion(MajorVersion, MinorVersion, BuildVersion))
 
-        If Not sentFrame Is Nothing Then
+        If TypeOf sentFrame Is CComBootloaderAck Then
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
                 Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
@@ -645,9 +644,9 @@ Public Class CDeviceInterface
             ' names _TargetAddress.
             SelectResult = _AppLayer.SendDataWaitForAck(New CComBootloaderTargetBootup(Status, Voltage), returnFrame, 240, 1000, NumberOfRequestRetries, 176)
         Else
-            ' Without waiting, returnFrame stays Nothing. An OK result then takes the
-            ' unexpected-reply branch, and _Powered is not changed.
+            ' Without waiting, a command sent is taken as acknowledged.
             SelectResult = _AppLayer.SendData(New CComBootloaderTargetBootup(Status, Voltage), 240, 176)
+            returnFrame = New CComBootloaderAck(CComBootloaderAck.AckResponses.arSuccess)
         End If
         Select Case SelectResult
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
@@ -718,9 +717,8 @@ Public Class CDeviceInterface
         ' sender.
         _Sending = True
         _VersionInfo = VersionInfo
-        ' Uses the TargetAddress property, not pTargetAddress.
-        If Me.TargetAddress >= 0 Then
-            _DataSender = New CSendData(Data, _AppLayer, Me.TargetAddress, _PerformErase, SenderAddress)
+        If pTargetAddress >= 0 Then
+            _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, SenderAddress)
         End If
     End Sub
 

@@ -292,11 +292,11 @@ Public Class CSendData
 
                 Dim myLockCommand As New Objects.Commands.CComBootloaderLockUnlock(Objects.Commands.CComBootloaderLockUnlock.DeviceLockEnum.Lock)
                 Response = _AppLayer.SendDataWaitForAck(myLockCommand, myReturnCommand, __TargetAddress, 1000, 3, _SenderAddress)
+                ' A reply that is not an ack is taken as no ack.
+                If Response = CommsLayers.CApplicationLayer.AppLayerMessages.Success AndAlso Not TypeOf myReturnCommand Is Objects.Commands.CComBootloaderAck Then Response = CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 'No response
                 Select Case Response
                     Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
-                        ' The cast assumes a CComBootloaderAck reply; a reply of another type
-                        ' throws InvalidCastException.
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
                             Case Objects.Commands.CComBootloaderAck.AckResponses.arSuccess
                                 _BootloaderLocked = True 'Flag to indicate that the bootloader has been locked
@@ -330,6 +330,8 @@ Public Class CSendData
 
                 Dim myUnLockCommand As New Objects.Commands.CComBootloaderLockUnlock(Objects.Commands.CComBootloaderLockUnlock.DeviceLockEnum.Unlock)
                 Response = _AppLayer.SendDataWaitForAck(myUnLockCommand, myReturnCommand, __TargetAddress, 1000, 3, _SenderAddress)
+                ' A reply that is not an ack is taken as no ack.
+                If Response = CommsLayers.CApplicationLayer.AppLayerMessages.Success AndAlso Not TypeOf myReturnCommand Is Objects.Commands.CComBootloaderAck Then Response = CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 'No response
                 Select Case Response
                     Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
@@ -394,13 +396,13 @@ Public Class CSendData
                 Dim counter As Integer = mySendCount
                 Dim response As CommsLayers.CApplicationLayer.AppLayerMessages
                 Do
-                    ' Polls up to mySendCount times and stops at the first CompareOK. BusyErasing
-                    ' reports attempt 1 of 30 up to 30 of 30.
+                    ' Polls up to mySendCount times, until a reply says the erase is complete.
+                    ' BusyErasing reports attempt 1 of 30 up to 30 of 30.
                     response = _AppLayer.SendDataWaitForAck(New Objects.Commands.CComBootloaderEraseProgramMemoryComplete, myReturnCommand, __TargetAddress, 1000, 1, _SenderAddress)
                     counter -= 1
                     OnBusyErasing(New BusyErasingEventArgs(mySendCount - counter, mySendCount))
                     OnMessage(New MessageEventArgs("."))
-                Loop While counter <> 0 AndAlso response <> CommsLayers.CApplicationLayer.AppLayerMessages.Success
+                Loop While counter <> 0 AndAlso Not (TypeOf myReturnCommand Is Objects.Commands.CComBootloaderEraseProgramMemoryComplete AndAlso CType(myReturnCommand, Objects.Commands.CComBootloaderEraseProgramMemoryComplete).EraseComplete)
                 ' Returns True only for a CompareOK whose reply is an erase-complete frame with
                 ' EraseComplete set. A reply of another type, or any other final response, returns
                 ' False without a message here.
@@ -433,7 +435,10 @@ Public Class CSendData
             OnMessage(New MessageEventArgs("Erasing device..."))
             If _BootloaderLocked = True Then
                 Dim myReturnCommand As Objects.CCommandFrame
-                Select Case _AppLayer.SendDataWaitForAck(New Objects.Commands.CComBootloaderEraseEntireProgramMemory, myReturnCommand, __TargetAddress, 1000, 1, _SenderAddress)
+                Dim Response As CommsLayers.CApplicationLayer.AppLayerMessages = _AppLayer.SendDataWaitForAck(New Objects.Commands.CComBootloaderEraseEntireProgramMemory, myReturnCommand, __TargetAddress, 1000, 1, _SenderAddress)
+                ' A reply that is not an ack is taken as no ack.
+                If Response = CommsLayers.CApplicationLayer.AppLayerMessages.Success AndAlso Not TypeOf myReturnCommand Is Objects.Commands.CComBootloaderAck Then Response = CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
+                Select Case Response
                     Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                         Select Case CType(myReturnCommand, Objects.Commands.CComBootloaderAck).AckResponse
                             Case 0, 1 'Written ok or loopback already exists
@@ -633,15 +638,10 @@ Public Class CSendData
                     Dim myReturn As CommsLayers.CApplicationLayer.AppLayerMessages
 
                     Dim myReturnCommand As Objects.CCommandFrame = New Objects.Commands.CComNullCommand
-                    ' A main record is not transmitted unless a rollback just happened. SendFrame
-                    ' skips the send and this locally built Success ack is left as the reply.
-                    ' After a rollback the record is sent and waits for the device ack.
-                    If RollBackOccurred = False AndAlso CType(_alData(i), Objects.CFrame).GetByte(1) = Objects.Commands.CComBootloaderSendHexFileData.SendHexFileCommand.SendNextRecord_Main Then 'Send single frame with dummy Ack
-                        myReturnCommand = New Objects.Commands.CComBootloaderAck(Objects.Commands.CComBootloaderAck.AckResponses.arSuccess)  'Used as the transmitter already sent an Ack, so send our dummy return Ack.
-                        myReturn = SendFrame(_alData(i), myReturnCommand, True)
-                    Else 'Send frames with Ack function
-                        myReturn = SendFrame(_alData(i), myReturnCommand)
-                    End If
+                    ' Every record, main records too, is sent and waits for the device ack.
+                    myReturn = SendFrame(_alData(i), myReturnCommand)
+                    ' A reply that is not an ack is taken as no ack (it would not cast below).
+                    If myReturn = CommsLayers.CApplicationLayer.AppLayerMessages.Success AndAlso Not TypeOf myReturnCommand Is Objects.Commands.CComBootloaderAck Then myReturn = CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                     If RollBackOccurred Then
                         RollBackOccurred = False
                         ' The wait comes after the first frame sent past a rollback and before its

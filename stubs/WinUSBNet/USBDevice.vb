@@ -79,9 +79,12 @@ Public Class USBDevice
     Implements IDisposable
 
     Private Const PathVariable As String = "WINUSBNET_DEVICE"
+    ' WinUSB opens a device for one user at a time.
+    Private Shared ReadOnly OpenPaths As New HashSet(Of String)
 
     Public Event AsyncDataReceived(ByVal sender As Object, ByVal e As USBAsyncDataReceivedArgs)
 
+    Private ReadOnly _Path As String
     Private ReadOnly _Reader As Stream
     Private ReadOnly _Writer As Stream
     Private _Thread As Thread
@@ -90,6 +93,7 @@ Public Class USBDevice
     Public ReadOnly Property Interfaces As New USBInterfaceCollection
 
     Private Sub New(ByVal path As String)
+        _Path = path
         ' Raw mode, and reads that return after 0.1 s so that EndReading can stop the reader.
         Using stty As Process = Process.Start(New ProcessStartInfo("stty", "-F " & path & " raw -echo min 0 time 1") With {.UseShellExecute = False})
             stty.WaitForExit()
@@ -103,8 +107,22 @@ Public Class USBDevice
     Public Shared Function GetSingleDevice(ByVal guid As String) As USBDevice
         Dim path As String = Environment.GetEnvironmentVariable(PathVariable)
         If String.IsNullOrEmpty(path) OrElse Not File.Exists(path) Then Return Nothing
-        Return New USBDevice(path)
+        SyncLock OpenPaths
+            If Not OpenPaths.Add(path) Then Throw New USBException("The USB device is in use.")
+        End SyncLock
+        Try
+            Return New USBDevice(path)
+        Catch
+            Forget(path)
+            Throw
+        End Try
     End Function
+
+    Private Shared Sub Forget(ByVal path As String)
+        SyncLock OpenPaths
+            OpenPaths.Remove(path)
+        End SyncLock
+    End Sub
 
     Public ReadOnly Property isAsyncReadRunning As Boolean
         Get
@@ -146,6 +164,14 @@ Public Class USBDevice
         EndReading()
         _Reader.Dispose()
         _Writer.Dispose()
+        Forget(_Path)
+    End Sub
+End Class
+
+Public Class USBException
+    Inherits Exception
+    Public Sub New(ByVal message As String)
+        MyBase.New(message)
     End Sub
 End Class
 
