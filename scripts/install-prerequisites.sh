@@ -3,5 +3,5 @@
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 apt-get update
-apt-get install -y --no-install-recommends mono-complete xvfb xauth firebird3.0-server mariadb-server
+apt-get install -y --no-install-recommends mono-complete xvfb xauth firebird3.0-server mariadb-server socat
 bash "$(dirname "$0")/start-databases.sh"
