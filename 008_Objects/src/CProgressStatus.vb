@@ -16,7 +16,7 @@ Public Class CProgressStatus
             ' panels exist.
             _progressBarPanelIndex = value
             If MyBase.Panels.Count >= 0 Then
-                If MyBase.Panels.Count > _progressBarPanelIndex - 1 Then
+                If MyBase.Panels.Count > _progressBarPanelIndex Then
                     If _progressBarPanelIndex >= 0 Then
                         MyBase.Panels(_progressBarPanelIndex).Style = StatusBarPanelStyle.OwnerDraw
                     End If

@@ -25,7 +25,7 @@ Partial Public Class CProgressStatusWithAlarms
         Set(ByVal value As Integer)
             _AlarmPanelIndex = value
             If MyBase.Panels.Count >= 0 Then
-                If MyBase.Panels.Count > _AlarmPanelIndex - 1 Then
+                If MyBase.Panels.Count > _AlarmPanelIndex Then
                     If _AlarmPanelIndex >= 0 Then
                         MyBase.Panels(_AlarmPanelIndex).Style = StatusBarPanelStyle.OwnerDraw
                     End If
@@ -62,7 +62,8 @@ Partial Public Class CProgressStatusWithAlarms
     Private Sub PrintAlarmString(ByVal text As String, ByVal sbdevent As StatusBarDrawItemEventArgs, Optional ByVal _FontStyle As System.Drawing.FontStyle = Drawing.FontStyle.Regular)
         sbdevent.Graphics.DrawString(text, New Font("San Serif", 8, _FontStyle), New SolidBrush(Color.Black), sbdevent.Bounds.Left, sbdevent.Bounds.Top)
         ' The panel text is stored so the timer can tell whether the drawn message is out of date.
-        sbdevent.Panel.Text = text
+        ' Setting it repaints the bar (under Mono even when unchanged), so it is set only on a change.
+        If sbdevent.Panel.Text <> text Then sbdevent.Panel.Text = text
     End Sub
     ''' <summary>
     ''' When the alarm panel index equals the progress-bar panel index, this Case wins and the
