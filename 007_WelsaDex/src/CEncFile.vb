@@ -130,7 +130,8 @@ Public Class CEncFile
     End Property
 
     ''' <summary>
-    ''' Exceptions are swallowed. On any failure the current values stay unchanged.
+    ''' Exceptions are swallowed. On any failure the current values stay unchanged and the result
+    ''' is False; True once the file was read.
     ''' </summary>
     Public Function Load(ByVal FileName As String) As Boolean
 
@@ -165,6 +166,7 @@ Public Class CEncFile
             _ChangeLog = encFile.ChangeLog
             _EncData = encFile.Data
             encFile = Nothing
+            Return True
         End If
     End Function
 

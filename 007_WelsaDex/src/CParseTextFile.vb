@@ -1,4 +1,3 @@
-Imports TriStateTreeView
 Imports Objects
 
 ''' <summary>

@@ -36,9 +36,9 @@ Public Class dlgCreateSummaryFile
                 iCol = New CPeldenixVersionCollection
                 iCol.LoadFromFile(sFile)
                 FileInfo = New CVersionFileInfo
-                ' Removing the root leaves a path relative to it with a leading separator, e.g.
-                ' root "C:\Rel" and file "C:\Rel\A\Versions.xml" give "\A\Versions.xml".
-                FileInfo.WebLocation = sFile.Replace(PathName, "")
+                ' Removing the root and the separator after it leaves a path relative to it, e.g.
+                ' root "C:\Rel" and file "C:\Rel\A\Versions.xml" give "A\Versions.xml".
+                FileInfo.WebLocation = sFile.Replace(PathName, "").TrimStart("\"c, "/"c)
                 FileInfo.ProductCode = iCol.ProductCode
                 FileInfo.ProductDescription = iCol.ProductDescription
                 If IncludeLocalPath Then

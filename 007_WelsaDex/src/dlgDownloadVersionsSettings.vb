@@ -1,6 +1,7 @@
 Public Class dlgDownloadVersionsSettings
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         My.Settings.RemoteVersionFileLocation = txtRemoteFileLocation.Text
+        My.Settings.Save()
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub

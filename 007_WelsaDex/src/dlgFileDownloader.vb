@@ -27,6 +27,7 @@ Public Class dlgFileDownloader
                         Throw New IOException("The file location is outside the selected folder: " & File.SavedLocation)
                     End If
 
+                    Directory.CreateDirectory(Path.GetDirectoryName(File.SavedLocation))
                     My.Computer.Network.DownloadFile(File.RemoteLocation, File.SavedLocation, "", "", False, 100000, True)
 
                     If Path.GetExtension(File.SavedLocation).Equals(".gz", StringComparison.OrdinalIgnoreCase) Then

@@ -86,6 +86,7 @@ Partial Class dlgViewVersions
         Me.tvwVersionsWeb.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.tvwVersionsWeb.LabelEdit = True
         Me.tvwVersionsWeb.Location = New System.Drawing.Point(3, 16)
         Me.tvwVersionsWeb.Name = "tvwVersionsWeb"
         Me.tvwVersionsWeb.SetChildrenAndParentsRecursively = True
