@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts Firebird 3 and MariaDB and makes them answer as the code expects (run as root):
 # Firebird: SYSDBA / masterkey on localhost.
-# MariaDB: lower_case_table_names=1, root over TCP with an empty password, database "tanda",
+# MariaDB: lower_case_table_names=1, no strict mode, root over TCP with an empty password, database "tanda",
 # and the host name "tanda" for this machine.
 set -euo pipefail
 
@@ -24,6 +24,8 @@ done
 cat > /etc/mysql/mariadb.conf.d/99-tanda.cnf <<'CNF'
 [mysqld]
 lower_case_table_names = 1
+# Not strict: the code stores unset dates as 0001-01-01, which strict mode refuses.
+sql_mode = ERROR_FOR_DIVISION_BY_ZERO,NO_AUTO_CREATE_USER,NO_ENGINE_SUBSTITUTION
 bind-address = 127.0.0.1
 CNF
 service mariadb start || service mariadb restart

@@ -874,6 +874,9 @@ Imports Singletons.CErrorManager
 		Dim NewReader As New CController
 
 		NewReader.UpdateReaderSettings(CReader.DefaultReader)
+		' The copy also brings the plain reader's ID, head 1 and name; the controller keeps its own.
+		NewReader.HeadNumber(CThreadSafeMember.ChangeSourceEnum.NotSet) = CController.ControllerAddress
+		NewReader.ReaderName(CThreadSafeMember.ChangeSourceEnum.NotSet) = DefaultName
 
 
 		NewReader.Relay2Time(CThreadSafeMember.ChangeSourceEnum.NotSet) = Relay2TimeDefaults.DefaultValue
@@ -952,7 +955,7 @@ Imports Singletons.CErrorManager
 	''' Sets the controller's SyncToController flag when any listed setting raises its event. Only
 	''' the events named in this Handles clause set the flag.
 	''' </summary>
-	Protected Sub subSyncToController() Handles _AreaFromIDDoor2.SyncToController, _AreaToIDDoor2.SyncToController, _Relay2Time.SyncToController, _Door2OpenAllowedTime.SyncToController, _Door2OpenPreWarnTime.SyncToController, _Door2OpenAlarmTime.SyncToController, _Door2ForcedAlarmTime.SyncToController, _ControllerDoorSenseConfig.SyncToController, _FRXDoorSelection.SyncToController, _FireDoorSelection.SyncToController, _OnDoor2OpenExternalAlarm.SyncToController, _OnDoor2OpenLocalAlarm.SyncToController, _OnDoor2ForcedExternalAlarm.SyncToController, _OnDoor2ForcedLocalAlarm.SyncToController, _Relay1LinksChannels.SyncToController, _Relay2LinksChannels.SyncToController, _DisplayBrightness.SyncToController
+	Protected Sub subSyncToController() Handles _AreaFromIDDoor2.SyncToController, _AreaToIDDoor2.SyncToController, _Relay2Time.SyncToController, _Door2HoldOffTime.SyncToController, _Door2OpenAllowedTime.SyncToController, _Door2OpenPreWarnTime.SyncToController, _Door2OpenAlarmTime.SyncToController, _Door2ForcedAlarmTime.SyncToController, _ControllerDoorSenseConfig.SyncToController, _FRXDoorSelection.SyncToController, _FireDoorSelection.SyncToController, _OnDoor2OpenExternalAlarm.SyncToController, _OnDoor2OpenLocalAlarm.SyncToController, _OnDoor2ForcedExternalAlarm.SyncToController, _OnDoor2ForcedLocalAlarm.SyncToController, _Relay1LinksChannels.SyncToController, _Relay2LinksChannels.SyncToController, _DisplayBrightness.SyncToController, _Channel2Name.SyncToController
 		If _SyncToController IsNot Nothing Then _SyncToController.SetValue(True, CThreadSafeMember.ChangeSourceEnum.NotSet)
 	End Sub
 
@@ -963,7 +966,7 @@ Imports Singletons.CErrorManager
 	''' Sets the SyncToDatabase flag in the same way, and only for the events named in this Handles
 	''' clause.
 	''' </summary>
-	Protected Sub subSyncToDatabase() Handles _AreaFromIDDoor2.SyncToDatabase, _AreaToIDDoor2.SyncToDatabase, _Relay2Time.SyncToDatabase, _Door2OpenAllowedTime.SyncToDatabase, _Door2OpenPreWarnTime.SyncToDatabase, _Door2OpenAlarmTime.SyncToDatabase, _Door2ForcedAlarmTime.SyncToDatabase, _ControllerDoorSenseConfig.SyncToDatabase, _FRXDoorSelection.SyncToDatabase, _FireDoorSelection.SyncToDatabase, _OnDoor2OpenExternalAlarm.SyncToDatabase, _OnDoor2OpenLocalAlarm.SyncToDatabase, _OnDoor2ForcedExternalAlarm.SyncToDatabase, _OnDoor2ForcedLocalAlarm.SyncToDatabase, _Relay1LinksChannels.SyncToDatabase, _Relay2LinksChannels.SyncToDatabase, _DisplayBrightness.SyncToDatabase
+	Protected Sub subSyncToDatabase() Handles _AreaFromIDDoor2.SyncToDatabase, _AreaToIDDoor2.SyncToDatabase, _Relay2Time.SyncToDatabase, _Door2HoldOffTime.SyncToDatabase, _Door2OpenAllowedTime.SyncToDatabase, _Door2OpenPreWarnTime.SyncToDatabase, _Door2OpenAlarmTime.SyncToDatabase, _Door2ForcedAlarmTime.SyncToDatabase, _ControllerDoorSenseConfig.SyncToDatabase, _FRXDoorSelection.SyncToDatabase, _FireDoorSelection.SyncToDatabase, _OnDoor2OpenExternalAlarm.SyncToDatabase, _OnDoor2OpenLocalAlarm.SyncToDatabase, _OnDoor2ForcedExternalAlarm.SyncToDatabase, _OnDoor2ForcedLocalAlarm.SyncToDatabase, _Relay1LinksChannels.SyncToDatabase, _Relay2LinksChannels.SyncToDatabase, _DisplayBrightness.SyncToDatabase, _Channel2Name.SyncToDatabase
 		If _SyncToDatabase IsNot Nothing Then _SyncToDatabase.SetValue(True, CThreadSafeMember.ChangeSourceEnum.NotSet)
 	End Sub
 #End Region

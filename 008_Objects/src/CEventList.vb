@@ -1,9 +1,11 @@
 ''' <summary>
 ''' The one list of connection events: what CConnectObject reports while it handshakes and syncs
-''' with the controller. Each entry goes to the error log, marked as an event or an error.
+''' with the controller. Each entry is kept, oldest first, and goes to the error log, marked as an
+''' event or an error.
 ''' </summary>
 Public Class CEventList
     Private Shared _EventList As New CEventList
+    Private _Entries As New List(Of String)
 
     Private Sub New()
     End Sub
@@ -13,6 +15,19 @@ Public Class CEventList
     End Function
 
     Public Sub Add(ByVal EventText As String, ByVal IsError As Boolean)
-        Singletons.CErrorManager.WriteToFile(If(IsError, "Error: ", "Event: ") & EventText)
+        Dim Entry As String = If(IsError, "Error: ", "Event: ") & EventText
+        SyncLock _Entries
+            _Entries.Add(Entry)
+        End SyncLock
+        Singletons.CErrorManager.WriteToFile(Entry)
     End Sub
+
+    ''' <summary>
+    ''' A copy of the entries so far, oldest first.
+    ''' </summary>
+    Public Function Entries() As String()
+        SyncLock _Entries
+            Return _Entries.ToArray
+        End SyncLock
+    End Function
 End Class

@@ -699,6 +699,8 @@ Partial Public Class CReader
 																							_AreaFromIDDoor1.SyncToController, _
 																							_AreaToIDDoor1.SyncToController, _
 																							_Relay1Time.SyncToController, _
+																							_Door1HoldOffTime.SyncToController, _
+																							_Channel1Name.SyncToController, _
 																							_Door1OpenAllowedTime.SyncToController, _
 																							_Door1OpenPreWarnTime.SyncToController, _
 																							_Door1OpenAlarmTime.SyncToController, _
@@ -745,6 +747,8 @@ Partial Public Class CReader
 																						_AreaFromIDDoor1.SyncToDatabase, _
 																						_AreaToIDDoor1.SyncToDatabase, _
 																						_Relay1Time.SyncToDatabase, _
+																						_Door1HoldOffTime.SyncToDatabase, _
+																						_Channel1Name.SyncToDatabase, _
 																						_Door1OpenAllowedTime.SyncToDatabase, _
 																						_Door1OpenPreWarnTime.SyncToDatabase, _
 																						_Door1OpenAlarmTime.SyncToDatabase, _

@@ -39,8 +39,8 @@ Public Class CReaderFactory
         End Try
     End Function
     Public Shared Function FromRecordSet(ByVal rs As DatabaseManager.CRecordSet) As CReader
-        ' Same head-0 rule as FromHeadNumber, applied to the current row.
-        If rs.FieldValue(CReader.DBFieldName.HeadNumber) = 0 Then
+        ' Same head-0 rule as FromHeadNumber, applied to the current row's HeadNumber column.
+        If rs.FieldValue(CReader.DBFieldName.HeadNumber.ToString) = 0 Then
             Return (New CController(rs))
         Else
             Return (New CReader(rs))

@@ -32,6 +32,13 @@ Public Class CReadersSingleton
     ''' </summary>
     Private Sub New()
         _Readers = New CReaders
+        AddReadersHandlers()
+    End Sub
+
+    ''' <summary>
+    ''' Relays the events of the current collection; RefreshReaders calls it again for the new one.
+    ''' </summary>
+    Private Sub AddReadersHandlers()
         AddHandler _Readers.ReaderComingOnline, AddressOf _Readers_ReaderComingOnline
         AddHandler _Readers.ReaderGoingOffline, AddressOf _Readers_ReaderGoingOffline
         AddHandler _Readers.ReaderStatusChanged, AddressOf _Readers_ReaderStatusChanged
@@ -161,7 +168,7 @@ Public Class CReadersSingleton
         Try
             If TypeOf newReader Is CController Then
                 Dim obj As CController = _Readers.GetReaderFromHeadNumber(newReader.HeadNumber)
-                obj.UpdateReaderSettings(newReader)
+                obj.UpdateReaderSettings(CType(newReader, CController))
             Else
                 Dim obj As CReader = _Readers.GetReaderFromHeadNumber(newReader.HeadNumber)
                 obj.UpdateReaderSettings(newReader)
@@ -198,10 +205,10 @@ Public Class CReadersSingleton
         ' a line is logged, so callers cannot tell whether the refresh happened.
         If _mu.WaitOne(2000, False) Then
             Try
-                _Readers = Nothing
                 ' Building CReaders reloads every reader from the database and starts its own
-                ' 30-second write timer.
+                ' 30-second write timer. The old collection serves other threads until then.
                 _Readers = New CReaders
+                If _ReadersSingleton IsNot Nothing Then _ReadersSingleton.AddReadersHandlers()
             Finally
                 _mu.ReleaseMutex()
             End Try
@@ -354,9 +361,9 @@ Public Class CReadersSingleton
                 Next
             End Get
             Set(ByVal Value As CReader)
-                For Each aReader As CReader In Me._ReaderArray
-                    If aReader.ID = ID Then
-                        aReader = Value
+                For i As Integer = 0 To Me._ReaderArray.Count - 1
+                    If Me._ReaderArray(i).ID = ID Then
+                        Me._ReaderArray(i) = Value
                     End If
                 Next
             End Set

@@ -196,15 +196,16 @@ Imports Objects.CThreadSafeMember
                 Me.TagNumber(ChangeSourceEnum.Database) = .FieldValue("TagNo")
                 Me.IdentityNumber(ChangeSourceEnum.Database) = .FieldValue("IdentityNumber")
                 Me.TagIndex(ChangeSourceEnum.Database) = .FieldValue("TagIndex")
-                Me.Deleted(ChangeSourceEnum.Database) = .FieldValue("Deleted")
+                Me.Deleted(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("Deleted"))
                 Me.CurrentAPBLevel(ChangeSourceEnum.Database) = .FieldValue("CurrentAPBLevel")
-                Me.SyncToController(ChangeSourceEnum.Database) = .FieldValue("Changed")
-                Me.Suspended(ChangeSourceEnum.Database) = .FieldValue("Suspended")
-                Me.OneFreeAPBPass(ChangeSourceEnum.Database) = .FieldValue("OneFreeAPBGo")
-                Me.TagExpiryEnabled(ChangeSourceEnum.Database) = .FieldValue("TagExpiryEnabled")
+                Me.SyncToController(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("Changed"))
+                Me.Suspended(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("Suspended"))
+                Me.OneFreeAPBPass(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("OneFreeAPBGo"))
+                Me.TagExpiryEnabled(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("TagExpiryEnabled"))
                 Me.TagValidFrom(ChangeSourceEnum.Database) = .FieldValue("TagValidFrom")
                 Me.TagValidTo(ChangeSourceEnum.Database) = .FieldValue("TagValidTo")
-                Me.TimeBarringEnabled(ChangeSourceEnum.Database) = .FieldValue("TimeBarringEnabled")
+                ' The tag-level flag is TimeBarringEnabledForTag; TimeBarringEnabled is the reader row's.
+                Me.TimeBarringEnabled(ChangeSourceEnum.Database) = CObject.BoolCharConversion(.FieldValue("TimeBarringEnabledForTag"))
                 Dim intCount As Integer
 
                 For intCount = 0 To 3
@@ -1549,7 +1550,8 @@ Imports Objects.CThreadSafeMember
     Private Function TimeBarring(ByRef myHeadStatusRequest As Commands.CComHeadStatusRequest, ByVal TimePeriods As CTimePeriods) As Boolean
 
         If TimeBarringEnabled() AndAlso GetReaderSettings(myHeadStatusRequest.HeadAddress()).TimeBarringEnabled() Then
-            For Each objTimePeriod As CTagTimePeriod In GetReaderSettings(myHeadStatusRequest.HeadAddress())(ChangeSourceEnum.NotSet)
+            ' Periods flagged Removed wait only for their database delete and no longer apply.
+            For Each objTimePeriod As CTagTimePeriod In GetReaderSettings(myHeadStatusRequest.HeadAddress())(ChangeSourceEnum.NotSet).GetTimePeriods
                 ' The head's entries hold only period IDs; the period definitions come from the
                 ' TimePeriods passed in.
                 Dim objTimePeriodBase As CTimePeriodBase = TimePeriods.TimePeriod(objTimePeriod.TimePeriodID)

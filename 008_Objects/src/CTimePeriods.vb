@@ -65,10 +65,9 @@
             Next
         End Get
         Set(ByVal Value As CTimePeriodBase)
-            Dim itm As CTimePeriodBase
-            For Each itm In Me
-                If itm.ID = TimePeriodID Then
-                    itm = Value
+            For i As Integer = 0 To Me.Count - 1
+                If Me(i).ID = TimePeriodID Then
+                    Me(i) = Value
                 End If
             Next
         End Set

@@ -53,12 +53,13 @@ Public Class CWriteToTransactionsTable
             End If
 
             ' An ID of -1 marks a head address that is not in the reader list. The list is
-            ' refreshed once and the lookup is retried.
-            ReaderID = Readers.GetReader(DeviceAddress).ID(CThreadSafeMember.ChangeSourceEnum.NotSet)
+            ' refreshed once and the lookup is retried. A head outside the list, such as the
+            ' take-up head (254), has no reader and counts as -1 too.
+            ReaderID = If(Readers.GetReader(DeviceAddress) Is Nothing, -1, Readers.GetReader(DeviceAddress).ID(CThreadSafeMember.ChangeSourceEnum.NotSet))
 
             If ReaderID = -1 Then
                 CReadersSingleton.RefreshReaders()
-                ReaderID = Readers.GetReader(DeviceAddress).ID(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ReaderID = If(Readers.GetReader(DeviceAddress) Is Nothing, -1, Readers.GetReader(DeviceAddress).ID(CThreadSafeMember.ChangeSourceEnum.NotSet))
                 If ReaderID = -1 Then
                     ' If the reader is still unknown after the refresh, the row gets READERID
                     ' -1 and a comment naming the head address, followed by the short denial
@@ -105,7 +106,7 @@ Public Class CWriteToTransactionsTable
 
             ' The recordset is closed only after the insert succeeds. On an exception, Finally
             ' only drops the reference.
-            If Not RecSet Is Nothing AndAlso RecSet.Status = ADODB.ObjectStateEnum.adStateOpen Then
+            If Not RecSet Is Nothing AndAlso RecSet.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RecSet.Close()
             End If
 

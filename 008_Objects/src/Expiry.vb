@@ -178,7 +178,7 @@ Public Class CPeriod
         _Counter = COunter
     End Sub
 
-    Protected Sub InstantiateTimedExpiry(ByVal aTimedExpiry As CTimedExpiry, ByVal aDate As Date)
+    Protected Sub InstantiateTimedExpiry(ByRef aTimedExpiry As CTimedExpiry, ByVal aDate As Date)
         If aTimedExpiry Is Nothing Then
             If TypeOf Me Is CPeriodSelfChecking Then
                 aTimedExpiry = New CTimedExpirySelfChecking(aDate)

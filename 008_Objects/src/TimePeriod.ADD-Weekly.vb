@@ -164,6 +164,8 @@ Imports System.Windows.Forms
 						Return False
 				End Select
 			End If
+			'--- Outside the time window on a selected day the period gives the reverse, as on other days
+			Return Me.AccessType() = CTimePeriodBase.PreventAllowAccessEnum.Prevent
 		Else
 			'--- NOTE that this is the result of Not allowing access for this day
 			Select Case Me.AccessType()

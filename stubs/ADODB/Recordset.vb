@@ -187,9 +187,10 @@ Public Class RecordsetClass
         _Rows.Clear()
     End Sub
 
-    ''' <summary>Adds an empty row and makes it current; Update writes it.</summary>
+    ''' <summary>Adds an empty row and makes it current; Update writes it. As in ADO, a pending edit or new row is written first.</summary>
     Public Sub AddNew()
         CheckOpen()
+        If _Position < _Rows.Count AndAlso _Rows(_Position).IsChanged Then Update()
         Dim values(Columns.Count - 1) As Object
         For i As Integer = 0 To values.Length - 1
             values(i) = DBNull.Value
