@@ -462,7 +462,7 @@ Public Class CConnectObject
                             ' to the loop index, then every record is added back with Controller
                             ' as source.
                             For index As Integer = 0 To 31
-                                Dim currTagReaderSettingsObject As CTagReaderRecord = TagObject(index)
+                                Dim currTagReaderSettingsObject As CTagReaderRecord = TagObject.TagReaderRecords(index)
                                 If currTagReaderSettingsObject Is Nothing Then
                                     currTagReaderSettingsObject = New CTagReaderRecord(TagObject.TagNumber(CThreadSafeMember.ChangeSourceEnum.NotSet), index, False)
                                     currTagReaderSettingsObject.HeadNumber(CThreadSafeMember.ChangeSourceEnum.Controller) = index

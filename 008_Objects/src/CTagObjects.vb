@@ -277,8 +277,8 @@ Public Class CTagObjects
                 If FirstFound >= 0 Then
                     Dim LastfoundIndex As Integer = FindLastNode("- " & intCounter.ToString & "\", AttributesToCopy, FirstFound)
                     If FirstFound <= LastfoundIndex Then
-                        Dim NewReaderSettings As CTagReaderRecord = CopyTo(intCounter)
-                        If CopyFrom(intCounter) IsNot Nothing Then
+                        Dim NewReaderSettings As CTagReaderRecord = CopyTo.TagReaderRecords(intCounter)
+                        If CopyFrom.TagReaderRecords(intCounter) IsNot Nothing Then
                             If NewReaderSettings Is Nothing Then
                                 ' When the target has no record for this reader, a new one is made
                                 ' under the target's tag number with the source's head number.

@@ -99,4 +99,47 @@ Public Class TagTests
             End Sub)
         Assert.Empty(shown)
     End Sub
+
+    <Fact>
+    Public Sub TagSettingsAreCopiedAndAccessIsUpdatedInBulk()
+        Site.Open(TestDatabase.FireBird, Site.Readers & Site.Tag(Site.Anna, 5, 1) & Site.Tag(Site.Ben, 6, 2) &
+            "insert into tagscounters (tagno, counternumber, countercurrentvalue, counterpreviousvalue, countername) values (" & Site.Anna & ", 1, 5, 5, 'Canteen');" &
+            "update emptags set tagrights = 1 where tagno = " & Site.Anna & ";")
+        Dim shown = TestEnvironment.CloseDialogs(
+            Sub()
+                Dim tags As CTagObjects = Site.Tags()
+                Dim anna As CTagObject = tags.GetTag(Site.Anna)
+                Dim ben As CTagObject = tags.GetTag(Site.Ben)
+                tags.CopyTag(CStr(Site.Anna), CStr(Site.Ben))
+                Assert.Equal(1, ben.TagRights)
+                Assert.True(ben.TagReaderRecords(1).AllowAccess)
+                Assert.True(ben.TagReaderRecords(2).AllowAccess)
+                Assert.Equal(5, ben.CounterCurrentValue(1))
+                Assert.Equal("Canteen", ben.CounterName(1))
+                ' The source is only read.
+                Assert.Equal(1, anna.ReaderSettingsCount)
+                Assert.False(anna.SyncToController)
+
+                ' Only the checked settings are copied, and only the checked readers are kept.
+                anna.TagRights = 0
+                anna.TagReaderRecords(1).LimitedUsesEnabled = True
+                anna.CounterName(1) = "Gym"
+                anna.CounterCurrentValue(1) = 9
+                tags.CopyTag(CStr(Site.Anna), CStr(Site.Ben), New ArrayList({"Readers\Front door - 1\Limited Uses Enabled", "Counters\Counter 1\Name"}))
+                Assert.Equal(1, ben.TagRights)
+                Assert.True(ben.TagReaderRecords(1).LimitedUsesEnabled)
+                Assert.Null(ben.TagReaderRecords(2))
+                Assert.Equal("Gym", ben.CounterName(1))
+                Assert.Equal(5, ben.CounterCurrentValue(1))
+
+                Assert.True(tags.BulkUpdateTagInformation(New List(Of CUpdateTagAccessInfo) From {
+                    New CUpdateTagAccessInfo(Site.Ben, CUpdateTagAccessInfo.AccessTypeEnum.Access, False, 1),
+                    New CUpdateTagAccessInfo(Site.Ben, CUpdateTagAccessInfo.AccessTypeEnum.Offline, True, 3)}))
+                Assert.False(ben.TagReaderRecords(1).AllowAccess)
+                Assert.True(ben.TagReaderRecords(3).OfflineAssociation)
+                Assert.True(ben.SyncToController AndAlso ben.SyncToDatabase)
+                Assert.False(tags.BulkUpdateTagInformation(New List(Of CUpdateTagAccessInfo) From {New CUpdateTagAccessInfo(4242, CUpdateTagAccessInfo.AccessTypeEnum.Access, True, 1)}))
+            End Sub)
+        Assert.Empty(shown)
+    End Sub
 End Class

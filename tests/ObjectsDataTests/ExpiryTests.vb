@@ -1,0 +1,31 @@
+Imports Descriptor = Objects.CPeriod.PeriodDescriptorEnum
+
+Public Class ExpiryTests
+    <Fact>
+    Public Sub APeriodRaisesItsEventsAsItStartsAndEnds()
+        Dim changes As New List(Of String)
+        Dim period As New CPeriod(Now.AddMilliseconds(600), Now.AddMilliseconds(300), 7)
+        AddHandler period.PeriodStatusChanged, Sub(sender, e)
+                                                   SyncLock changes
+                                                       changes.Add(e.Descriptor.ToString & " " & e.Counter)
+                                                   End SyncLock
+                                               End Sub
+        Assert.Equal(Descriptor.BeforePeriod, period.PeriodDescriptor)
+        Assert.True(period.DateFrom < period.DateTo)
+        Dim periods As New CPeriods
+        periods.Add(period)
+        Assert.True(TestEnvironment.WaitFor(Function() changes.Count = 2))
+        Assert.Equal(New String() {"WithinPeriod 7", "AfterPeriod 7"}, changes)
+        Assert.Equal(Descriptor.AfterPeriod, period.PeriodDescriptor)
+
+        ' A date moved back into the future clears the expiry and says so.
+        Dim heard As New List(Of String)
+        Dim expiry As New CTimedExpiry(Now.AddHours(-1))
+        Assert.True(expiry.IsExpired)
+        AddHandler expiry.ExpiryDateChanged, Sub(sender, e) heard.Add("date changed")
+        AddHandler expiry.Expired, Sub(sender, e) heard.Add("expired " & e.IsExpired)
+        expiry.ExpiryDate = Now.AddHours(1)
+        Assert.False(expiry.CheckExpiry)
+        Assert.Equal(New String() {"date changed", "expired False"}, heard)
+    End Sub
+End Class
