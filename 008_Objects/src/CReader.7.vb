@@ -749,6 +749,7 @@ Partial Public Class CReader
 																						_Relay1Time.SyncToDatabase, _
 																						_Door1HoldOffTime.SyncToDatabase, _
 																						_Channel1Name.SyncToDatabase, _
+																						_SyncToController.SyncToDatabase, _
 																						_Door1OpenAllowedTime.SyncToDatabase, _
 																						_Door1OpenPreWarnTime.SyncToDatabase, _
 																						_Door1OpenAlarmTime.SyncToDatabase, _
@@ -773,7 +774,8 @@ Partial Public Class CReader
 
 
 		' This handles the same members as subSyncToController, and the two lists must stay in
-		' step. It only ever sets True.
+		' step, plus SyncToController itself: clearing it once the controller has the reader must
+		' reach the Changed column. It only ever sets True.
 		SyncToDatabase() = True
 
 	End Sub

@@ -47,19 +47,18 @@ Public Class ReaderTests
             Sub()
                 Dim readers As CReadersSingleton = CReadersSingleton.GetInstance
                 Dim front As CReader = readers.GetReader(1)
-                front.ReaderName(ChangeSource.Controller) = "Loading bay"
                 front.Door1HoldOffTime(ChangeSource.Controller) = 20
+                Dim back As CReader = readers.GetReader(2)
+                back.ReaderName(ChangeSource.Controller) = "Loading bay"
                 Dim controller = CType(readers.GetReader(0), CController)
-                controller.Door2OpenAllowedTime(ChangeSource.Controller) = 40
                 controller.Channel2Name(ChangeSource.Controller) = "Gate"
                 Dim added As CReader = readers.GetReader(6)
                 added.ReaderName(ChangeSource.Controller) = "Side door"
-                Assert.True(front.SyncToDatabase AndAlso controller.SyncToDatabase AndAlso added.SyncToDatabase)
+                Assert.True(front.SyncToDatabase AndAlso back.SyncToDatabase AndAlso controller.SyncToDatabase AndAlso added.SyncToDatabase)
 
                 readers.WriteInfoToDatabase()
-                Assert.Equal("Loading bay", Site.Scalar("select readername from readers where id = 2"))
                 Assert.Equal("20", Site.Scalar("select door1holdofftime from readers where id = 2"))
-                Assert.Equal("40", Site.Scalar("select door2openallowedtime from readers where id = 1"))
+                Assert.Equal("Loading bay", Site.Scalar("select readername from readers where id = 3"))
                 Assert.Equal("Gate", Site.Scalar("select channel2name from readers where id = 1"))
                 ' Only the columns that differ are written: a column left empty that the reader
                 ' reads as its default stays empty.

@@ -108,6 +108,11 @@ Public Class SyncTests
                 Assert.False(readers.GetReader(0).SyncToController)
                 Assert.Equal("84", sent(2))
                 Assert.Equal(3, sent.Count)
+                ' What the controller now holds is no longer marked changed in the database.
+                readers.WriteInfoToDatabase()
+                tags.WriteInfoToDatabase(Nothing)
+                Assert.Equal("0", Site.Scalar("select changed from readers where headnumber = 0"))
+                Assert.Equal("0", Site.Scalar("select changed from emptags where tagno = " & Site.Anna))
             End Sub)
         Assert.Empty(shown)
     End Sub
