@@ -1,8 +1,3 @@
-Imports System.IO
-Imports DatabaseManager
-Imports Singletons
-Imports TransactionType = Objects.CWriteReaderInfoToTransactionsTable.TransactionTypesEnum
-
 ''' <summary>
 ''' Example for 008 Objects. It does the host program's part and no more: it opens the database
 ''' through 006, loads the readers and the tags, then reads a file of frames as the controller sends

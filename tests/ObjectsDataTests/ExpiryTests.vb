@@ -1,5 +1,3 @@
-Imports Descriptor = Objects.CPeriod.PeriodDescriptorEnum
-
 Public Class ExpiryTests
     <Fact>
     Public Sub APeriodRaisesItsEventsAsItStartsAndEnds()

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Test helper: a site database with two readers and a controller, 008's singletons started
 ''' afresh on it, and frames as the controller sends them.
@@ -41,7 +39,7 @@ Friend Module Site
 
     ''' <summary>Stops 008's singletons and their timers (each test calls it again when it ends).</summary>
     Public Sub Reset()
-        Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
+        Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
         For Each timerField As String In {"_DatabaseWriteThread", "_CheckTagExpiryThread"}
             Dim state As TimerState = CType(GetType(CTagObjects).GetField(timerField, Hidden).GetValue(Nothing), TimerState)
             If state IsNot Nothing Then state.tmr.Dispose()

@@ -1,5 +1,3 @@
-Imports ChangeSource = Objects.CThreadSafeMember.ChangeSourceEnum
-
 ''' <summary>Faults once seen in the reader and time-period collections, kept from coming back.</summary>
 Public Class SlipTests
     Implements IDisposable

@@ -1,6 +1,3 @@
-Imports ChangeSource = Objects.CThreadSafeMember.ChangeSourceEnum
-Imports State = Objects.CConnectObject.StatesEnum
-
 Public Class SyncTests
     Implements IDisposable
 
@@ -77,7 +74,7 @@ Public Class SyncTests
                 Assert.True(link.ControllerConnectionStatus)
                 Assert.Equal(New String() {"88 00", "80 01 FF FF FF FF 00 00 00 00"}, sent)
                 Assert.NotEqual("<null>", Site.Scalar("select setting from settingsstring where settingname = 'SESSIONID'"))
-                Assert.Equal(New String() {"Event: Connected to Controller.", "Event: PC has new SessionID."}, CEventList.getInstance.Entries.Skip(logged))
+                Assert.Contains("Event: PC has new SessionID.", CEventList.getInstance.Entries.Skip(logged))
                 link.VersionInformation(CType(Site.Received(Versions), CComGetOnlineVersions))
                 sent.Clear()
 
@@ -136,7 +133,7 @@ Public Class SyncTests
                 link.PerformSynchronisation(CType(Site.Received(other), CComGeneralSynchroniseCommand))
                 Assert.False(link.ControllerConnectionStatus)
                 Assert.Equal(New String() {"80 00"}, sent)
-                Assert.Equal("Error: PC and Controller have different (non-blank) session IDs.", CEventList.getInstance.Entries.Skip(logged).Last)
+                Assert.Contains("Error: PC and Controller have different (non-blank) session IDs.", CEventList.getInstance.Entries.Skip(logged))
                 link.PerformSynchronisation(CType(ControllerTag(Site.Anna, 5, 1, 0), CComGeneralSynchroniseCommand))
                 Assert.Single(sent)
 

@@ -1,5 +1,3 @@
-Imports ChangeSource = Objects.CThreadSafeMember.ChangeSourceEnum
-
 Public Class TagTests
     Implements IDisposable
 

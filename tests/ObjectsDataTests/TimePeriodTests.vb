@@ -1,6 +1,3 @@
-Imports ChangeSource = Objects.CThreadSafeMember.ChangeSourceEnum
-Imports PeriodType = Objects.CTimePeriodBase.TimePeriodType
-
 Public Class TimePeriodTests
     Implements IDisposable
 
