@@ -699,6 +699,8 @@ Partial Public Class CReader
 																							_AreaFromIDDoor1.SyncToController, _
 																							_AreaToIDDoor1.SyncToController, _
 																							_Relay1Time.SyncToController, _
+																							_Door1HoldOffTime.SyncToController, _
+																							_Channel1Name.SyncToController, _
 																							_Door1OpenAllowedTime.SyncToController, _
 																							_Door1OpenPreWarnTime.SyncToController, _
 																							_Door1OpenAlarmTime.SyncToController, _
@@ -745,6 +747,9 @@ Partial Public Class CReader
 																						_AreaFromIDDoor1.SyncToDatabase, _
 																						_AreaToIDDoor1.SyncToDatabase, _
 																						_Relay1Time.SyncToDatabase, _
+																						_Door1HoldOffTime.SyncToDatabase, _
+																						_Channel1Name.SyncToDatabase, _
+																						_SyncToController.SyncToDatabase, _
 																						_Door1OpenAllowedTime.SyncToDatabase, _
 																						_Door1OpenPreWarnTime.SyncToDatabase, _
 																						_Door1OpenAlarmTime.SyncToDatabase, _
@@ -769,7 +774,8 @@ Partial Public Class CReader
 
 
 		' This handles the same members as subSyncToController, and the two lists must stay in
-		' step. It only ever sets True.
+		' step, plus SyncToController itself: clearing it once the controller has the reader must
+		' reach the Changed column. It only ever sets True.
 		SyncToDatabase() = True
 
 	End Sub
