@@ -7,6 +7,7 @@
 ''' reader, connect and sync frames to CConnectObject (every frame it asks to send is printed). At
 ''' the end the changes are written back and the transactions printed.
 ''' Usage: ObjectsExample frames.txt [FireBird path.fdb | MySQL]
+''' With "window" in place of the frames file it opens ReadersWindow on the database's readers.
 ''' Message boxes the library shows are printed and answered with OK.
 ''' </summary>
 Module Program
@@ -27,11 +28,17 @@ Module Program
             settings.SaveSetting(CSettingsManager.SettingTypes.DatabaseServer, If(args(1).ToUpper = "MYSQL", "tanda", "localhost"))
             settings.SaveSetting(CSettingsManager.SettingTypes.DatabaseLocation, If(args.Length > 2, args(2), "tanda"))
         End If
-        CloseMessageBoxes()
+        Dim boxes As Timer = CloseMessageBoxes()
 
         Dim db As CDatabaseManager = CDatabaseManager.GetInstance
         Console.WriteLine("Database: {0} {1}", db.DatabaseType, settings.GetSetting(CSettingsManager.SettingTypes.DatabaseLocation))
         LoadReaders()
+        If args(0) = "window" Then
+            ' In the window the user answers the dialogs.
+            boxes.Stop()
+            Application.Run(New ReadersWindow(_Readers.getDatabaseReaders))
+            Return 0
+        End If
         LoadTags()
         _Link = New CConnectObject
         AddHandler _Link.SendMessageToAppLayer, Sub(command, address) Console.WriteLine("  PC sends    " & Hex(command))
@@ -148,7 +155,7 @@ Module Program
         Threading.Thread.Sleep(50)
     End Sub
 
-    Private Sub CloseMessageBoxes()
+    Private Function CloseMessageBoxes() As Timer
         Dim boxes As New Timer With {.Interval = 100}
         AddHandler boxes.Tick, Sub()
                                    For Each f As Form In New ArrayList(Application.OpenForms)
@@ -159,5 +166,6 @@ Module Program
                                    Next
                                End Sub
         boxes.Start()
-    End Sub
+        Return boxes
+    End Function
 End Module
