@@ -200,12 +200,13 @@ Partial Public Class frmRaldaTixBootloaderParent
 
     Private Sub SendToMultipleDevices()
         Dim Address As Integer = 0
-        Me.ProgressBar.Minimum = 0
+        ' This runs on the batch thread: controls are touched through Invoke, on the form's thread.
+        Me.Invoke(New MethodInvoker(Sub() Me.ProgressBar.Minimum = 0))
         btnClearSendInfo_Click(Nothing, Nothing)
         Dim tmpSet As New InvokerBooleanArgument(AddressOf SetOpenClearOnButtonsEnabled)
-        ' Disables the multiple-devices checkbox too, so unchecking it cannot clear the list while
-        ' the loop below walks it.
-        Objects.AsyncHelper.FireAndForget(tmpSet, New Object() {False})
+        ' Disables the multiple-devices checkbox too, before the loop starts, so unchecking it
+        ' cannot clear the list while the loop below walks it.
+        Me.Invoke(tmpSet, New Object() {False})
 
         For Each Address In _MultipleDevices
             StartTime = Now
@@ -220,11 +221,10 @@ Partial Public Class frmRaldaTixBootloaderParent
             ' skips this address and the loop goes straight on to the next one.
             If BootLoaderStarted = True Then
                 MultipleHeadsBootloaderSetButtons()
-                SendData(alData, New Objects.CDeviceVersionInfo(txtCodeProduct.Text, txtCodeFirmWareVersion.Text, txtCodeHardwareVersion.Text, _CodeEEPROMVersion(False)))
-                ' Blocks this worker thread until BootloadingComplete sets the event. Nothing else
-                ' releases it, so the loop goes on to the next address only after the current
-                ' transfer reports completion.
-                _MultipleDevicesMutex.WaitOne()
+                ' Blocks this worker thread until BootloadingComplete sets the event, so the loop goes
+                ' on to the next address only after the current transfer reports completion. A
+                ' transfer that never started (SendData False) reports none and is not waited for.
+                If SendData(alData, CType(Me.Invoke(New Func(Of Objects.CDeviceVersionInfo)(Function() New Objects.CDeviceVersionInfo(txtCodeProduct.Text, txtCodeFirmWareVersion.Text, txtCodeHardwareVersion.Text, _CodeEEPROMVersion(False)))), Objects.CDeviceVersionInfo)) Then _MultipleDevicesMutex.WaitOne()
             End If
 
             BootloaderOff()
