@@ -191,6 +191,11 @@ Partial Public Class frmRaldaTixBootloaderParent
     End Sub
 
     Private Sub SetOpenClearOnButtonsEnabled(ByVal Enabled As Boolean)
+        ' Called from other threads too: the buttons are set on the form's thread.
+        If Me.InvokeRequired Then
+            Me.Invoke(New InvokerBooleanArgument(AddressOf SetOpenClearOnButtonsEnabled), New Object() {Enabled})
+            Exit Sub
+        End If
         tbbOpen.Enabled = Enabled
         tbbClearData.Enabled = Enabled
         tbbBootloadOn.Enabled = Enabled
@@ -204,9 +209,9 @@ Partial Public Class frmRaldaTixBootloaderParent
         Me.Invoke(New MethodInvoker(Sub() Me.ProgressBar.Minimum = 0))
         btnClearSendInfo_Click(Nothing, Nothing)
         Dim tmpSet As New InvokerBooleanArgument(AddressOf SetOpenClearOnButtonsEnabled)
-        ' Disables the multiple-devices checkbox too, before the loop starts, so unchecking it
-        ' cannot clear the list while the loop below walks it.
-        Me.Invoke(tmpSet, New Object() {False})
+        ' Disables the multiple-devices checkbox too, so unchecking it cannot clear the list while
+        ' the loop below walks it.
+        Objects.AsyncHelper.FireAndForget(tmpSet, New Object() {False})
 
         For Each Address In _MultipleDevices
             StartTime = Now

@@ -38,7 +38,9 @@ Public Module TestDatabase
     End Sub
 
     Private _FireBirdFile As String
-    Private _MySqlLock As FileStream
+    ' The lock is a file made only if it is not there (O_EXCL), holding the owner's process id.
+    Private ReadOnly _MySqlLock As String = Path.Combine(Path.GetTempPath(), "tanda-tests.lock")
+    Private _HoldsMySqlLock As Boolean
 
     ''' <summary>
     ''' A new version-0 database for the engine, named in the settings; the next
@@ -50,10 +52,17 @@ Public Module TestDatabase
         Dim settings As CSettingsManager = CSettingsManager.GetInstance
         settings.SaveSetting(CSettingsManager.SettingTypes.DatabaseType, engine)
         If engine = MySQL Then
-            Do While _MySqlLock Is Nothing
+            Do Until _HoldsMySqlLock
                 Try
-                    _MySqlLock = New FileStream(Path.Combine(Path.GetTempPath(), "tanda-tests.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                    Using lockFile As New FileStream(_MySqlLock, FileMode.CreateNew)
+                        Dim pid As Byte() = Text.Encoding.ASCII.GetBytes(Process.GetCurrentProcess.Id.ToString)
+                        lockFile.Write(pid, 0, pid.Length)
+                    End Using
+                    _HoldsMySqlLock = True
                 Catch ex As IOException
+                    ' A lock left by a process that has ended is taken over.
+                    Dim owner As Integer
+                    If Integer.TryParse(If(TryRead(_MySqlLock), ""), owner) AndAlso Not Process.GetProcesses.Any(Function(p) p.Id = owner) Then File.Delete(_MySqlLock)
                     Threading.Thread.Sleep(200)
                 End Try
             Loop
@@ -73,15 +82,23 @@ Public Module TestDatabase
         If extraSql <> "" Then RunSql(engine, extraSql)
     End Sub
 
+    Private Function TryRead(ByVal file As String) As String
+        Try
+            Return IO.File.ReadAllText(file)
+        Catch ex As IOException
+            Return Nothing
+        End Try
+    End Function
+
     ''' <summary>Drops the running CDatabaseManager (and the MySQL lock), so the next GetInstance starts anew.</summary>
     Public Sub Forget()
         Dim field = GetType(CDatabaseManager).GetField("_databaseManager", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Dim current As CDatabaseManager = CType(field.GetValue(Nothing), CDatabaseManager)
         If current IsNot Nothing Then current.Close()
         field.SetValue(Nothing, Nothing)
-        If _MySqlLock IsNot Nothing Then
-            _MySqlLock.Dispose()
-            _MySqlLock = Nothing
+        If _HoldsMySqlLock Then
+            File.Delete(_MySqlLock)
+            _HoldsMySqlLock = False
         End If
     End Sub
 
