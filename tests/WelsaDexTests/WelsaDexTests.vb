@@ -57,44 +57,6 @@ Friend Module Packages
     End Function
 End Module
 
-''' <summary>Serves the files of a folder over http on 127.0.0.1 while it lives.</summary>
-Public NotInheritable Class FolderServer
-    Implements IDisposable
-    Private ReadOnly _Listener As New HttpListener
-    Public ReadOnly Url As String
-
-    Public Sub New(ByVal folder As String)
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
-        probe.Stop()
-        _Listener.Prefixes.Add(Url)
-        _Listener.Start()
-        Dim serve As New Threading.Thread(
-            Sub()
-                While _Listener.IsListening
-                    Try
-                        Dim context As HttpListenerContext = _Listener.GetContext()
-                        Dim file As String = Path.Combine(folder, Uri.UnescapeDataString(context.Request.Url.AbsolutePath).TrimStart("/"c))
-                        If IO.File.Exists(file) Then
-                            Dim bytes As Byte() = IO.File.ReadAllBytes(file)
-                            context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                        Else
-                            context.Response.StatusCode = 404
-                        End If
-                        context.Response.Close()
-                    Catch ex As Exception
-                    End Try
-                End While
-            End Sub) With {.IsBackground = True}
-        serve.Start()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _Listener.Close()
-    End Sub
-End Class
-
 Public Class UpgradeFileTests
     ' The key CParseTextFile.ReadProperties decrypts the property lines with.
     Private Const Key As String = "HglajdD213"

@@ -60,9 +60,13 @@ Public Module TestDatabase
                     End Using
                     _HoldsMySqlLock = True
                 Catch ex As IOException
-                    ' A lock left by a process that has ended is taken over.
+                    ' A lock left by a process that has ended (or one never written) is taken over.
                     Dim owner As Integer
-                    If Integer.TryParse(If(TryRead(_MySqlLock), ""), owner) AndAlso Not Process.GetProcesses.Any(Function(p) p.Id = owner) Then File.Delete(_MySqlLock)
+                    If Integer.TryParse(If(TryRead(_MySqlLock), ""), owner) Then
+                        If Not Process.GetProcesses.Any(Function(p) p.Id = owner) Then File.Delete(_MySqlLock)
+                    ElseIf File.GetLastWriteTime(_MySqlLock) < Now.AddSeconds(-10) Then
+                        File.Delete(_MySqlLock)
+                    End If
                     Threading.Thread.Sleep(200)
                 End Try
             Loop
