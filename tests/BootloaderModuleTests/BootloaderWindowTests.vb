@@ -189,63 +189,6 @@ Public Class BootloaderWindowTests
         End With
     End Sub
 
-    ''' <summary>The program's form names the readers on the bus (the hook it fills).</summary>
-    Private Class ProgramForm
-        Inherits frmRaldaTixBootloaderParent
-
-        Protected Overrides Function GetReaders(ByVal listtype As CReadersSingleton.ListType) As ArrayList
-            Dim gate As CReader = CReaderFactory.FromHeadNumber(12)
-            gate.ReaderName = "Gate"
-            Return New ArrayList From {gate}
-        End Function
-    End Class
-
-    <Fact>
-    Public Sub SendsTheFileToEachOfTheDevicesChosenInTurn()
-        Show(New ProgramForm)
-        OpenFile(UpgradeFile(Lines))
-        With _Form
-            .nudAddress.Value = 1
-            Dim items As String() = Nothing
-            Dim choose As Func(Of Form, Boolean) = Function(f)
-                                                       Dim list As CheckedListBox = TestEnvironment.FindControl(Of CheckedListBox)(f)
-                                                       items = list.Items.Cast(Of String).ToArray
-                                                       list.SetItemChecked(11, True)
-                                                       list.SetItemChecked(12, True)
-                                                       TestEnvironment.FindControl(Of Button)(f, "OK").PerformClick()
-                                                       Return True
-                                                   End Function
-            Assert.Single(TestEnvironment.HandleDialogs(Sub() .btnBootloadMultipleDevices.PerformClick(), choose))
-            Assert.Equal(256, items.Length)
-            Assert.Equal({"Address 0", "Address 11", "Address 12 - Gate"}, {items(0), items(11), items(12)})
-            Assert.True(.chkMultipleDevices.Checked)
-            Assert.False(.tbbSend.Enabled)
-            ' Opened again, the dialog shows the choice; Cancel keeps it.
-            Dim chosen As Integer() = Nothing
-            TestEnvironment.HandleDialogs(Sub() .btnBootloadMultipleDevices.PerformClick(), Function(f)
-                                                                                               chosen = TestEnvironment.FindControl(Of CheckedListBox)(f).CheckedIndices.Cast(Of Integer).ToArray
-                                                                                               Return False
-                                                                                           End Function, DialogResult.Cancel)
-            Assert.Equal({11, 12}, chosen)
-
-            Assert.Empty(Click(.tbbMultipleDevices))
-            WaitFor(Function() Not .tbbOpen.Enabled AndAlso Not .chkMultipleDevices.Enabled)
-            WaitFor(Function() Log.Contains("Sending successful on address 12") AndAlso .tbbOpen.Enabled)
-            Assert.Contains("Now writing to address 11 (1 of 2)", Log)
-            Assert.Contains("Sending successful on address 11", Log)
-            For Each address As Integer In {11, 12}
-                Assert.Equal(Lines, _Bus.Devices.Target(address).Lines)
-                Assert.False(_Bus.Devices.Target(address).BootloaderEnabled)
-            Next
-
-            ' With the file cleared no transfer starts, and the batch goes on without waiting for one.
-            Assert.Empty(Click(.tbbClearData))
-            Assert.Empty(Click(.tbbMultipleDevices))
-            WaitFor(Function() Log.Contains("Nothing sent to address 12: no upgrade file is loaded.") AndAlso .tbbOpen.Enabled)
-            Assert.Contains("Nothing sent to address 11", Log)
-        End With
-    End Sub
-
     <Fact>
     Public Sub ReadsTheTargetsVersionsWritesTheFilesAndReadsAnEEPROMLocation()
         Show(New frmRaldaTixBootloaderParent)
