@@ -17,8 +17,6 @@ Partial Class frmBootloaderParent
 
     Friend WithEvents mnuMain As System.Windows.Forms.MainMenu
     Friend WithEvents mnuFile As System.Windows.Forms.MenuItem
-    Friend WithEvents mnuOpen As System.Windows.Forms.MenuItem
-    Friend WithEvents mnuExit As System.Windows.Forms.MenuItem
     Friend WithEvents mnuSettings As System.Windows.Forms.MenuItem
     Friend WithEvents tbBootloader As System.Windows.Forms.ToolBar
     Friend WithEvents tbbOpen As System.Windows.Forms.ToolBarButton
@@ -69,8 +67,6 @@ Partial Class frmBootloaderParent
         Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(frmBootloaderParent))
         Me.mnuMain = New System.Windows.Forms.MainMenu
         Me.mnuFile = New System.Windows.Forms.MenuItem
-        Me.mnuOpen = New System.Windows.Forms.MenuItem
-        Me.mnuExit = New System.Windows.Forms.MenuItem
         Me.mnuSettings = New System.Windows.Forms.MenuItem
         Me.tbBootloader = New System.Windows.Forms.ToolBar
         Me.tbbOpen = New System.Windows.Forms.ToolBarButton
@@ -137,18 +133,7 @@ Partial Class frmBootloaderParent
         'mnuFile
         '
         Me.mnuFile.Index = 0
-        Me.mnuFile.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.mnuOpen, Me.mnuExit})
         Me.mnuFile.Text = "&File"
-        '
-        'mnuOpen
-        '
-        Me.mnuOpen.Index = 0
-        Me.mnuOpen.Text = "&Open..."
-        '
-        'mnuExit
-        '
-        Me.mnuExit.Index = 1
-        Me.mnuExit.Text = "E&xit"
         '
         'mnuSettings
         '

@@ -334,14 +334,6 @@ Public Class frmBootloaderParent
         End If
     End Sub
 
-    Private Sub mnuOpen_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuOpen.Click
-        OpenFile()
-    End Sub
-
-    Private Sub mnuExit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuExit.Click
-        Me.Close()
-    End Sub
-
     Protected Sub btnClearSendInfo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnClearSendInfo.Click
         SetControlText(rtbSendInfo, "", False)
     End Sub
