@@ -383,7 +383,7 @@ Public Class CDeviceInterface
                 Else
                     x = CComBootloaderEEPROMAddressOrder.AddressOrderEnum.NotSpecified
                 End If
-            ' On no reply x keeps the enum's default value and is not set to Undefined explicitly.
+            ' On no reply x keeps the enum's default value and is not set to NotSpecified explicitly.
             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                 OnMessage(New CSendData.MessageEventArgs("No reply received from device at address " & _TargetAddress & " when requesting EEPROM address order." & vbCrLf))
         End Select
@@ -453,12 +453,12 @@ Public Class CDeviceInterface
         sentFrame = _DataSender.SendFrame(New CComBootloaderUpdateEEPROMVersion(Version))
 
         If TypeOf sentFrame Is CComBootloaderAck Then
-            ' Any reply other than an ack, and any ack code other than OK or Undefined, gives
-            ' False.
+            ' Any reply other than an ack, and any ack code other than arSuccess or
+            ' arSuccessButConfirmLater, gives False.
             Select Case CType(sentFrame, CComBootloaderAck).AckResponse
                 Case CComBootloaderAck.AckResponses.arSuccess
                     bResult = True
-                ' An Undefined ack is not taken as failure. After 100 ms the value is read back,
+                ' An arSuccessButConfirmLater ack is not taken as failure. After 100 ms the value is read back,
                 ' and success is reported if it matches.
                 Case CComBootloaderAck.AckResponses.arSuccessButConfirmLater
                     Thread.Sleep(100)
@@ -631,7 +631,7 @@ Public Class CDeviceInterface
         '   - Resulting Valid Power on Range:
         '       24 to 64
         If Voltage = Nothing Or Voltage = 0 Then
-            ' Nothing for a Byte is 0, so only zero is refused here, with AppLayerNoReply returned
+            ' Nothing for a Byte is 0, so only zero is refused here, with No_Reply_Received returned
             ' and nothing sent. The 24 to 64 range is not checked. At 24 the formula gives (128 -
             ' 24) * 2.8 / 128 = 2.275 V.
             OnMessageBox(New MessageBoxEventArgs("Target Power On Voltage was not set." & vbCrLf, "Failure"))

@@ -307,7 +307,7 @@ Public Class CSendData
                     Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                         _Continue(False, "No ACK received from Device during lock attempt", -1)
                 End Select
-                ' Responses other than CompareOK and NoReply return False with no message; callers
+                ' Responses other than Success and No_Reply_Received return False with no message; callers
                 ' then add their own.
                 Return myResponse
             Else
@@ -403,7 +403,7 @@ Public Class CSendData
                     OnBusyErasing(New BusyErasingEventArgs(mySendCount - counter, mySendCount))
                     OnMessage(New MessageEventArgs("."))
                 Loop While counter <> 0 AndAlso Not (TypeOf myReturnCommand Is Objects.Commands.CComBootloaderEraseProgramMemoryComplete AndAlso CType(myReturnCommand, Objects.Commands.CComBootloaderEraseProgramMemoryComplete).EraseComplete)
-                ' Returns True only for a CompareOK whose reply is an erase-complete frame with
+                ' Returns True only for a Success whose reply is an erase-complete frame with
                 ' EraseComplete set. A reply of another type, or any other final response, returns
                 ' False without a message here.
                 Select Case response
@@ -656,7 +656,7 @@ Public Class CSendData
                                 _IncorrectCommandCount = 0 '*add this also. Must be preventing _RestartBootloader() from acheiving it's thing!
                                 SuccessfulAckReceived(myReturnCommand, i, _RestartDeviceBootloadAttempt, RollBackOccurred)
                             Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
-                                ' Counts missed acks, and any CompareOK clears it. The first four
+                                ' Counts missed acks, and any Success clears it. The first four
                                 ' misses roll back. From the fifth on, each further miss restarts
                                 ' from frame 0, because the restart does not clear the count.
                                 _IncorrectCommandCount += 1
@@ -700,7 +700,7 @@ Public Class CSendData
             Select Case myResponse
                 Case CommsLayers.CApplicationLayer.AppLayerMessages.No_Reply_Received
                     ' True records the error text without stopping the send. The loop's own
-                    ' NoReply handling decides whether to roll back or restart.
+                    ' No_Reply_Received handling decides whether to roll back or restart.
                     _Continue(True, "No ACK received from device during send", myFrame.PrintHexBytes(" "))
                 Case CommsLayers.CApplicationLayer.AppLayerMessages.Success
                     'Nothing to do, ACK received and comes back at the end of this function

@@ -18,15 +18,7 @@ Public Class Command
     Public Sub Execute()
         Dim connection As Connection = TryCast(ActiveConnection, Connection)
         If connection Is Nothing Then Throw New COMException("The connection cannot be used to perform this operation.", &H800A0E7D)
-        Using db = connection.Borrow()
-            Using command = Provider.CreateCommand(db, CommandText, Values())
-                Try
-                    command.ExecuteNonQuery()
-                Catch ex As Exception
-                    Throw Provider.AsComException(ex)
-                End Try
-            End Using
-        End Using
+        connection.ExecuteNonQuery(CommandText, Values())
     End Sub
 End Class
 

@@ -29,8 +29,13 @@ Public Class Connection
     End Sub
 
     Public Sub Execute(ByVal CommandText As String)
+        ExecuteNonQuery(CommandText, Nothing)
+    End Sub
+
+    ''' <summary>Runs a statement that returns no rows, with the values for its ? in order.</summary>
+    Friend Sub ExecuteNonQuery(ByVal CommandText As String, ByVal Values As IList(Of Object))
         Using db = Borrow()
-            Using command = Provider.CreateCommand(db, CommandText, Nothing)
+            Using command = Provider.CreateCommand(db, CommandText, Values)
                 Try
                     command.ExecuteNonQuery()
                 Catch ex As Exception

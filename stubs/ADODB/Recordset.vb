@@ -234,15 +234,7 @@ Public Class RecordsetClass
             Next
             sql &= " where " & String.Join(" and ", conditions)
         End If
-        Using db = connection.Borrow()
-            Using command = Provider.CreateCommand(db, sql, values)
-                Try
-                    command.ExecuteNonQuery()
-                Catch ex As Exception
-                    Throw Provider.AsComException(ex)
-                End Try
-            End Using
-        End Using
+        connection.ExecuteNonQuery(sql, values)
         row.Original = CType(row.Values.Clone, Object())
         row.IsNew = False
         row.IsChanged = False
