@@ -10,16 +10,22 @@ if ! grep -qE '^[^#]*[[:space:]]tanda([[:space:]]|$)' /etc/hosts; then
 fi
 
 service firebird3.0 start || true
+# The package sets a random SYSDBA password, kept in SYSDBA.password; the code uses masterkey.
+# Change it through the running server with the package's password, then keep masterkey in that file.
+fbpw=/etc/firebird/3.0/SYSDBA.password
 for i in $(seq 1 30); do
     if fbsvcmgr localhost:service_mgr -user SYSDBA -password masterkey info_server_version >/dev/null 2>&1; then
         break
     fi
-    # The package sets a random SYSDBA password; the code uses masterkey. Set it through an
-    # embedded connection to the security database.
-    echo "alter user SYSDBA password 'masterkey'; commit;" | isql-fb -q -user SYSDBA /var/lib/firebird/3.0/system/security3.fdb >/dev/null 2>&1 || true
-    sed -i 's/^ISC_PASSWORD=.*/ISC_PASSWORD="masterkey"/' /etc/firebird/3.0/SYSDBA.password
+    old=$(sed -n 's/^ISC_PASSWORD="\{0,1\}\([^"]*\)"\{0,1\}$/\1/p' "$fbpw")
+    fbsvcmgr localhost:service_mgr -user SYSDBA -password "$old" action_modify_user sec_username SYSDBA sec_password masterkey >/dev/null 2>&1 \
+        && sed -i 's/^ISC_PASSWORD=.*/ISC_PASSWORD="masterkey"/' "$fbpw"
     sleep 1
 done
+if ! fbsvcmgr localhost:service_mgr -user SYSDBA -password masterkey info_server_version >/dev/null 2>&1; then
+    echo "start-databases.sh: Firebird refuses SYSDBA/masterkey (and the password in $fbpw); the tests can't use it." >&2
+    exit 1
+fi
 
 cat > /etc/mysql/mariadb.conf.d/99-tanda.cnf <<'CNF'
 [mysqld]

@@ -30,15 +30,18 @@ Friend Module Site
         TestDatabase.NewDatabase(engine, seed)
         Singletons.CSettingsManager.GetInstance.SaveSetting(Singletons.CSettingsManager.SettingTypes.ErrorDirectory, TestEnvironment.NewFolder("log"))
         ' The first look at CTagObjects loads its time periods, so it comes after the upgrade.
-        TestEnvironment.CloseDialogs(Sub()
-                                         CDatabaseManager.GetInstance.ToString()
-                                         Reset()
-                                     End Sub)
+        TestEnvironment.CloseDialogs(Sub() CDatabaseManager.GetInstance.ToString())
+        Reset()
         Return CDatabaseManager.GetInstance
     End Function
 
     ''' <summary>Stops 008's singletons and their timers (each test calls it again when it ends).</summary>
     Public Sub Reset()
+        ' Where the test's database could not be made, the first look at CTagObjects opens the database chooser: it is closed.
+        TestEnvironment.CloseDialogs(AddressOf StopSingletons)
+    End Sub
+
+    Private Sub StopSingletons()
         Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
         For Each timerField As String In {"_DatabaseWriteThread", "_CheckTagExpiryThread"}
             Dim state As TimerState = CType(GetType(CTagObjects).GetField(timerField, Hidden).GetValue(Nothing), TimerState)
