@@ -4,8 +4,8 @@
 '''   WelsaDexExample folder [OK]     writes a versions file (Versions.xml) into each folder of packages
 '''                                   (*.enc) below the folder and the summary (VersionsSummary.xml) into it,
 '''                                   prints them and opens the view dialog on them.
-'''   WelsaDexExample url [folder]    opens the download dialog on the versions summary at the URL and
-'''                                   prints the local file chosen in it.
+'''   WelsaDexExample url [folder]    opens the download dialog on the versions summary at the URL, in admin
+'''                                   mode (with its Settings menu), and prints the local file chosen in it.
 '''   WelsaDexExample upgrade-file    prints what CParseTextFile reads from an upgrade file.
 ''' With OK, or a folder after the URL, the example works the dialog itself: the view dialog is closed
 ''' with OK; in the download dialog the newest version of each product is chosen and downloaded into
@@ -62,7 +62,7 @@ Module Program
             Settings()("LocalVersionsSummaryLocation") = Path.Combine(Path.GetFullPath(folder), CVersionSummaryCollection.DefaultFileName)
         End If
         Settings.Save()
-        Using dialog As New dlgDownloadVersions
+        Using dialog As New dlgDownloadVersions(True)
             If folder IsNot Nothing Then Drive(AddressOf NextDownloadStep)
             Dim result As DialogResult = dialog.ShowDialog()
             Console.WriteLine("Download dialog: " & result.ToString)

@@ -318,7 +318,10 @@ Public Class DownloadDialogTests
                     If TypeOf f Is dlgDownloadVersions Then
                         Dim dialog = CType(f, dlgDownloadVersions)
                         WaitForTrees(dialog)
+                        ' As a user reaches it: Settings on the menu bar, then Edit Settings.
                         Assert.True(dialog.MenuStrip1.Visible)
+                        dialog.SettingsToolStripMenuItem.ShowDropDown()
+                        Assert.True(dialog.tsmiEditSettings.Visible)
                         dialog.tsmiEditSettings.PerformClick()
                         dialog.Cancel_Button.PerformClick()
                     Else
