@@ -5,7 +5,8 @@ Imports Singletons
 ''' Example for 006 DatabaseManager: opens the database the settings name (or the one given),
 ''' upgrades it, prints its schema version and the rows of the query given.
 ''' Usage: DatabaseManagerExample "query" [FireBird path.fdb | MySQL]
-''' Message boxes the library shows are printed and answered with OK.
+''' Message boxes the library shows are printed and answered with OK; its database chooser and the
+''' dialogs that opens are left to the user. A database that can't be opened ends it with the library's message.
 ''' </summary>
 Module Program
     Function Main(ByVal args As String()) As Integer
@@ -22,7 +23,7 @@ Module Program
         Dim boxes As New Timer With {.Interval = 100}
         AddHandler boxes.Tick, Sub()
                                    For Each f As Form In New ArrayList(Application.OpenForms)
-                                       If f.Modal AndAlso f.Visible Then
+                                       If f.Modal AndAlso f.Visible AndAlso f.GetType.DeclaringType Is GetType(MessageBox) Then
                                            Console.WriteLine("[message box] " & f.Text)
                                            f.Close()
                                        End If
@@ -30,7 +31,13 @@ Module Program
                                End Sub
         boxes.Start()
 
-        Dim db As CDatabaseManager = CDatabaseManager.GetInstance
+        Dim db As CDatabaseManager
+        Try
+            db = CDatabaseManager.GetInstance
+        Catch ex As ApplicationException
+            Console.WriteLine(ex.Message)
+            Return 1
+        End Try
         Console.WriteLine("Database: {0} {1} on {2}", db.DatabaseType, settings.GetSetting(CSettingsManager.SettingTypes.DatabaseLocation), settings.GetSetting(CSettingsManager.SettingTypes.DatabaseServer))
         Console.WriteLine("Schema version: " & db.GetDataView("select setting from settingsnum where settingname = 'DB_Version'")(0)(0).ToString)
         Dim rows As DataView = db.GetDataView(args(0))

@@ -8,7 +8,8 @@
 ''' the end the changes are written back and the transactions printed.
 ''' Usage: ObjectsExample frames.txt [FireBird path.fdb | MySQL]
 ''' With "window" in place of the frames file it opens ReadersWindow on the database's readers.
-''' Message boxes the library shows are printed and answered with OK.
+''' Message boxes the library shows are printed and answered with OK; its database chooser and the
+''' dialogs that opens are left to the user. A database that can't be opened ends it with the library's message.
 ''' </summary>
 Module Program
     Private _Readers As CReadersSingleton
@@ -30,7 +31,13 @@ Module Program
         End If
         Dim boxes As Timer = CloseMessageBoxes()
 
-        Dim db As CDatabaseManager = CDatabaseManager.GetInstance
+        Dim db As CDatabaseManager
+        Try
+            db = CDatabaseManager.GetInstance
+        Catch ex As ApplicationException
+            Console.WriteLine(ex.Message)
+            Return 1
+        End Try
         Console.WriteLine("Database: {0} {1}", db.DatabaseType, settings.GetSetting(CSettingsManager.SettingTypes.DatabaseLocation))
         LoadReaders()
         If args(0) = "window" Then
@@ -159,7 +166,7 @@ Module Program
         Dim boxes As New Timer With {.Interval = 100}
         AddHandler boxes.Tick, Sub()
                                    For Each f As Form In New ArrayList(Application.OpenForms)
-                                       If f.Modal AndAlso f.Visible Then
+                                       If f.Modal AndAlso f.Visible AndAlso f.GetType.DeclaringType Is GetType(MessageBox) Then
                                            Console.WriteLine("[message box] " & f.Text)
                                            f.Close()
                                        End If
