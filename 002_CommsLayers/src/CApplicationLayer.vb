@@ -341,7 +341,9 @@ Public Class CApplicationLayer
                 myDLLLayer.ResetSequenceNumber()
             End If
         Catch ex As Exception
-            Throw ex
+            CErrorManager.WriteToFile(ex.Message & vbNewLine & ex.StackTrace, "c:\DebuggingOutput.txt")
+            ' A send that failed got no reply.
+            myReturnValue = AppLayerMessages.No_Reply_Received
         Finally
             ' The entry is removed whatever the outcome, including after Exit Try or a thrown
             ' exception. A later command given the same sequence number must not match this

@@ -85,7 +85,9 @@ Public MustInherit Class CDataLinkLayerNew
         Try
             PackagedFrame = New Objects.CFrame(PackageFrame(myData, RXAddress, TXAddress, SequenceNumber))
             If IsDevicePresent Then
-                SendData(PackagedFrame)
+                If Not SendData(PackagedFrame) Then
+                    Throw New Exception("Frame was not sent.")
+                End If
             End If
         Catch ex As Exception
             If PackagedFrame IsNot Nothing Then
