@@ -52,6 +52,8 @@ Public Class CDataLinkLayerUSB
     ''' </summary>
     Private _WriteMutex As New System.Threading.ManualResetEvent(True)
 
+    Private _PendingWrites As Integer
+
     Dim _AlternateSetting As Integer
     ''' <summary>
     ''' Private so that GetInstance, under _mu, is the only way to construct it.
@@ -100,6 +102,9 @@ Public Class CDataLinkLayerUSB
 
     Private Sub notifier_Arrival(ByVal sender As Object, ByVal e As USBEvent) Handles notifier.Arrival
         If e IsNot Nothing Then
+            If usbDevice IsNot Nothing Then
+                usbDevice.Dispose()
+            End If
             usbDevice = usbDevice.GetSingleDevice(e.Guid)
         End If
         Open()
@@ -111,6 +116,10 @@ Public Class CDataLinkLayerUSB
         ' Stop the async read before the device reference is dropped.
         If usbDevice IsNot Nothing AndAlso usbDevice.isAsyncReadRunning Then
             usbDevice.EndReading()
+        End If
+
+        If usbDevice IsNot Nothing Then
+            usbDevice.Dispose()
         End If
 
         usbDevice = Nothing
@@ -138,6 +147,8 @@ Public Class CDataLinkLayerUSB
 
     Public Overrides Sub Close()
         MyBase.Close()
+
+        notifier = Nothing
 
         If usbDevice IsNot Nothing Then
             Try
@@ -178,6 +189,7 @@ Public Class CDataLinkLayerUSB
             ' marks a send as in progress.
             If _WriteMutex.WaitOne(500, False) = False Then Return False
             _WriteMutex.Reset()
+            Interlocked.Exchange(_PendingWrites, 1)
 
             Dim StartPosition As Integer
             Dim WriteLength As Integer
@@ -189,9 +201,12 @@ Public Class CDataLinkLayerUSB
                 ' Writes in 64-byte chunks, matching WriteBufferSize, queued without waiting. For
                 ' 150 bytes: 64 at 0, 64 at 64, 22 at 128.
                 WriteLength = Math.Min(64, RawData.GetByteLength - StartPosition)
+                Interlocked.Increment(_PendingWrites)
                 IAr = usbInterface.OutPipe.BeginWrite(RawData.GetByteArray, StartPosition, WriteLength, AddressOf OutPipe_WriteComplete, usbInterface)
                 StartPosition += 64
             Loop While StartPosition < RawData.GetByteLength
+
+            If Interlocked.Decrement(_PendingWrites) = 0 Then _WriteMutex.Set()
 
 
             ' Runs once all chunks are queued, not once they complete.
@@ -214,9 +229,13 @@ Public Class CDataLinkLayerUSB
 
     Private Sub OutPipe_WriteComplete(ByVal ar As System.IAsyncResult)
         ' The interface comes from the state object passed to BeginWrite.
-        Dim usbInterface As USBInterface = CType(ar.AsyncState, USBInterface)
-        usbInterface.OutPipe.EndWrite(ar)
-        _WriteMutex.Set()
+        Try
+            Dim usbInterface As USBInterface = CType(ar.AsyncState, USBInterface)
+            usbInterface.OutPipe.EndWrite(ar)
+        Catch ex As Exception
+        Finally
+            If Interlocked.Decrement(_PendingWrites) = 0 Then _WriteMutex.Set()
+        End Try
 
     End Sub
 
