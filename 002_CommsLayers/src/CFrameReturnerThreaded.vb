@@ -8,17 +8,17 @@ Public Class CFrameReturnerThreaded
     Public Delegate Sub NewFrameData(ByVal myFrame As Objects.CFrame)
 
     ''' <summary>
-    ''' Shared but assigned in the constructor, as is _Running, so each new instance replaces the
-    ''' queue seen by every instance.
+    ''' Per instance and assigned in the constructor, as is _Running, so each instance has its own
+    ''' queue.
     ''' </summary>
-    Private Shared _NormalQueue As Objects.CThreadSafeQueue
+    Private _NormalQueue As Objects.CThreadSafeQueue
     Private _IsCancelled As Objects.CThreadSafeBoolean
 
     Public OnNewFrameData As NewFrameData
     Private commPort As Integer
 
-    Private Shared _Running As Objects.CThreadSafeBoolean
-    Private Shared _Paused As New ManualResetEvent(False)
+    Private _Running As Objects.CThreadSafeBoolean
+    Private _Paused As New ManualResetEvent(False)
     Private _Thread As Thread
 
     ''' <summary>
@@ -104,15 +104,15 @@ Public Class CFrameReturnerThreaded
                 If _IsCancelled.GetValue Then Exit Do
 
 
-                ' If no Set arrives within one second, the exception below is logged and the
-                ' thread ends.
+                ' If no Set arrives within one second, the loop checks for cancellation and
+                ' waits again.
                 If _Paused.WaitOne(1000, False) Then
-                    ReturnNormalFrames()
-                    ' Reset after draining so the next wait blocks until another frame is
-                    ' appended.
+                    ' Reset before draining so a frame appended during the drain sets the
+                    ' event again and is picked up by the next wait.
                     _Paused.Reset()
+                    ReturnNormalFrames()
                 Else
-                    Throw New ApplicationException("_paused Timeout in CFrameReturnerThreaded.ReturnFrames")
+                    Continue Do
                 End If
 
             Loop
