@@ -235,9 +235,9 @@ Public Class CSendData
     Private Sub _Continue(ByVal Value As Boolean, ByVal ErrorMessage As String, ByVal DataLocation As Integer)
         __Continue = Value And __Continue
 
-        ' Frame text is added only for an index strictly inside the list. With 10 frames that is 1
-        ' to 8; -1, the first frame and the last frame give the message alone.
-        If DataLocation > 0 AndAlso DataLocation < _alData.Count - 1 Then
+        ' Frame text is added only for an index inside the list. With 10 frames that is 0
+        ' to 9; -1 gives the message alone.
+        If DataLocation >= 0 AndAlso DataLocation < _alData.Count Then
             SetErrorMessage = ErrorMessage & "Failing frame: (" & DataLocation & ") " & CType(_alData(DataLocation), Objects.CFrame).PrintHexBytes(" ")
         Else
             SetErrorMessage = ErrorMessage
@@ -683,6 +683,10 @@ Public Class CSendData
                     If Not UnlockBootloader() Then
                         _Continue(False, "Bootloader could not be unlocked", -1)
                     End If
+                End If
+            ElseIf __Continue Then
+                If Not UnlockBootloader() Then
+                    _Continue(False, "Bootloader could not be unlocked", -1)
                 End If
             End If
             OnSendingComplete(New BooleanEventArgs(__Continue))
