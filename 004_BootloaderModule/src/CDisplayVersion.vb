@@ -56,7 +56,13 @@ Public Class CDisplayVersion
                 Return CStr(IIf(BlankIfZero, "", "0"))
             End If
             If _Version.Major > 0 Or _Version.Minor > 0 Or _Version.Build > 0 Then
-                Return _Version.ToString(_VersionLength)
+                Dim fieldCount As Integer = _VersionLength
+                If _Version.Build < 0 Then
+                    fieldCount = Math.Min(fieldCount, 2)
+                ElseIf _Version.Revision < 0 Then
+                    fieldCount = Math.Min(fieldCount, 3)
+                End If
+                Return _Version.ToString(fieldCount)
             Else
                 'Here lets check what the default version is
                 If _Version.ToString(1) = "0" Then
