@@ -34,6 +34,9 @@ Public Class CPersistedUpdateController
     <DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
+            If disposing AndAlso tmrUpdate IsNot Nothing Then
+                tmrUpdate.Dispose()
+            End If
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
@@ -142,6 +145,7 @@ Public Class CPersistedUpdateController
         Catch ex As Reflection.TargetInvocationException
             MessageBox.Show("The Update Controller was not able to locate the Update directory. Please check that it is searching in the correct location.", "Update Controller", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Update Controller", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
