@@ -73,14 +73,16 @@ Public Class frmUpdateControllerSettings
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
 
-        ' Set the dialog result.
-        Me.DialogResult = Windows.Forms.DialogResult.OK
+        ' Apply the settings; a proxy address that can't be used keeps the form open.
+        If ApplySettings() Then
 
-        ' Apply the settings.
-        ApplySettings()
+            ' Set the dialog result.
+            Me.DialogResult = Windows.Forms.DialogResult.OK
 
-        ' Close the form.
-        Me.Close()
+            ' Close the form.
+            Me.Close()
+
+        End If
 
     End Sub
 
@@ -130,7 +132,9 @@ Public Class frmUpdateControllerSettings
 
     End Sub
 
-    Private Sub ApplySettings()
+    Private Function ApplySettings() As Boolean
+
+        ApplySettings = True
 
         UpdateController.UpdateLocation = txtUpdateLocation.Text
 
@@ -153,9 +157,14 @@ Public Class frmUpdateControllerSettings
         Try
             ' If building the address or assigning it throws, the controller keeps its previous
             ' proxy address.
-            UpdateController.ProxyAddress = uriAddress.Uri
+            If (txtAddress.Text.Trim().Length = 0) Then
+                UpdateController.ProxyAddress = Nothing
+            Else
+                UpdateController.ProxyAddress = uriAddress.Uri
+            End If
         Catch ex As Exception
-
+            ApplySettings = False
+            MessageBox.Show(ex.Message, "Invalid proxy address", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         ' Release the reference.
@@ -172,7 +181,7 @@ Public Class frmUpdateControllerSettings
         ' Keep the settings.
         UpdateController.Save()
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Apply stays disabled until the next edit.
