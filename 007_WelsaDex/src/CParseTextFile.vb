@@ -68,6 +68,10 @@ Public Class CParseTextFile
                 If ok Then
                     'File was read but some of the data was incorrectly read
                     _alData.Clear()
+                    _Properties.Clear()
+                    test.Clear()
+                    _rtbText = Nothing
+                    _UpgradeInfo = Nothing
                     maxAttempts -= 1
                     Exit For
                 End If
@@ -83,6 +87,7 @@ Public Class CParseTextFile
 
     Public Sub ReadProperties()
         Dim s As New IO.StreamReader(_FileName)
+        Try
 
 
         Dim line As String = s.ReadLine
@@ -125,8 +130,10 @@ Public Class CParseTextFile
             RaiseEvent SetFileLength(test.Count)
         End If
 
-        s.Close()
-        s = Nothing
+        Finally
+            s.Close()
+            s = Nothing
+        End Try
 
     End Sub
 
@@ -266,7 +273,7 @@ Public Class CParseTextFile
 
     Public Property MinimumAddress() As Integer
         Get
-            If _Properties("ADDRESSMIN") <> String.Empty Then
+            If CStr(_Properties("ADDRESSMIN")) <> String.Empty Then
                 ' The text is converted to Integer on return, so non-numeric text throws
                 ' InvalidCastException. A missing value gives 0.
                 Return FormatString(_Properties("ADDRESSMIN"))
