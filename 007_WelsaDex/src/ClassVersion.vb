@@ -25,7 +25,7 @@ Public Class CVersionSummaryCollection
         ' so calling this twice duplicates them.
         For Each file As CVersionFileInfo In _VerFileInfoList
             Dim versions As New CPeldenixVersionCollection
-            versions.LoadFromFile(IO.Path.Combine(root, file.WebLocation))
+            versions.LoadFromFile(IO.Path.Combine(root, file.WebLocation.TrimStart(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)))
             _IncVerCollections.Add(versions)
         Next
     End Sub
