@@ -48,7 +48,7 @@ Public Class dlgCreateVersionsFile
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         If CreateVersionsFiles(txtSelectedFolder.Text, chkIncludeSubDirectories.Checked) = True Then
             ' The summary is only attempted after every version list was written.
-            If chkCreateSummaryFile.Checked = True Then
+            If chkCreateSummaryFile.Enabled = True AndAlso chkCreateSummaryFile.Checked = True Then
                 Dim summaryCollection As CVersionSummaryCollection = dlgCreateSummaryFile.CreateSummaryFile(txtSelectedFolder.Text, False)
                 ' A Nothing result means no summary file is written.
                 If summaryCollection IsNot Nothing Then
@@ -57,6 +57,8 @@ Public Class dlgCreateVersionsFile
                     summaryCollection.SaveToFile(fullPathOfSummaryFile)
                 End If
             End If
+        Else
+            Windows.Forms.MessageBox.Show("The version files could not be created in the selected folder.", Me.Text, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
         End If
 
         ' The folder is remembered, and the dialog closes with OK, whether or not the files were
