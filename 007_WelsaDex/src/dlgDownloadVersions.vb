@@ -95,6 +95,7 @@ Public Class dlgDownloadVersions
     ''' reset before SetMousePointer so the wait cursor shows.
     ''' </summary>
     Private Sub LoadVersionSummaryFromWeb()
+        If bgwVersionFileDownloader.IsBusy Then Exit Sub
         vscFromWeb = New CVersionSummaryCollection
         tbbExpandWebTree.Enabled = False
         tbbSelectAllWeb.Enabled = False
@@ -260,7 +261,6 @@ Public Class dlgDownloadVersions
             If TypeOf tNode Is PeldenixVersionTreeNode Then
                 Dim CFD As CFileDownload
 
-                Dim TempFile As String = My.Computer.FileSystem.GetTempFileName
                 CFD = New CFileDownload
                 With CType(tNode, PeldenixVersionTreeNode)
                     CFD.RemoteLocation = .GetLocation.ToString
@@ -367,6 +367,7 @@ Public Class dlgDownloadVersions
     End Sub
 
     Private Sub tbbRefreshVersionFromDisk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tbbRefreshVersionFromDisk.Click
+        If bgwLocalVersionFile.IsBusy Then Exit Sub
         bgwLocalVersionFile.RunWorkerAsync()
     End Sub
 
@@ -469,7 +470,7 @@ Public Class dlgDownloadVersions
 
     Private Sub bgwLocalVersionFile_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgwLocalVersionFile.RunWorkerCompleted
         ' Any failure or cancellation empties the local tree instead of keeping the old entries.
-        If Not e.Cancelled And Not bgwLocalVersionFile.CancellationPending And e.Result = True Then
+        If Not e.Cancelled AndAlso Not bgwLocalVersionFile.CancellationPending AndAlso e.Error Is Nothing AndAlso e.Result = True Then
             SetVersionsFile(tvwVersionsLocal, vscFromLocal)
         Else
             tvwVersionsLocal.Nodes.Clear()
@@ -481,7 +482,8 @@ Public Class dlgDownloadVersions
     End Sub
 
     Private Sub tsmiEditSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsmiEditSettings.Click
-        Dim dlg As New dlgDownloadVersionsSettings
-        dlg.ShowDialog()
+        Using dlg As New dlgDownloadVersionsSettings
+            dlg.ShowDialog()
+        End Using
     End Sub
 End Class
