@@ -130,17 +130,23 @@ Public Class CFilter
         End With
     End Sub
     ''' <summary>
-    ''' Needs at least two rows, because with one row Filters(index - 1) is out of range.
+    ''' Does nothing with fewer than two rows, because with one row Filters(index - 1) is out of range.
     ''' </summary>
     Public Sub deleteFilter(ByVal panel As Panel)
         With Me
             Dim index As Integer = Me.Filters.Count - 1
+            If index < 1 Then Exit Sub
 
             panel.Controls.Remove(Me.Filters(index).butRemove)
             panel.Controls.Remove(Me.Filters(index).cmbFields)
             panel.Controls.Remove(Me.Filters(index).cmbJoiningOperator)
             panel.Controls.Remove(Me.Filters(index).cmbOperations)
             panel.Controls.Remove(Me.Filters(index).txtFilter)
+            Me.Filters(index).butRemove.Dispose()
+            Me.Filters(index).cmbFields.Dispose()
+            Me.Filters(index).cmbJoiningOperator.Dispose()
+            Me.Filters(index).cmbOperations.Dispose()
+            Me.Filters(index).txtFilter.Dispose()
             .Filters.RemoveAt(index)
 
             'set the values for join to not have a last one selected
@@ -201,7 +207,7 @@ Public Class CFilter
             For i = 0 To .Filters.Count - 1
                 ' Field and operator values are joined with nothing between them, and the text is
                 ' wrapped in double quotes.
-                myString += .Filters(i).cmbFields.SelectedValue & .Filters(i).cmbOperations.SelectedValue & """" & .Filters(i).txtFilter.Text & """"
+                myString += .Filters(i).cmbFields.SelectedValue & .Filters(i).cmbOperations.SelectedValue & """" & .Filters(i).txtFilter.Text.Replace("""", """""") & """"
                 If i <> .Filters.Count - 1 Then
                     myString += .Filters(i).cmbJoiningOperator.SelectedValue
                 End If
