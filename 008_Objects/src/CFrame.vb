@@ -249,7 +249,7 @@ Imports Singletons
 
     Public Sub AddRange(ByVal newValues() As String)
         Try
-            Me.InnerList.AddRange(newValues)
+            AddRangeFromHex(newValues)
         Catch ex As Exception
             CErrorManager.WriteToFile("AddRange: " & ex.Message & vbNewLine & ex.StackTrace, "C:\ServiceErrors.txt")
         End Try
@@ -299,7 +299,7 @@ Imports Singletons
                 XORChecksum = SumArray(0)
                 Exit Function
             End If
-            For aValue = UBound(SumArray) To 1 Step -1 'Because the checksum is in little-endian form, reverse the order of the bytes
+            For aValue = UBound(SumArray) To 0 Step -1 'Because the checksum is in little-endian form, reverse the order of the bytes
                 XORChecksum = XORChecksum + SumArray(aValue) * aShift
                 ' The multiplier goes 1, 256, 65536, 16777216 and then stays at 16777216.
                 If aShift < &H1000000 Then aShift = aShift * &H100
@@ -366,7 +366,7 @@ Imports Singletons
     Public Sub SetSpecificWord(ByVal newValue As Long, ByVal Position As Long, Optional ByVal WordWidth As Byte = 2)
         Dim i As Long
         Dim newWord As Byte()
-        If Position < Me.GetWordLength(WordWidth) Then
+        If Position <= Me.GetWordLength(WordWidth) Then
             newWord = Bytes.WordToBytes(newValue, WordWidth)
             For i = LBound(newWord) To UBound(newWord)
                 ' Offsets use 1-based word positions, so Position 2 at width 2 writes indexes 2
