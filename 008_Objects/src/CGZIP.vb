@@ -32,7 +32,7 @@ Public Class CGZip
     End Function
   
     Public Shared Sub CompressFile(ByVal path As String)
-        Dim sourceFile As FileStream = File.OpenRead(path)
+        Using sourceFile As FileStream = File.OpenRead(path)
         Dim destinationFile As FileStream = File.Create(path + ".gz")
 
         ' The whole file is read into memory, so its length must fit in an Integer.
@@ -49,6 +49,7 @@ Public Class CGZip
         ' Close the files.
         sourceFile.Close()
         destinationFile.Close()
+        End Using
     End Sub 'CompressFile()
 
     '/// 将GZip压缩文件解压到指定文件
@@ -58,7 +59,9 @@ Public Class CGZip
         Using input As FileStream = New FileStream(original, _
                 FileMode.Open, FileAccess.Read, FileShare.Read)
             ' UncompressData closes input itself, and an existing destination is overwritten.
-            UncompressData(destination, input)
+            If Not UncompressData(destination, input) Then
+                Throw New InvalidDataException("Could not uncompress " & original & " to " & destination & ".")
+            End If
 
             input.Close()
         End Using
