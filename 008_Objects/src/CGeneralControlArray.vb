@@ -135,6 +135,7 @@ Public Class CGeneralControlArray
                     If Me.Item(intLoopCont).Tag = internalHeadNumber Then
                         ' Only the first match is removed. Exit For is needed because RemoveAt
                         ' shortens the list while the loop's upper bound stays fixed.
+                        subDetachHandlers(Me.Item(intLoopCont))
                         Me.RemoveAt(intLoopCont)
                         Exit For
                     End If
@@ -154,6 +155,7 @@ Public Class CGeneralControlArray
             Try
                 ' An empty collection is left unchanged.
                 If (Me.Count() > 0) Then
+                    subDetachHandlers(CType(MyBase.List.Item(Me.Count() - 1), System.Windows.Forms.Control))
                     MyBase.List.RemoveAt((Me.Count() - 1))
                 End If
             Finally
@@ -189,6 +191,14 @@ Public Class CGeneralControlArray
         Else
             RaiseEvent MouseButtonDown(sender, e)
         End If
+    End Sub
+    Private Sub subDetachHandlers(ByVal aControl As System.Windows.Forms.Control)
+        RemoveHandler aControl.Click, AddressOf Me.subClickHandler
+        RemoveHandler aControl.DoubleClick, AddressOf Me.subDoubleClick
+        RemoveHandler aControl.MouseEnter, AddressOf Me.subMouseEnter
+        RemoveHandler aControl.MouseLeave, AddressOf Me.subMouseLeave
+        RemoveHandler aControl.MouseDown, AddressOf Me.subMouseDown
+        RemoveHandler aControl.Paint, AddressOf Me.subPaint
     End Sub
 #End Region
 
