@@ -18,7 +18,7 @@ Partial Public Class CReader
     ''' same configuration but a different door or alarm state are unequal. A Nothing argument
     ''' throws on the first line. Under VB string comparison a Nothing name equals an empty one.
     ''' </summary>
-    Public Overloads Function Equals(ByVal anotherReader As CController) As Boolean
+    Public Overloads Function Equals(ByVal anotherReader As CReader) As Boolean
         If Me.IsOnline <> anotherReader.IsOnline Then Return False
         If Me.IsInDatabase <> anotherReader.IsInDatabase Then Return False
         If Me.ID <> anotherReader.ID Then Return False
