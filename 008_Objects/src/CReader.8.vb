@@ -167,11 +167,12 @@ Partial Public Class CReader
     ''' inserted and the reader takes on the ID the database assigned.
     ''' </summary>
     Public Overridable Sub WriteInfoToReadersTable()
+        Dim rstReaders As DatabaseManager.CRecordSet = Nothing
         Try
             Dim blnInserted As Boolean = False
             With DatabaseManager.CDatabaseManager.GetInstance
                 Dim RecordChanged As Boolean = False
-                Dim rstReaders As DatabaseManager.CRecordSet = .GetRecordSet
+                rstReaders = .GetRecordSet
                 Dim strSQL As String = "Select * from readers where " & DBFieldName.ID.ToString & "=" & ID(CThreadSafeMember.ChangeSourceEnum.NotSet)
                 ' A static cursor is used so RecordCount is a real count. ADO reports -1 on a
                 ' forward-only cursor, which would never equal 0. Optimistic locking is needed so
@@ -205,6 +206,7 @@ Partial Public Class CReader
                 rstReaders = Nothing
             End With
         Catch ex As Exception
+            If rstReaders IsNot Nothing Then rstReaders.Close()
             ' Every exception is logged and then swallowed, so the caller cannot tell that the
             ' save failed. A failure after Update leaves the row saved, but a new reader keeps its
             ' old ID and IsInDatabase is not set.
