@@ -323,7 +323,7 @@ Public Class CSortableListView
 
     Public Function FindItemByTag(ByVal Tag As Object) As System.Windows.Forms.ListViewItem
         For Each itm As System.Windows.Forms.ListViewItem In Me.Items
-            If itm.Tag = Tag Then
+            If itm.Tag Is Tag OrElse (TypeOf itm.Tag Is System.IConvertible AndAlso TypeOf Tag Is System.IConvertible AndAlso itm.Tag = Tag) OrElse Object.Equals(itm.Tag, Tag) Then
                 Return itm
             End If
         Next
