@@ -8,34 +8,39 @@ Public Class CStatisticsGatherer
         Other = 4
     End Enum
     Private ldStatistics As New System.Collections.Specialized.ListDictionary
-    Private WithEvents aTimer As System.Timers.Timer
+    <NonSerialized()> Private aTimer As System.Timers.Timer
     Private StartTime As Date
 
     Public Sub New()
         ldStatistics = New System.Collections.Specialized.ListDictionary
         'every 30 seconds, reset the counters
         aTimer = New System.Timers.Timer(30000)
+        AddHandler aTimer.Elapsed, AddressOf aTimer_Elapsed
         With aTimer
             .Enabled = True
         End With
         StartTime = Now
     End Sub
 
-    Private Sub aTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles aTimer.Elapsed
+    Private Sub aTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Dim Key As Object
+        SyncLock ldStatistics
         For Each Key In New ArrayList(ldStatistics.Keys)
             ldStatistics.Item(Key) = CLng(0)
         Next
         'reset the start time
         StartTime = Now
+        End SyncLock
     End Sub
 
     Private Sub IncrementStatsTable(ByVal Key As String)
+        SyncLock ldStatistics
         If ldStatistics.Contains(Key) Then
             ldStatistics.Item(Key) += 1
         Else
             ldStatistics.Item(Key) = CLng(1)
         End If
+        End SyncLock
     End Sub
 
     Public Sub GatherStatistics(ByVal Command As CCommandFrame)
@@ -60,18 +65,22 @@ Public Class CStatisticsGatherer
 
     Private Function GetTotal() As Long
         Dim intVal As Integer
+        SyncLock ldStatistics
         For Each intval In ldStatistics.Values
             GetTotal += intval
         Next
+        End SyncLock
     End Function
 
     Public Function GetCommandStats(ByVal myCommandStat As CommandStatsEnum) As Double
+        SyncLock ldStatistics
         If ldStatistics.Contains(myCommandStat.ToString.ToUpper) Then
             Return Math.Round(ldStatistics(myCommandStat.ToString.ToUpper) / Now.Subtract(StartTime).TotalSeconds, 2)
         ElseIf myCommandStat = CommandStatsEnum.Total Then
             Dim dblTotal As Double = GetTotal()
             Return Math.Round(dblTotal / Now.Subtract(StartTime).TotalSeconds, 2)
         End If
+        End SyncLock
         Return 0
     End Function
 End Class
