@@ -136,15 +136,17 @@ Public Class CTagObjects
             ' walked afterwards. This lets DeleteTag take the writer lock, and the sorted list is
             ' not changed while it is being enumerated.
             For Each TagNumber In GetChangedTagsWRTDB()
+                Dim objTag As CTagObject = GetTag(TagNumber)
+                If objTag Is Nothing Then Continue For
                 ' The tag's own write result decides whether it is removed from memory or its
                 ' SyncToDatabase flag is set.
-                Select Case _slTagObjects(TagNumber).WriteToDatabase()
+                Select Case objTag.WriteToDatabase()
                     Case CTagObject.WriteToDatabaseResultEnum.DeleteTag
                         DeleteTag(TagNumber)
                     Case CTagObject.WriteToDatabaseResultEnum.SyncToDatabaseIsFalse
-                        _slTagObjects(TagNumber).SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.Neither) = False
+                        objTag.SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.Neither) = False
                     Case CTagObject.WriteToDatabaseResultEnum.SyncToDatabaseIsTrue
-                        _slTagObjects(TagNumber).SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.Neither) = True
+                        objTag.SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.Neither) = True
                 End Select
             Next
         Catch ex As ApplicationException
@@ -175,28 +177,30 @@ Public Class CTagObjects
     Public Sub AddTag(ByVal TagObject As CTagObject, ByVal ChangeSource As CThreadSafeMember.ChangeSourceEnum)
         Dim TagNumber As Long = TagObject.TagNumber(CThreadSafeMember.ChangeSourceEnum.NotSet)
         Try
+            AcquireWriterLock("AddTag")
 
             If _slTagObjects.ContainsKey(TagNumber) Then
-                TagObjects(TagNumber).AddReaderSettings(TagObject.GetAllReaderSettings, ChangeSource)
-                TagObjects(TagNumber).CurrentAPBLevel(ChangeSource) = TagObject.CurrentAPBLevel(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).Deleted(ChangeSource) = TagObject.Deleted(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).Suspended(ChangeSource) = TagObject.Suspended(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).OneFreeAPBPass(ChangeSource) = TagObject.OneFreeAPBPass(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).EmployeeID(ChangeSource) = TagObject.EmployeeID(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).IdentityNumber(ChangeSource) = TagObject.IdentityNumber(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagIndex(ChangeSource) = TagObject.TagIndex(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagNumber(ChangeSource) = TagObject.TagNumber(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagRights(ChangeSource) = TagObject.TagRights(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagExpiryEnabled(ChangeSource) = TagObject.TagExpiryEnabled(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagValidFrom(ChangeSource) = TagObject.TagValidFrom(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TagValidTo(ChangeSource) = TagObject.TagValidTo(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).TimeBarringEnabled(ChangeSource) = TagObject.TimeBarringEnabled(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).SyncToController(ChangeSource) = TagObject.SyncToController(CThreadSafeMember.ChangeSourceEnum.NotSet)
-                TagObjects(TagNumber).SyncToDatabase(ChangeSource) = TagObject.SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                Dim ExistingTag As CTagObject = _slTagObjects(TagNumber)
+                ExistingTag.AddReaderSettings(TagObject.GetAllReaderSettings, ChangeSource)
+                ExistingTag.CurrentAPBLevel(ChangeSource) = TagObject.CurrentAPBLevel(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.Deleted(ChangeSource) = TagObject.Deleted(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.Suspended(ChangeSource) = TagObject.Suspended(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.OneFreeAPBPass(ChangeSource) = TagObject.OneFreeAPBPass(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.EmployeeID(ChangeSource) = TagObject.EmployeeID(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.IdentityNumber(ChangeSource) = TagObject.IdentityNumber(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagIndex(ChangeSource) = TagObject.TagIndex(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagNumber(ChangeSource) = TagObject.TagNumber(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagRights(ChangeSource) = TagObject.TagRights(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagExpiryEnabled(ChangeSource) = TagObject.TagExpiryEnabled(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagValidFrom(ChangeSource) = TagObject.TagValidFrom(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TagValidTo(ChangeSource) = TagObject.TagValidTo(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.TimeBarringEnabled(ChangeSource) = TagObject.TimeBarringEnabled(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.SyncToController(ChangeSource) = TagObject.SyncToController(CThreadSafeMember.ChangeSourceEnum.NotSet)
+                ExistingTag.SyncToDatabase(ChangeSource) = TagObject.SyncToDatabase(CThreadSafeMember.ChangeSourceEnum.NotSet)
                 For intCounter As Integer = 1 To 4
-                    TagObjects(TagNumber).CounterCurrentValue(intCounter, ChangeSource) = TagObject.CounterCurrentValue(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
-                    TagObjects(TagNumber).CounterPreviousValue(intCounter, ChangeSource) = TagObject.CounterPreviousValue(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
-                    TagObjects(TagNumber).CounterName(intCounter, ChangeSource) = TagObject.CounterName(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
+                    ExistingTag.CounterCurrentValue(intCounter, ChangeSource) = TagObject.CounterCurrentValue(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
+                    ExistingTag.CounterPreviousValue(intCounter, ChangeSource) = TagObject.CounterPreviousValue(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
+                    ExistingTag.CounterName(intCounter, ChangeSource) = TagObject.CounterName(intCounter, CThreadSafeMember.ChangeSourceEnum.NotSet)
                 Next
             Else
                 ' A new tag is flagged for sync on the side that did not make the change. A
@@ -214,7 +218,7 @@ Public Class CTagObjects
                 _slTagObjects.Add(TagNumber, TagObject)
             End If
         Finally
-
+            ReleaseWriterLock("AddTag")
         End Try
     End Sub
     ''' <summary>
