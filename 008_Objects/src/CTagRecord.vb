@@ -27,6 +27,7 @@ Public Class CTagRecord
 
     Public Sub New(ByVal TagNumber As Long, ByVal TagRights As Byte, ByVal IdentityNumber As Integer, ByVal TagIndex As Integer, ByVal CurrentAPBLevel As Byte, ByVal DBMan As DatabaseManager.CDatabaseManager)
         Dim Counter As Integer
+        Dim CounterValue As Object
         Dim RS As DatabaseManager.CRecordSet
         Dim b As Boolean = False
         Dim I As Integer, HeadNumber As Integer
@@ -78,22 +79,25 @@ Public Class CTagRecord
         Counter = 1
 
         If RS.RecordCount > 0 Then
-            Do While Not RS.EOF
+            Do While Not RS.EOF OrElse Counter <> 1
                 ' Counter cycles 1 to 4 and moves to the next row only when CounterNumber matches.
                 ' Rows must hold CounterNumber 1 to 4.
-                If RS.Fields("CounterNumber").Value = Counter Then
-                    Select Case Counter
-                        Case 1
-                            Me._LUCounter1.AppendWord(RS.FieldValue("CounterCurrentValue"), 2)
-                        Case 2
-                            Me._LUCounter2.AppendWord(RS.FieldValue("CounterCurrentValue"), 2)
-                        Case 3
-                            Me._LUCounter3.AppendWord(RS.FieldValue("CounterCurrentValue"), 2)
-                        Case 4
-                            Me._LUCounter4.AppendWord(RS.FieldValue("CounterCurrentValue"), 2)
-                    End Select
+                If Not RS.EOF AndAlso RS.Fields("CounterNumber").Value = Counter Then
+                    CounterValue = RS.FieldValue("CounterCurrentValue")
                     RS.MoveNext()
+                Else
+                    CounterValue = 0
                 End If
+                Select Case Counter
+                    Case 1
+                        Me._LUCounter1.AppendWord(CounterValue, 2)
+                    Case 2
+                        Me._LUCounter2.AppendWord(CounterValue, 2)
+                    Case 3
+                        Me._LUCounter3.AppendWord(CounterValue, 2)
+                    Case 4
+                        Me._LUCounter4.AppendWord(CounterValue, 2)
+                End Select
 
                 Counter += 1
 
