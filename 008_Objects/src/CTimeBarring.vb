@@ -74,14 +74,15 @@ Public Class CTimeBarring
                         For Each TimePeriodID As Integer In TimePeriods
                             If _TimePeriodsTable.TimedAccessAllowed(TimePeriodID, HeadStatusRequest.TransactionTime) Then
                                 retVal = True
-                                Return retVal
+                                Exit For
                             End If
                         Next
+                        If retVal Then Exit For
                     Else
                         'No time periods exist for this area and access group. 
                         'No timebarring is in effect for this given AG / Area
                         retVal = True
-                        Return retVal
+                        Exit For
                     End If
                 Next
                 If retVal Then
@@ -270,7 +271,7 @@ Public Class CTimeBarring
                     Return _TimePeriodID
                 End Get
                 Set(ByVal Value As Integer)
-                    _ID = Value
+                    _TimePeriodID = Value
                 End Set
             End Property
         End Class
@@ -424,9 +425,9 @@ Public Class CTimeBarring
             Public Function WithinTimePeriod(ByVal txTime As DateTime) As Boolean
                 'DO Day section
                 If CheckCorrectDay(txTime.DayOfWeek) Then
-                    ' The full DateTime values are compared here, dates included, so the dates
-                    ' stored with TimeIn and TimeOut decide which branch runs.
-                    If Me.TimeOut >= Me.TimeIn Then
+                    ' Only the times of day are compared here, so the dates stored with TimeIn
+                    ' and TimeOut do not decide which branch runs.
+                    If Me.TimeOut.TimeOfDay >= Me.TimeIn.TimeOfDay Then
                         'TX Time is during the same day
                         If txTime.TimeOfDay.Subtract(TimeIn.TimeOfDay).TotalSeconds > 0 And _
                         TimeOut.TimeOfDay.Subtract(txTime.TimeOfDay).TotalSeconds > 0 Then
