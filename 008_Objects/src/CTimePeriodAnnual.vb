@@ -27,8 +27,8 @@ Imports Singletons
     ''' </summary>
     Public Overrides Function AllowAccess(ByVal CalculationDate As Date) As Boolean
 
-        If (CalculationDate >= New DateTime(CalculationDate.Year, Me.TimeFrom.Month, Me.TimeFrom.Day, Me.TimeFrom.Hour, Me.TimeFrom.Minute, Me.TimeFrom.Second)) Then
-            If (CalculationDate < New DateTime(CalculationDate.Year, Me.TimeTo.Month, Me.TimeTo.Day, Me.TimeTo.Hour, Me.TimeTo.Minute, Me.TimeTo.Second)) Then
+        If (CalculationDate >= New DateTime(CalculationDate.Year, Me.TimeFrom.Month, 1, Me.TimeFrom.Hour, Me.TimeFrom.Minute, Me.TimeFrom.Second).AddDays(Me.TimeFrom.Day - 1)) Then
+            If (CalculationDate < New DateTime(CalculationDate.Year, Me.TimeTo.Month, 1, Me.TimeTo.Hour, Me.TimeTo.Minute, Me.TimeTo.Second).AddDays(Me.TimeTo.Day - 1)) Then
                 Select Case MyBase.AccessType
                     Case PreventAllowAccessEnum.Allow
                         Return True
