@@ -104,8 +104,8 @@ Public Class CWriteToTransactionsTable
 
             _DBMan.Execute(SDatabase)
 
-            ' The recordset is closed only after the insert succeeds. On an exception, Finally
-            ' only drops the reference.
+            ' The recordset is closed after the insert succeeds. On an exception, Finally
+            ' closes it before dropping the reference.
             If Not RecSet Is Nothing AndAlso RecSet.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RecSet.Close()
             End If
@@ -115,6 +115,9 @@ Public Class CWriteToTransactionsTable
             CErrorManager.WriteToFile("WriteInfoToDatabase: " & ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
             Throw ex
         Finally
+            If Not RecSet Is Nothing AndAlso RecSet.State = ADODB.ObjectStateEnum.adStateOpen Then
+                RecSet.Close()
+            End If
             RecSet = Nothing
         End Try
 
