@@ -38,9 +38,15 @@ Namespace Commands
 
         Public Sub New(ByVal FrameBytes As CFrame)
             MyBase.New(FrameBytes, False)
-            ' Everything from frame offset 1 onward, including any voltage byte, becomes one
-            ' payload item. DeviceStatus reads that item.
-            PushPayLoad(FrameBytes.GetByteArray(1, -1))
+            ' The on/off byte at frame offset 1 is its own payload item, which DeviceStatus reads.
+            ' Any bytes after it, such as the voltage, go into a second payload item.
+            Dim Data As Byte() = FrameBytes.GetByteArray(1, -1)
+            If Data.Length > 1 Then
+                PushPayLoad(FrameBytes.GetByteArray(1, 1))
+                PushPayLoad(FrameBytes.GetByteArray(2, -1))
+            Else
+                PushPayLoad(Data)
+            End If
         End Sub
 
 #End Region
