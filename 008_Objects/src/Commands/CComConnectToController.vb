@@ -88,10 +88,13 @@ Namespace Commands
 
         Public ReadOnly Property Counter() As Long
             Get
-                ' A count above 1 means a counter entry exists; otherwise 0 is returned instead of
-                ' reading a missing entry.
-                If Me._Payload.Count > 1 Then
-                    Return Me._Payload.Item(CommandInformation.Counter).FrameValue
+                ' A one-byte first entry is the flag of a command built for sending, so the counter
+                ' sits one place later. If no counter entry exists, 0 is returned instead of reading
+                ' a missing entry.
+                Dim Index As Integer = CommandInformation.Counter
+                If Me._Payload.Count > 0 AndAlso Me._Payload.Item(0).GetByteLength = 1 Then Index += 1
+                If Me._Payload.Count > Index Then
+                    Return Me._Payload.Item(Index).FrameValue
                 Else
                     Return 0
                 End If
@@ -171,7 +174,7 @@ Namespace Commands
 
         ''' <summary>
         ''' Order must match the push order in the frame constructor. Counter must stay at index 1,
-        ''' because the Counter property tests Count &gt; 1.
+        ''' because the Counter property tests Count against this index.
         ''' </summary>
         Private Enum CommandInformation
             SessionID
