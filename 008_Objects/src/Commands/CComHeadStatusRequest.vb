@@ -72,7 +72,7 @@ Namespace Commands
         ''' never cleared on this instance.
         ''' </summary>
         Private _AccessDeniedReason As AccessDeniedReasonEnum = AccessDeniedReasonEnum.Access_Allowed
-        Private _AccessAllowedReason As AccessAllowedInfoEnum = AccessAllowedInfoEnum.Access_Allowed
+        Private _AccessAllowedReason As AccessAllowedInfoEnum = 0
         Private _VerboseAccessDeniedReason As String
         Private _VerboseAccessAllowedReason As String
         ''' <summary>
