@@ -3,7 +3,7 @@ Public Class VariousFunctions
     Public Shared Function TimeSpanToString(ByVal myTimeSpan As TimeSpan) As String
         Dim Output As String = myTimeSpan.ToString
         'Remove the Massive precision on the second.
-        If Output.LastIndexOf(".") > 0 Then
+        If Output.LastIndexOf(".") > Output.LastIndexOf(":") Then
             Return Output.Substring(0, Output.LastIndexOf("."))
         Else
             Return Output
