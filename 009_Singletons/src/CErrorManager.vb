@@ -104,10 +104,11 @@ Public Class CErrorManager
 
 
         Dim y As CWriteToFile
-        ' TrimStart removes every leading C, c, colon and backslash, so "c:\DebuggingOutput.txt"
+        ' A leading C: drive and any leading backslashes are removed, so "c:\DebuggingOutput.txt"
         ' becomes "DebuggingOutput.txt" under ErrorDirectory. If ErrorDirectory is empty,
         ' Path.Combine returns the bare name, which resolves against the current directory.
-        File_Name = System.IO.Path.Combine(strDirectory, strFile.TrimStart("C"c, "c"c, ":"c, "\"c))
+        If strFile.StartsWith("c:", StringComparison.OrdinalIgnoreCase) Then strFile = strFile.Substring(2)
+        File_Name = System.IO.Path.Combine(strDirectory, strFile.TrimStart("\"c))
         y = New CWriteToFile(strToWrite, File_Name)
     End Sub
 End Class
