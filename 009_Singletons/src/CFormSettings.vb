@@ -19,9 +19,12 @@ Public Class CFormSettings
         ' the form will minimize on loading which is kinda wierd !
         If aForm.WindowState <> FormWindowState.Minimized Then
             WindowState = aForm.WindowState
+            Size = aForm.Size
+            Location = aForm.Location
+        Else
+            Size = aForm.RestoreBounds.Size
+            Location = aForm.RestoreBounds.Location
         End If
-        Size = aForm.Size
-        Location = aForm.Location
         ' Also make sure that the form is not smaller than allowed
         If Size.Height < aForm.MinimumSize.Height OrElse Size.Width < aForm.MinimumSize.Width Then
             Size = aForm.MinimumSize
