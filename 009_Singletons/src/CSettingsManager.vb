@@ -60,7 +60,7 @@ Public Class CSettingsManager
     ''' </summary>
     Private Sub New()
         setEmployeePictureLocation = GetSetting(SettingTypes.RaldaTixApplicationDirectory) & "\Photos"
-        setDateFormat = "yyyy\MM\dd HH:mm:ss"
+        setDateFormat = "yyyy\\MM\\dd HH:mm:ss"
         setDefaultTakeOnReader = 254
         setAutoSelectAPB = True
         setAutoSelectLimitedUses = False
