@@ -52,8 +52,11 @@ Public Class CSettingsShared
     Public Shared Sub Persist(ByVal settings As Object, ByVal outputStream As Stream)
         '' close the stream finally
         Dim serializer As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
-        serializer.Serialize(outputStream, settings)
-        outputStream.Close()
+        Try
+            serializer.Serialize(outputStream, settings)
+        Finally
+            outputStream.Close()
+        End Try
     End Sub
 
     Public Shared Function Load(Optional ByVal FileName As String = cFILENAME) As Object
