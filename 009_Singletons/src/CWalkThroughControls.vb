@@ -24,7 +24,7 @@ Public Class CWalkThroughControls
             ' get Type as string
             strControlType = myContainerControl.Controls(j).GetType.ToString.ToLower
 
-            If (strControlType = "system.windows.forms.tabpage" Or strControlType = "system.windows.forms.groupbox" Or strControlType = "system.windows.forms.tabcontrol") And myContainerControl.Controls(j).Controls.Count > 0 Then
+            If (strControlType = "system.windows.forms.tabpage" Or strControlType = "system.windows.forms.groupbox" Or strControlType = "system.windows.forms.tabcontrol" Or TypeOf myContainerControl.Controls(j) Is Panel Or TypeOf myContainerControl.Controls(j) Is SplitContainer Or TypeOf myContainerControl.Controls(j) Is UserControl) And myContainerControl.Controls(j).Controls.Count > 0 Then
                 ' Recourse into itself if it is container
                 WalkThroughAllControlsInAContainer(myContainerControl.Controls(j))
             Else
