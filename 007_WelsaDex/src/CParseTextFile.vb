@@ -292,7 +292,7 @@ Public Class CParseTextFile
 
     Public Property MaximumAddress() As Integer
         Get
-            If _Properties("ADDRESSMAX") <> String.Empty Then
+            If CStr(_Properties("ADDRESSMAX")) <> String.Empty Then
                 Return FormatString(_Properties("ADDRESSMAX"))
             Else
                 Return Nothing
@@ -310,7 +310,7 @@ Public Class CParseTextFile
     Public Property PerformErase() As Boolean
         Get
             ' Defaults to True when the file gives no value.
-            If _Properties("PERFORMERASE") <> String.Empty Then
+            If CStr(_Properties("PERFORMERASE")) <> String.Empty Then
                 Return FormatString(_Properties("PERFORMERASE"))
             Else
                 Return True
@@ -327,7 +327,7 @@ Public Class CParseTextFile
 
     Public Property Voltage() As Byte
         Get
-            If _Properties("VOLTAGE") <> String.Empty Then
+            If CStr(_Properties("VOLTAGE")) <> String.Empty Then
                 ' Converted to Byte, so text above 255 or non-numeric text throws.
                 Return FormatString(_Properties("VOLTAGE"))
             Else
