@@ -289,7 +289,7 @@ Public Class CSortableListView
     ''' </summary>
     Public Function SearchForItemByTag(ByVal Tag As Integer) As System.Windows.Forms.ListViewItem
         For Each itm As System.Windows.Forms.ListViewItem In Me.Items
-            If itm.Tag = Tag Then
+            If (itm.Tag Is Nothing OrElse TypeOf itm.Tag Is System.IConvertible) AndAlso itm.Tag = Tag Then
                 Return itm
             End If
         Next
