@@ -1062,12 +1062,13 @@ Imports Singletons.CErrorManager
 	''' failure. If the failure comes before the flag is cleared, SyncToDatabase stays set.
 	''' </summary>
 	Public Overrides Sub WriteInfoToReadersTable()
+		Dim rsTable As CRecordSet = Nothing
 		Try
 
 			Dim NewRecord As Boolean = False
 			Dim DbMngr As CDatabaseManager = CDatabaseManager.GetInstance
 			Dim UpdateRecord As Boolean = False
-			Dim rsTable As CRecordSet = DbMngr.GetRecordSet
+			rsTable = DbMngr.GetRecordSet
 			Dim SqlQuery As String = "Select * from readers where " & DBFieldName.ID.ToString & "=" & Me.ID(CThreadSafeMember.ChangeSourceEnum.NotSet)
 
 			' A static cursor is needed so that RecordCount gives the real row count. A
@@ -1111,6 +1112,7 @@ Imports Singletons.CErrorManager
 			rsTable = Nothing
 
 		Catch ex As System.Exception
+			If rsTable IsNot Nothing Then rsTable.Close()
 			CErrorManager.WriteToFile(ex.Message & vbNewLine & ex.StackTrace, "c:\WriteInfoToReadersTable.txt")
 		End Try
 
