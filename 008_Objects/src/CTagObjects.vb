@@ -85,11 +85,14 @@ Public Class CTagObjects
     Private Sub CheckExpiry(ByVal state As Object)
         Try
             If Me.Instantiated Then
+                AcquireReaderLock("CheckExpiry")
                 For Each objTagObject In _slTagObjects.Values
                     objTagObject.CheckExpiry()
                 Next
             End If
         Catch ex As Exception
+        Finally
+            ReleaseReaderLock("CheckExpiry")
         End Try
     End Sub
     ''' <summary>
