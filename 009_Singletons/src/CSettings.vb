@@ -37,12 +37,15 @@ Public Class CSettings
     End Sub
 
     Protected Sub Persist(ByVal _Object As Object, ByVal outputStream As Stream)
-        ' Need object so we can serialize
-        Dim x As New XmlSerializer(_Object.GetType)
+        Try
+            ' Need object so we can serialize
+            Dim x As New XmlSerializer(_Object.GetType)
 
-        x.Serialize(outputStream, _Object)
-        '' close the stream finally
-        outputStream.Close()
+            x.Serialize(outputStream, _Object)
+        Finally
+            '' close the stream finally
+            outputStream.Close()
+        End Try
     End Sub
 
 
