@@ -20,10 +20,9 @@ Public Class CFrameReturnerThreadedThreadPool
 #Region "Class Variables"
 
     ''' <summary>
-    ''' _FrameQueue and _Running are Shared, so all instances use one queue and one flag, and each
-    ''' new instance replaces the queue with an empty one.
+    ''' _FrameQueue and _Running are per instance, so each instance has its own queue and flag.
     ''' </summary>
-    Private Shared _FrameQueue As CThreadSafeQueue
+    Private _FrameQueue As CThreadSafeQueue
     Private _isCancelled As New CThreadSafeBoolean(False)
 
 #End Region
@@ -120,7 +119,7 @@ Public Class CFrameReturnerThreadedThreadPool
 #Region "Private Fields"
 
     Private commPort As Integer = 0
-    Private Shared _Running As CThreadSafeBoolean
+    Private _Running As CThreadSafeBoolean
 
 #End Region
 
