@@ -333,5 +333,12 @@ Public Class DeviceInterfaceTests
         Assert.True(complete.SendingSuccessful)
         Assert.Equal(Host.Hex(lines), _Bus.Devices.Target(9).Lines)
         Assert.Empty(_Bus.Devices.Target(10).Lines)
+
+        ' An empty list locks the bootloader and unlocks it again.
+        complete = Nothing
+        device.SendData(New ArrayList, Nothing)
+        Assert.True(TestEnvironment.WaitFor(Function() complete IsNot Nothing, 30000))
+        Assert.True(complete.SendingSuccessful)
+        Assert.False(_Bus.Devices.Target(10).Locked)
     End Sub
 End Class

@@ -197,6 +197,9 @@ Public Class FilterTests
             Assert.Equal("{readers.readername}=""Front door""", filter.GetCrystalSelectionString)
             Assert.True(panel.Controls("butRemove0").Visible)
             Assert.Equal("Done", CType(panel.Controls("ddlJoiningOperator0"), ComboBox).Text)
+            ' The last row stays when its remove button is clicked.
+            CType(panel.Controls("butRemove0"), Button).PerformClick()
+            Assert.Equal("{readers.readername}=""Front door""", filter.GetCrystalSelectionString)
         End Using
     End Sub
 End Class

@@ -51,6 +51,8 @@ Public Class TimePeriodTests
                 Assert.True(office.AllowAccess(New Date(2026, 3, 1, 9, 0, 0)))
                 Assert.False(periods.TimePeriod(annual.ID).AllowAccess(New Date(2031, 12, 25, 12, 0, 0)))
                 Assert.True(periods.TimePeriod(annual.ID).AllowAccess(New Date(2031, 12, 28, 12, 0, 0)))
+                ' A bound on 29 February still decides in a year without one.
+                Assert.True(Period(PeriodType.Annual, "Leap day", New Date(2024, 2, 29), New Date(2024, 3, 2), CTimePeriodBase.PreventAllowAccessEnum.Allow).AllowAccess(New Date(2027, 3, 1, 12, 0, 0)))
                 Assert.True(periods.TimePeriod(onceOff.ID).AllowAccess(New Date(2026, 3, 1, 12, 0, 0)))
                 Assert.False(periods.TimePeriod(onceOff.ID).AllowAccess(New Date(2027, 3, 1, 12, 0, 0)))
 

@@ -37,6 +37,12 @@ Public Class FrameTests
         Dim unsummed As New CFrame(onWire.GetByteArray(0, 7))
         unsummed.AppendByte(&HBD)
         Assert.Equal(&H5C, CInt(unsummed.XORChecksum(0, -1, 1)))
+        ' The last word can be set, and hex strings are added as bytes.
+        Dim words As New CFrame(New Byte() {1, 2, 3, 4})
+        words.SetSpecificWord(&HABCD, 2, 2)
+        words.AddRange(New String() {"0A", "FF"})
+        Assert.Equal("01 02 AB CD 0A FF", words.PrintHexBytes(" "))
+        Assert.Equal("1.02:03:04", VariousFunctions.TimeSpanToString(New TimeSpan(1, 2, 3, 4)))
 
         Assert.Equal(40, CInt(Bytes.SetBits(5, 5, 3)))
         Assert.Equal(8, CInt(Bytes.SetBits(3, True)))
@@ -71,6 +77,7 @@ Public Class CommandBuildTests
 
         Assert.Equal("80 01 11 22 33 44 00 00 00 05", Sent(New CComConnectToController(&H11223344, 5, True)))
         Assert.Equal("80 00", Sent(New CComConnectToController(-1)))
+        Assert.Equal(5L, New CComConnectToController(&H11223344, 5, True).Counter)
         Assert.Equal("89 01", Sent(New CComSynchroniseSystemSettings(True, False)))
         Dim blankSlot As String = Sent(New CComSynchroniseTag(5))
         Assert.Equal("82 05 00 " & String.Join(" ", Enumerable.Repeat("FF", 58)), blankSlot)
@@ -133,6 +140,7 @@ Public Class FactoryTests
         Assert.Equal(1, Assert.IsType(Of CComTurnAlarmsOn)(CFactory.CreateCommands(Wire.Frame(5, &H1B, 1))).HeadAddress)
         Assert.IsType(Of CComTurnAlarmsOff)(CFactory.CreateCommands(Wire.Frame(5, &H1C, 1)))
         Assert.IsType(Of CComBootloaderTargetBootup)(CFactory.CreateCommands(Wire.Frame(5, &HC0, 1)))
+        Assert.Equal(CComBootloaderTargetBootup.DeviceStatusEnum.DeviceOn, Assert.IsType(Of CComBootloaderTargetBootup)(CFactory.CreateCommands(Wire.Frame(5, &HC0, 1, &H32))).DeviceStatus)
         Assert.IsType(Of CComBootloaderEraseEntireProgramMemory)(CFactory.CreateCommands(Wire.Frame(5, &HD7)))
         Assert.IsType(Of CComNullCommand)(CFactory.CreateCommands(Wire.Frame(5, &H7F)))
     End Sub

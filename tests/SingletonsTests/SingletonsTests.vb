@@ -60,6 +60,10 @@ Public Class FormPlacementTests
         CSettingsShared.Persist(widths, "widths.bin")
         Assert.Equal(widths, CSettingsShared.Load("widths.bin"))
         Assert.Null(CSettingsShared.Load("missing.bin"))
+        ' A save that fails leaves the file free for the next one.
+        Assert.Throws(Of ApplicationException)(Sub() CSettingsShared.Persist(New ArrayList From {New Control}, "widths.bin"))
+        CSettingsShared.Persist(widths, "widths.bin")
+        Assert.Equal(widths, CSettingsShared.Load("widths.bin"))
     End Sub
 End Class
 
@@ -90,6 +94,8 @@ Public Class ErrorReportTests
 
             CErrorManager.WriteToFile("a plain line", "c:\Sync.txt")
             Assert.NotNull(WaitForLine(Path.Combine(folder, "Sync.txt"), "a plain line"))
+            CErrorManager.WriteToFile("a c line", "c:\CommsLog.txt")
+            Assert.NotNull(WaitForLine(Path.Combine(folder, "CommsLog.txt"), "a c line"))
         Finally
             CSettingsManager.GetInstance.SaveSetting(CSettingsManager.SettingTypes.ErrorDirectory, "")
         End Try
@@ -157,6 +163,11 @@ Public Class HelperTests
             Dim walker As New CWalkThroughControls(form)
             Assert.Equal(3, walker.ArrayOfControls.Count)
             Assert.Equal(New String() {"TextBox", "CheckBox", "ComboBox"}, Enumerable.Range(0, 3).Select(Function(i) walker.getControlType(i)).ToArray)
+            ' Controls inside a panel are collected too.
+            Dim panel As New Panel
+            panel.Controls.Add(New TextBox)
+            form.Controls.Add(panel)
+            Assert.Equal(4, New CWalkThroughControls(form).ArrayOfControls.Count)
         End Using
     End Sub
 End Class

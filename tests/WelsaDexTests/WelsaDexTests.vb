@@ -97,6 +97,8 @@ Public Class UpgradeFileTests
         With read.Parser
             Assert.Equal("No Product information found in file.", .ProductCode)
             Assert.Equal(0, .MinimumAddress)
+            .MinimumAddress = 4096
+            Assert.Equal(4096, .MinimumAddress)
             Assert.True(.PerformErase)
             Assert.Equal(50, CInt(.Voltage))
             Assert.Empty(.GetArrayList)
