@@ -295,16 +295,9 @@ Imports Singletons
 
             CType(rs, ADODB.RecordsetClass).Update()
 
-            ' The new row's ID is taken as the largest ID in the table after the insert.
+            ' The new row's ID is the one the database gave this insert, read back into the row.
             If bNew Then
-                Dim rsMax As DatabaseManager.CRecordSet
-                rsMax = database.GetRecordSet
-
-                rsMax.Open("Select max(id) as maxID from TimePeriods", database.getConnection, 3, 1)
-                Me.ID = CInt(rsMax.FieldValue("maxID", Nothing))
-                rsMax.Close()
-                rsMax = Nothing
-
+                Me.ID = CInt(rs.FieldValue("ID", Nothing))
             End If
             Return True
 

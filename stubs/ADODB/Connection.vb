@@ -45,6 +45,22 @@ Public Class Connection
         End Using
     End Sub
 
+    ''' <summary>Runs an INSERT and returns the value the database generated for Key, read on the same connection.</summary>
+    Friend Function ExecuteInsert(ByVal CommandText As String, ByVal Values As IList(Of Object), ByVal Key As String) As Object
+        Using db = Borrow()
+            Dim mySql As Boolean = TypeOf db Is MySqlConnector.MySqlConnection
+            Using command = Provider.CreateCommand(db, CommandText & If(mySql, "", " returning " & Key), Values)
+                Try
+                    If Not mySql Then Return command.ExecuteScalar()
+                    command.ExecuteNonQuery()
+                    Return CType(command, MySqlConnector.MySqlCommand).LastInsertedId
+                Catch ex As Exception
+                    Throw Provider.AsComException(ex)
+                End Try
+            End Using
+        End Using
+    End Function
+
     ''' <summary>A pooled ADO.NET connection for one operation; the connection must be open.</summary>
     Friend Function Borrow() As Common.DbConnection
         If _State <> ObjectStateEnum.adStateOpen Then Throw New COMException("Operation is not allowed when the object is closed.", &H800A0E78)

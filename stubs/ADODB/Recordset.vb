@@ -210,8 +210,11 @@ Public Class RecordsetClass
         Dim sql As String
         Dim written = Enumerable.Range(0, Columns.Count).Where(Function(i) Columns(i).BaseName <> "" OrElse _Table IsNot Nothing).ToList
         Dim changed = written.Where(Function(i) Not Object.Equals(row.Values(i), row.Original(i))).ToList
+        ' A key column left out of a new row is filled by the database; its value is read back.
+        Dim generated As Integer = -1
         If row.IsNew Then
             If changed.Count = 0 Then Throw New COMException("No values were given for the new row.", &H80004005)
+            generated = written.Where(Function(i) Columns(i).IsKey AndAlso Not changed.Contains(i)).DefaultIfEmpty(-1).First
             sql = "insert into " & _Table & " (" & String.Join(", ", changed.Select(Function(i) ColumnName(i))) & ") values (" & String.Join(", ", changed.Select(Function(i) "?")) & ")"
             values.AddRange(changed.Select(Function(i) Field.ToDatabase(row.Values(i), Columns(i).AdoType)))
         Else
@@ -234,7 +237,11 @@ Public Class RecordsetClass
             Next
             sql &= " where " & String.Join(" and ", conditions)
         End If
-        connection.ExecuteNonQuery(sql, values)
+        If generated >= 0 Then
+            row.Values(generated) = If(connection.ExecuteInsert(sql, values, ColumnName(generated)), DBNull.Value)
+        Else
+            connection.ExecuteNonQuery(sql, values)
+        End If
         row.Original = CType(row.Values.Clone, Object())
         row.IsNew = False
         row.IsChanged = False
