@@ -69,7 +69,7 @@ Public Class CParseTextFile
                     'File was read but some of the data was incorrectly read
                     _alData.Clear()
                     _Properties.Clear()
-                    test.Clear()
+                    _UnparsedData.Clear()
                     _rtbText = Nothing
                     _UpgradeInfo = Nothing
                     maxAttempts -= 1
@@ -83,7 +83,7 @@ Public Class CParseTextFile
 #End Region
 
 
-    Private test As New System.Collections.Specialized.StringCollection
+    Private _UnparsedData As New System.Collections.Specialized.StringCollection
 
     Public Sub ReadProperties()
         Dim s As New IO.StreamReader(_FileName)
@@ -120,14 +120,14 @@ Public Class CParseTextFile
         line = s.ReadLine
         While line IsNot Nothing
             ' Semicolons are stripped, and every remaining line is kept, including empty ones.
-            test.Add(line.Replace(";", ""))
+            _UnparsedData.Add(line.Replace(";", ""))
 
             line = s.ReadLine
         End While
 
         ' Reports the number of data lines. It is not raised when the data section is empty.
-        If test.Count > 0 Then
-            RaiseEvent SetFileLength(test.Count)
+        If _UnparsedData.Count > 0 Then
+            RaiseEvent SetFileLength(_UnparsedData.Count)
         End If
 
         Finally
@@ -139,7 +139,7 @@ Public Class CParseTextFile
 
     Public ReadOnly Property GetUnparsedData() As System.Collections.Specialized.StringCollection
         Get
-            Return test
+            Return _UnparsedData
         End Get
     End Property
 
@@ -147,7 +147,7 @@ Public Class CParseTextFile
         ReadProperties()
         Dim cf As CFrame
         Try
-            For Each line As String In test
+            For Each line As String In _UnparsedData
 
                 ' Splits on single spaces, so two spaces in a row produce an empty field.
                 cf = New CFrame(line.Split(CType(" ", Char())))
