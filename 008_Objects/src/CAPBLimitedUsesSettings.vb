@@ -7,7 +7,7 @@ Option Explicit On
 Public Class CAPBLimitedUsesSettings
 
     Private _LUCounter As Integer            '3 bits, 0-7 (1-8 actual)
-    Private _FreeFallStructured As Boolean     '0 = Free-Fall, 1 = Structured
+    Private _FreeFallStructured As Boolean     '1 = Free-Fall, 0 = Structured
     Private _APBInOut As Boolean           '0 = In/Unload, 1 = Do Not
     Private _APBZone As Byte           '3 bits, 0-7
 
