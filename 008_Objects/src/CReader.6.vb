@@ -396,7 +396,7 @@ Partial Public Class CReader : Inherits CObject
         Set(ByVal Value As Byte)
             If _Relay1Time Is Nothing Then Exit Property
             ' A value outside the bound is ignored without error, and the previous setting stays.
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Relay1TimeDefaults.HighValue Then
                 _Relay1Time.SetValue(Value, ChangeSource)
             End If
         End Set
@@ -414,7 +414,7 @@ Partial Public Class CReader : Inherits CObject
         End Get
         Set(ByVal Value As Byte)
             If _Door1OpenAllowedTime Is Nothing Then Exit Property
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Door1OpenAllowedTimeDefaults.HighValue Then
                 _Door1OpenAllowedTime.SetValue(Value, ChangeSource)
             End If
         End Set
@@ -428,7 +428,7 @@ Partial Public Class CReader : Inherits CObject
         End Get
         Set(ByVal Value As Byte)
             If _Door1HoldOffTime Is Nothing Then Exit Property
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Door1HoldOffTimeDefaults.HighValue Then
                 _Door1HoldOffTime.SetValue(Value, ChangeSource)
             End If
         End Set
@@ -442,7 +442,7 @@ Partial Public Class CReader : Inherits CObject
         End Get
         Set(ByVal Value As Byte)
             If _Door1OpenPreWarnTime Is Nothing Then Exit Property
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Door1OpenPreWarnTimeDefaults.HighValue Then
                 _Door1OpenPreWarnTime.SetValue(Value, ChangeSource)
             End If
         End Set
@@ -457,7 +457,7 @@ Partial Public Class CReader : Inherits CObject
         End Get
         Set(ByVal Value As Byte)
             If _Door1OpenAlarmTime Is Nothing Then Exit Property
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Door1OpenAlarmTimeDefaults.HighValue Then
                 _Door1OpenAlarmTime.SetValue(Value, ChangeSource)
             End If
         End Set
@@ -471,7 +471,7 @@ Partial Public Class CReader : Inherits CObject
         End Get
         Set(ByVal Value As Byte)
             If _Door1ForcedAlarmTime Is Nothing Then Exit Property
-            If Value >= 0 And Value <= Me.ComputerAddress Then
+            If Value >= 0 And Value <= Door1ForcedAlarmTimeDefaults.HighValue Then
                 _Door1ForcedAlarmTime.SetValue(Value, ChangeSource)
             End If
         End Set
