@@ -115,7 +115,7 @@ Imports Singletons
         Dim rs As CRecordSet
         Try
             rs = GetRecordSet
-            rs.Open("Select * from settingsnum where settingname = 'DB_Version'", getConnection, 2, 3)
+            rs.Open("Select * from settingsnum where settingname = 'DB_Version'", getConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
             If rs.RecordCount = 0 Then
                 UpdateDBVersion(0)
                 Return 0
@@ -128,7 +128,7 @@ Imports Singletons
     End Function
     Private Function UpdateDBVersion(ByVal newVersion As Integer) As Integer
         Dim rs As CRecordSet = GetRecordSet
-        rs.Open("Select * from settingsnum where settingname = 'DB_Version'", getConnection, 2, 3)
+        rs.Open("Select * from settingsnum where settingname = 'DB_Version'", getConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
         If rs.RecordCount = 0 Then
             rs.AddNew()
             rs("SettingName") = "DB_Version"

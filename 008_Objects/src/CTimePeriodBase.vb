@@ -50,7 +50,7 @@ Imports Singletons
 
         Dim rs As DatabaseManager.CRecordSet = DatabaseManager.CDatabaseManager.GetInstance.GetRecordSet
         With rs
-            .Open("Select * from timeperiods where id=" & ID, Nothing, 0, 1)
+            .Open("Select * from timeperiods where id=" & ID, Nothing, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly)
             Me.Instantiate(rs:=rs)
 
             .Close()
@@ -242,7 +242,7 @@ Imports Singletons
 
         Try
             rsTP = DatabaseManager.CDatabaseManager.GetInstance.GetRecordSet()
-            rsTP.Open("Select * from TimePeriods where id=" & ID, CType(rsTP, ADODB.RecordsetClass).ActiveConnection, 1, 1)
+            rsTP.Open("Select * from TimePeriods where id=" & ID, rsTP.ActiveConnection, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             TmePriod = CTimePeriodBase.Initialise(rsTP)
         Finally
             rsTP.Close()
@@ -271,10 +271,10 @@ Imports Singletons
             rs = database.GetRecordSet()
             bNew = False
 
-            rs.Open("Select * from TimePeriods where ID=" & ID, CType(rs, ADODB.RecordsetClass).ActiveConnection, 0, 3)
+            rs.Open("Select * from TimePeriods where ID=" & ID, rs.ActiveConnection, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockOptimistic)
 
             If rs.RecordCount() = 0 Then
-                CType(rs, ADODB.RecordsetClass).AddNew()
+                rs.AddNew()
                 bNew = True
             End If
 
@@ -293,7 +293,7 @@ Imports Singletons
             ' Subclasses write their own columns here, before Update commits the row.
             SetAnyOtherValues(rs:=rs)
 
-            CType(rs, ADODB.RecordsetClass).Update()
+            rs.Update()
 
             ' The new row's ID is the one the database gave this insert, read back into the row.
             If bNew Then

@@ -23,7 +23,7 @@
 
         Dim rs As DatabaseManager.CRecordSet = database.GetRecordSet
         With rs
-            .Open("Select * from timeperiods", database.getConnection, 3, 1)
+            .Open("Select * from timeperiods", database.getConnection, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
             While Not .EOF
                 Dim TP As CTimePeriodBase
                 ' The factory returns Nothing for a row whose TimePeriodType matches no known
