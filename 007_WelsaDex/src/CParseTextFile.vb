@@ -89,46 +89,45 @@ Public Class CParseTextFile
         Dim s As New IO.StreamReader(_FileName)
         Try
 
+            Dim line As String = s.ReadLine
+            Dim key As String = "HglajdD213"
 
-        Dim line As String = s.ReadLine
-        Dim key As String = "HglajdD213"
-
-        'Upgrade information
-        While line IsNot Nothing AndAlso line <> "»»»»"
-            If line <> String.Empty Then
-                _UpgradeInfo += line
-            End If
-            line = s.ReadLine
-        End While
-
-        line = s.ReadLine
-        While line IsNot Nothing AndAlso line <> "»»»»"
-            If line <> String.Empty Then
-                line = EncryptDecrypt.Decrypt(line, key)
-                If line.StartsWith("»") Then
-                    ' For example, a decrypted line »Voltage: "33" gives key VOLTAGE and value 33.
-                    ' Only the text between the first and second colon is kept. A line without a
-                    ' colon throws IndexOutOfRangeException, and a repeated key throws from
-                    ' Hashtable.Add.
-                    Dim parts() As String = line.Split(CType(":", Char()))
-                    _Properties.Add(parts(0).Trim(" "c, "»"c, """"c).ToUpper, parts(1).Trim(" "c, "»"c, """"c))
+            'Upgrade information
+            While line IsNot Nothing AndAlso line <> "»»»»"
+                If line <> String.Empty Then
+                    _UpgradeInfo += line
                 End If
+                line = s.ReadLine
+            End While
+
+            line = s.ReadLine
+            While line IsNot Nothing AndAlso line <> "»»»»"
+                If line <> String.Empty Then
+                    line = EncryptDecrypt.Decrypt(line, key)
+                    If line.StartsWith("»") Then
+                        ' For example, a decrypted line »Voltage: "33" gives key VOLTAGE and value 33.
+                        ' Only the text between the first and second colon is kept. A line without a
+                        ' colon throws IndexOutOfRangeException, and a repeated key throws from
+                        ' Hashtable.Add.
+                        Dim parts() As String = line.Split(CType(":", Char()))
+                        _Properties.Add(parts(0).Trim(" "c, "»"c, """"c).ToUpper, parts(1).Trim(" "c, "»"c, """"c))
+                    End If
+                End If
+                line = s.ReadLine
+            End While
+
+            line = s.ReadLine
+            While line IsNot Nothing
+                ' Semicolons are stripped, and every remaining line is kept, including empty ones.
+                _UnparsedData.Add(line.Replace(";", ""))
+
+                line = s.ReadLine
+            End While
+
+            ' Reports the number of data lines. It is not raised when the data section is empty.
+            If _UnparsedData.Count > 0 Then
+                RaiseEvent SetFileLength(_UnparsedData.Count)
             End If
-            line = s.ReadLine
-        End While
-
-        line = s.ReadLine
-        While line IsNot Nothing
-            ' Semicolons are stripped, and every remaining line is kept, including empty ones.
-            _UnparsedData.Add(line.Replace(";", ""))
-
-            line = s.ReadLine
-        End While
-
-        ' Reports the number of data lines. It is not raised when the data section is empty.
-        If _UnparsedData.Count > 0 Then
-            RaiseEvent SetFileLength(_UnparsedData.Count)
-        End If
 
         Finally
             s.Close()

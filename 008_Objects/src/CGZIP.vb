@@ -33,22 +33,22 @@ Public Class CGZip
   
     Public Shared Sub CompressFile(ByVal path As String)
         Using sourceFile As FileStream = File.OpenRead(path)
-        Dim destinationFile As FileStream = File.Create(path + ".gz")
+            Dim destinationFile As FileStream = File.Create(path + ".gz")
 
-        ' The whole file is read into memory, so its length must fit in an Integer.
-        Dim buffer(CInt(sourceFile.Length) - 1) As Byte
-        sourceFile.Read(buffer, 0, buffer.Length)
+            ' The whole file is read into memory, so its length must fit in an Integer.
+            Dim buffer(CInt(sourceFile.Length) - 1) As Byte
+            sourceFile.Read(buffer, 0, buffer.Length)
 
-        ' Disposing the GZipStream also closes destinationFile, which makes the Close below
-        ' redundant.
-        Using output As GZipStream = New GZipStream(destinationFile, _
-                CompressionMode.Compress)
-            output.Write(buffer, 0, buffer.Length)
-        End Using
+            ' Disposing the GZipStream also closes destinationFile, which makes the Close below
+            ' redundant.
+            Using output As GZipStream = New GZipStream(destinationFile, _
+                    CompressionMode.Compress)
+                output.Write(buffer, 0, buffer.Length)
+            End Using
 
-        ' Close the files.
-        sourceFile.Close()
-        destinationFile.Close()
+            ' Close the files.
+            sourceFile.Close()
+            destinationFile.Close()
         End Using
     End Sub 'CompressFile()
 

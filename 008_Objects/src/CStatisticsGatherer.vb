@@ -25,21 +25,21 @@ Public Class CStatisticsGatherer
     Private Sub aTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Dim Key As Object
         SyncLock ldStatistics
-        For Each Key In New ArrayList(ldStatistics.Keys)
-            ldStatistics.Item(Key) = CLng(0)
-        Next
-        'reset the start time
-        StartTime = Now
+            For Each Key In New ArrayList(ldStatistics.Keys)
+                ldStatistics.Item(Key) = CLng(0)
+            Next
+            'reset the start time
+            StartTime = Now
         End SyncLock
     End Sub
 
     Private Sub IncrementStatsTable(ByVal Key As String)
         SyncLock ldStatistics
-        If ldStatistics.Contains(Key) Then
-            ldStatistics.Item(Key) += 1
-        Else
-            ldStatistics.Item(Key) = CLng(1)
-        End If
+            If ldStatistics.Contains(Key) Then
+                ldStatistics.Item(Key) += 1
+            Else
+                ldStatistics.Item(Key) = CLng(1)
+            End If
         End SyncLock
     End Sub
 
@@ -66,20 +66,20 @@ Public Class CStatisticsGatherer
     Private Function GetTotal() As Long
         Dim intVal As Integer
         SyncLock ldStatistics
-        For Each intval In ldStatistics.Values
-            GetTotal += intval
-        Next
+            For Each intval In ldStatistics.Values
+                GetTotal += intval
+            Next
         End SyncLock
     End Function
 
     Public Function GetCommandStats(ByVal myCommandStat As CommandStatsEnum) As Double
         SyncLock ldStatistics
-        If ldStatistics.Contains(myCommandStat.ToString.ToUpper) Then
-            Return Math.Round(ldStatistics(myCommandStat.ToString.ToUpper) / Now.Subtract(StartTime).TotalSeconds, 2)
-        ElseIf myCommandStat = CommandStatsEnum.Total Then
-            Dim dblTotal As Double = GetTotal()
-            Return Math.Round(dblTotal / Now.Subtract(StartTime).TotalSeconds, 2)
-        End If
+            If ldStatistics.Contains(myCommandStat.ToString.ToUpper) Then
+                Return Math.Round(ldStatistics(myCommandStat.ToString.ToUpper) / Now.Subtract(StartTime).TotalSeconds, 2)
+            ElseIf myCommandStat = CommandStatsEnum.Total Then
+                Dim dblTotal As Double = GetTotal()
+                Return Math.Round(dblTotal / Now.Subtract(StartTime).TotalSeconds, 2)
+            End If
         End SyncLock
         Return 0
     End Function
