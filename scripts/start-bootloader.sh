@@ -9,7 +9,7 @@ cd "$(dirname "$0")/.."
 port=${1:-COM 7}
 bus=${BUS:-/tmp/bus}
 export MONO_REGISTRY_PATH=${MONO_REGISTRY_PATH:-/tmp/registry}
-for project in 001_Bootloader/src stubs/DeviceStandIn examples/SingletonsExample; do dotnet build -nologo -v q "$project" > /dev/null; done
+for project in Bootloader/src stubs/DeviceStandIn examples/SingletonsExample; do dotnet build -nologo -v q "$project" > /dev/null; done
 mkdir -p "$bus"
 socat pty,raw,echo=0,link="$bus/com7" pty,raw,echo=0,link="$bus/com7-device" & com=$!
 socat pty,raw,echo=0,link="$bus/usb" pty,raw,echo=0,link="$bus/usb-device" & usb=$!
@@ -18,4 +18,4 @@ mono stubs/DeviceStandIn/bin/Debug/net48/DeviceStandIn.exe "$bus/com7-device" "$
 trap 'kill $standin $com $usb' EXIT
 export OPENNETCF_COM7=$bus/com7 WINUSBNET_DEVICE=$bus/usb
 mono examples/SingletonsExample/bin/Debug/net48/SingletonsExample.exe CommPort "$port" > /dev/null
-mono 001_Bootloader/src/bin/Debug/net48/Bootloader.exe
+mono Bootloader/src/bin/Debug/net48/Bootloader.exe
