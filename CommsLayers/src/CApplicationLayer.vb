@@ -330,10 +330,10 @@ Public Class CApplicationLayer
             End If
             ' A signalled wait can still carry no reply command. This is treated the same as a
             ' timeout.
-            Dim XX As CCommandFrame = AckCommands.Item(mySequenceNumber).ReplyCommand
-            If XX IsNot Nothing Then
+            Dim ReceivedReply As CCommandFrame = AckCommands.Item(mySequenceNumber).ReplyCommand
+            If ReceivedReply IsNot Nothing Then
                 myReturnValue = AppLayerMessages.Success
-                ReplyCommand = XX
+                ReplyCommand = ReceivedReply
             Else
                 myReturnValue = AppLayerMessages.No_Reply_Received
                 ' if no reply, then need to reset the sequence number gien to this command to

@@ -233,16 +233,16 @@ Public MustInherit Class CDataLinkLayerNew
                     If alInputBuffer.XORChecksum(myPos - 1, myLength + (5 * WordWidth), 1) = 0 Then
                         ' Copies length + 6 bytes starting at the header, e.g. 10 bytes for length
                         ' 4.
-                        Dim x() As Byte = alInputBuffer.GetByteArray(myPos - 1, myLength + (5 * WordWidth) + 1)
-                        Dim xx As CFrame = New CFrame(x)
+                        Dim FrameBytes() As Byte = alInputBuffer.GetByteArray(myPos - 1, myLength + (5 * WordWidth) + 1)
+                        Dim ReceivedFrame As CFrame = New CFrame(FrameBytes)
                         'Only put into Array when the Address resides in the list of the specific object
                         If myAddresses.Contains(CLng(alInputBuffer.GetByte(myPos + 1))) Then
                             'Bleibt innerhalb der Schleife! Hier wird der Hüllrahmen verifiziert. Dieser ist wichtig, 
                             'um nicht den Datenstrom durcheinanderzubringen
-                            If xx.GetByteLength > 70 Then
-                                Singletons.CErrorManager.WriteToFile("Long Frame: " & xx.PrintHexBytes(" "), "C:\Sync.txt")
+                            If ReceivedFrame.GetByteLength > 70 Then
+                                Singletons.CErrorManager.WriteToFile("Long Frame: " & ReceivedFrame.PrintHexBytes(" "), "C:\Sync.txt")
                             End If
-                            myQueue.Enqueue(xx)
+                            myQueue.Enqueue(ReceivedFrame)
                         End If
                         ' Runs for every valid frame, including ones for other addresses, and also
                         ' drops any unmatched bytes before it. For length 4 at myPos 1, the bytes
