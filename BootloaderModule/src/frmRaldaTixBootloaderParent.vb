@@ -209,9 +209,9 @@ Partial Public Class frmRaldaTixBootloaderParent
         Me.Invoke(New MethodInvoker(Sub() Me.ProgressBar.Minimum = 0))
         btnClearSendInfo_Click(Nothing, Nothing)
         Dim tmpSet As New InvokerBooleanArgument(AddressOf SetOpenClearOnButtonsEnabled)
-        ' Disables the multiple-devices checkbox too, so unchecking it cannot clear the list while
-        ' the loop below walks it.
-        Objects.AsyncHelper.FireAndForget(tmpSet, New Object() {False})
+        ' Disables the multiple-devices checkbox too, and waits for it, so unchecking it cannot
+        ' clear the list while the loop below walks it.
+        tmpSet.Invoke(False)
 
         For Each Address In _MultipleDevices
             StartTime = Now

@@ -23,7 +23,7 @@ Public Class CApplicationLayer
 
     Private WithEvents myDLLLayer As CDataLinkLayerNew
 
-    Private Shared AckCommands As CAckCommands
+    Private AckCommands As CAckCommands
     Private RawDataRequiredLength As New CThreadSafeInteger
     Private RawDataToReturn As New CThreadSafeFrame
 
@@ -57,19 +57,17 @@ Public Class CApplicationLayer
 #End Region
 
     ''' <summary>
-    ''' This is shared by all instances, like AckCommands. Two instances waiting for raw data at
-    ''' once would signal each other.
+    ''' This is shared by all instances. Two instances waiting for raw data at once would signal
+    ''' each other.
     ''' </summary>
     Private Shared RawDataWaitEvent As ManualResetEvent = New ManualResetEvent(False)
 
     ''' <summary>
     ''' Both public constructors run this first, so the baud rate default applies even on the
-    ''' USB path, and a fresh AckCommands table is created.
+    ''' USB path, and the instance gets its own AckCommands table.
     ''' </summary>
     Private Sub New()
         _BaudRate = CDataLinkLayerCommPort.BaudRates.br057600
-        ' AckCommands is shared, so constructing any instance replaces the acknowledgement
-        ' table for every instance.
         AckCommands = New CAckCommands
     End Sub
 

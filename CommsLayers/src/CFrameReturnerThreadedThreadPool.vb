@@ -63,7 +63,7 @@ Public Class CFrameReturnerThreadedThreadPool
 
             'If we get new frames outside of the thread, then start the process of returning them
             'only if the thread is not running already
-            If Not _Running.GetValue Then ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
+            StartReturning()
         Catch Ex As Exception
             ' Errors go to a fixed log file and are not rethrown to the caller.
             WriteToFile(Ex.Message & " » " & Ex.StackTrace, "C:\ServiceErrors.txt")
@@ -82,7 +82,7 @@ Public Class CFrameReturnerThreadedThreadPool
                 _FrameQueue.Enqueue(Value, CThreadSafeMember.ChangeSourceEnum.Neither)
                 'If we get new frames outside of the thread, then start the process of returning them
                 'only if the thread is not running already
-                If Not _Running.GetValue Then ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
+                StartReturning()
             Catch ex As Exception
                 WriteToFile(ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
             End Try
@@ -92,6 +92,18 @@ Public Class CFrameReturnerThreadedThreadPool
 #End Region
 
 #Region "Private Methods"
+
+    ''' <summary>
+    ''' The flag is tested and set under one lock, so two appends start one pass, not two.
+    ''' </summary>
+    Private Sub StartReturning()
+        SyncLock _Running
+            If Not _Running.GetValue Then
+                _Running.SetValue(True, CThreadSafeMember.ChangeSourceEnum.Neither)
+                ThreadPool.QueueUserWorkItem(AddressOf ReturnFrames)
+            End If
+        End SyncLock
+    End Sub
 
     Private Sub ReturnFrames(ByVal state As Object)
         Try
@@ -103,14 +115,18 @@ Public Class CFrameReturnerThreadedThreadPool
                 Dim objFrame As CFrame = _FrameQueue.Dequeue
 
                 ' The listener runs on the pool thread; if it throws, this pass ends and the
-                ' remaining frames wait for the next append.
+                ' remaining frames go to a new pass.
                 If Not objFrame Is Nothing Then OnNewFrameData.Invoke(objFrame)
             End While
         Catch ex As Exception
             WriteToFile(ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
         Finally
-            ' Cleared even after an exception, so the next append can start a new pass.
-            _Running.SetValue(False, CThreadSafeMember.ChangeSourceEnum.Neither)
+            ' Cleared even after an exception, under the lock StartReturning takes, so a frame
+            ' queued after the last count check still starts a new pass.
+            SyncLock _Running
+                _Running.SetValue(False, CThreadSafeMember.ChangeSourceEnum.Neither)
+                If _FrameQueue.Count > 0 AndAlso Not _isCancelled.GetValue Then StartReturning()
+            End SyncLock
         End Try
     End Sub
 

@@ -87,6 +87,7 @@ Imports Singletons
                             MessageBox.Show(ex.Message & ControlChars.NewLine & ex.InnerException.Message, "Raldatix Error!", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.ServiceNotification)
                             If My.Application.Info.AssemblyName.ToUpper = "RALDATIXSERVICE" Then
                                 connectAttempts = 0
+                                Throw ex
                             End If
                         Catch ex As Exception
                             connectAttempts = 0
@@ -95,6 +96,8 @@ Imports Singletons
                     Loop
                 End If
             Catch ex As Exception
+                ' A manager that failed to open is not kept, so the next call tries again.
+                _databaseManager = Nothing
                 Throw ex
             Finally
                 _mu.ReleaseMutex()

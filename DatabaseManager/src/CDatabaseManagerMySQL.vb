@@ -8,12 +8,13 @@ Public Class CDatabaseManagerMySQL
 #Region "Construction"
 
     ''' <summary>
-    ''' Server, database, user and password are fixed here, and no settings are read.
+    ''' Server and database are fixed here. The user and password come from the DB_User and
+    ''' DB_Password registry settings, root with no password when they are not set.
     ''' </summary>
     Protected Overrides Function getConstructionString() As String
         Dim strCString As String
-        Dim strDBUser As String = "root"
-        Dim strDBPassword As String = ""
+        Dim strDBUser As String = Singletons.CSettingsManager.GetRegistrySetting("Database", "DB_User", "root", "")
+        Dim strDBPassword As String = Singletons.CSettingsManager.GetRegistrySetting("Database", "DB_Password", "", "")
         Dim strDBName As String = "tanda"
         Dim strDBServer As String = "tanda"
 

@@ -719,6 +719,10 @@ Public Class CDeviceInterface
         _VersionInfo = VersionInfo
         If pTargetAddress >= 0 Then
             _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, SenderAddress)
+        Else
+            ' With no target nothing is sent, and the transfer ends at once as failed.
+            _Sending = False
+            OnSendingComplete(New SendingCompleteEventArgs("Sending failed: no target address chosen" & vbCrLf, False))
         End If
     End Sub
 
@@ -728,6 +732,9 @@ Public Class CDeviceInterface
         If Me.TargetAddress >= 0 Then
             ' 176 is the sender address used when the caller gives none.
             _DataSender = New CSendData(Data, _AppLayer, Me.TargetAddress, _PerformErase, 176)
+        Else
+            _Sending = False
+            OnSendingComplete(New SendingCompleteEventArgs("Sending failed: no target address chosen" & vbCrLf, False))
         End If
     End Sub
 
@@ -744,7 +751,8 @@ Public Class CDeviceInterface
             ' The assigned value is ignored, so setting False also cancels. Nothing happens unless
             ' a transfer is in progress.
             If _Sending Then
-                _DataSender.Cancel()
+                ' A failed single write can have dropped the sender.
+                If _DataSender IsNot Nothing Then _DataSender.Cancel()
                 _Sending = False
             End If
         End Set

@@ -90,15 +90,14 @@ Public Class CTagReaderRecord
     Public Event RecordChangedSyncToController()
 
     ''' <summary>
-    ''' Offline association, the timed APB fields and the tag number are not in this list, so
-    ''' changing them raises no RecordChangedSyncToController from this record. The same holds for
-    ''' the database handler below.
+    ''' The tag number is not in this list, so changing it raises no RecordChangedSyncToController
+    ''' from this record. The same holds for the database handler below.
     ''' </summary>
-    Private Sub subSyncToController() Handles _AccessAllowed.SyncToController, _APBEnabled.SyncToController, _APBLevel.SyncToController, _APBStructuredFreefall.SyncToController, _APBUpDown.SyncToController, _LastSuccessfulTransactionTime.SyncToController, _LimitedUsesCounter.SyncToController, _LimitedUsesEnabled.SyncToController, _Relay.SyncToController, _TimeLockEnabled.SyncToController, _TimeLockTime.SyncToController, _HeadNumber.SyncToController, _TimeBarringEnabled.SyncToController
+    Private Sub subSyncToController() Handles _AccessAllowed.SyncToController, _APBEnabled.SyncToController, _APBLevel.SyncToController, _APBStructuredFreefall.SyncToController, _APBUpDown.SyncToController, _LastSuccessfulTransactionTime.SyncToController, _LimitedUsesCounter.SyncToController, _LimitedUsesEnabled.SyncToController, _Relay.SyncToController, _TimeLockEnabled.SyncToController, _TimeLockTime.SyncToController, _HeadNumber.SyncToController, _TimeBarringEnabled.SyncToController, _OfflineAssociation.SyncToController, _TimedAPBEnabled.SyncToController, _TimedAPBTime.SyncToController
         RaiseEvent RecordChangedSyncToController()
     End Sub
 
-    Private Sub subSyncToDatabase() Handles _AccessAllowed.SyncToDatabase, _APBEnabled.SyncToDatabase, _APBLevel.SyncToDatabase, _APBStructuredFreefall.SyncToDatabase, _APBUpDown.SyncToDatabase, _LastSuccessfulTransactionTime.SyncToDatabase, _LimitedUsesCounter.SyncToDatabase, _LimitedUsesEnabled.SyncToDatabase, _Relay.SyncToDatabase, _TimeLockEnabled.SyncToDatabase, _TimeLockTime.SyncToDatabase, _HeadNumber.SyncToDatabase, _TimeBarringEnabled.SyncToDatabase
+    Private Sub subSyncToDatabase() Handles _AccessAllowed.SyncToDatabase, _APBEnabled.SyncToDatabase, _APBLevel.SyncToDatabase, _APBStructuredFreefall.SyncToDatabase, _APBUpDown.SyncToDatabase, _LastSuccessfulTransactionTime.SyncToDatabase, _LimitedUsesCounter.SyncToDatabase, _LimitedUsesEnabled.SyncToDatabase, _Relay.SyncToDatabase, _TimeLockEnabled.SyncToDatabase, _TimeLockTime.SyncToDatabase, _HeadNumber.SyncToDatabase, _TimeBarringEnabled.SyncToDatabase, _OfflineAssociation.SyncToDatabase, _TimedAPBEnabled.SyncToDatabase, _TimedAPBTime.SyncToDatabase
         RaiseEvent RecordChangedSyncToDB()
     End Sub
 

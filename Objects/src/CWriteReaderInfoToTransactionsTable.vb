@@ -84,9 +84,9 @@ Public Class CWriteReaderInfoToTransactionsTable
 
             _DBMan.Execute(SDatabase)
         Catch ex
-            ' The error is logged to the file and then rethrown to the caller.
+            ' The error is logged to the file. This runs on its own thread, which has no caller to
+            ' rethrow to.
             CErrorManager.WriteToFile("CWriteReaderInfoToTransactionsTable_WriteInfo: " & ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
-            Throw ex
         End Try
     End Sub
 End Class

@@ -111,9 +111,9 @@ Public Class CWriteToTransactionsTable
             End If
 
         Catch ex As Exception
-            ' The error is logged to the file and then rethrown to the caller.
+            ' The error is logged to the file. This runs on its own thread, which has no caller to
+            ' rethrow to.
             CErrorManager.WriteToFile("WriteInfoToDatabase: " & ex.Message & " » " & ex.StackTrace, "C:\ServiceErrors.txt")
-            Throw ex
         Finally
             If Not RecSet Is Nothing AndAlso RecSet.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RecSet.Close()

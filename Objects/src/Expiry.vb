@@ -154,9 +154,9 @@ Public Class CPeriods
 End Class
 
 Public Class CPeriod
-    Private WithEvents _From As CTimedExpiry
-    Private WithEvents _To As CTimedExpiry
-    Private _Counter As Integer
+    Protected WithEvents _From As CTimedExpiry
+    Protected WithEvents _To As CTimedExpiry
+    Protected _Counter As Integer
     Public Enum PeriodDescriptorEnum
         BeforePeriod = 0
         WithinPeriod = 1
@@ -265,11 +265,11 @@ Public Class CPeriod
     End Sub
 End Class
 
+''' <summary>
+''' The start and end are the base class's, created by it as self-checking expiries.
+''' </summary>
 Public Class CPeriodSelfChecking
     Inherits CPeriod
-    Protected WithEvents _From As CTimedExpirySelfChecking
-    Protected WithEvents _To As CTimedExpirySelfChecking
-    Private _Counter As Integer
 
     Private Sub New()
         MyBase.New()
@@ -284,7 +284,7 @@ Public Class CPeriodSelfChecking
         _Counter = COunter
     End Sub
     Public Sub Start()
-        _From.Start()
-        _To.Start()
+        DirectCast(_From, CTimedExpirySelfChecking).Start()
+        DirectCast(_To, CTimedExpirySelfChecking).Start()
     End Sub
 End Class

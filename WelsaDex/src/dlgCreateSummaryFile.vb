@@ -3,7 +3,13 @@ Public Class dlgCreateSummaryFile
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         Dim Summary As CVersionSummaryCollection
 
-        Summary = CreateSummaryFile(txtSelectedFolder.Text)
+        Try
+            Summary = CreateSummaryFile(txtSelectedFolder.Text)
+        Catch ex As Exception
+            ' A folder that can't be read is reported, and the dialog stays open.
+            MessageBox.Show(ex.Message, "Error!", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
+        End Try
         ' An empty collection is still written out as a summary file.
         If Not Summary Is Nothing Then
             'save it

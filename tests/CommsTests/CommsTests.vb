@@ -143,6 +143,27 @@ Public Class ApplicationLayerTests
     End Sub
 
     <Fact>
+    Public Sub FramesAppendedTogetherAreHandedOnOneAtATimeInOrder()
+        Dim returner As New CFrameReturnerThreadedThreadPool
+        Dim handed As New List(Of Byte)
+        Dim busy As Integer
+        Dim overlapped As Boolean
+        returner.OnNewFrameData = Sub(frame)
+                                      If Interlocked.Increment(busy) > 1 Then overlapped = True
+                                      Thread.Sleep(100)
+                                      SyncLock handed
+                                          handed.Add(frame.GetByte(1))
+                                      End SyncLock
+                                      Interlocked.Decrement(busy)
+                                  End Sub
+        returner.AppendFrame = New CFrame(New Byte() {1})
+        returner.AppendFrame = New CFrame(New Byte() {2})
+        Assert.True(TestEnvironment.WaitFor(Function() handed.Count = 2))
+        Assert.False(overlapped)
+        Assert.Equal(New Byte() {1, 2}, handed)
+    End Sub
+
+    <Fact>
     Public Sub ASendThatFailsIsNoSuccess()
         ' COM6 names no device: writing to it fails inside the send.
         Dim layer As New CApplicationLayer(6, &HFF, True)
@@ -340,5 +361,12 @@ Public Class DeviceInterfaceTests
         Assert.True(TestEnvironment.WaitFor(Function() complete IsNot Nothing, 30000))
         Assert.True(complete.SendingSuccessful)
         Assert.False(_Bus.Devices.Target(10).Locked)
+
+        ' With no target nothing is sent, and the transfer ends as failed.
+        complete = Nothing
+        device.TargetAddress = -1
+        device.SendData(lines, Nothing)
+        Assert.False(complete.SendingSuccessful)
+        Assert.False(device.Sending)
     End Sub
 End Class

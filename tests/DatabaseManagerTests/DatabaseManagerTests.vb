@@ -54,6 +54,17 @@ Public Class UpgradeTests
     End Sub
 
     <Fact>
+    Public Sub MySQLSignsInWithTheUserAndPasswordInTheSettings()
+        TestDatabase.NewDatabase(TestDatabase.MySQL)
+        Singletons.CSettingsManager.SaveRegistrySetting("Database", "DB_Password", "wrong")
+        Try
+            TestEnvironment.CloseDialogs(Sub() Assert.Throws(Of CDatabaseManager.CDatabaseOpeningException)(Function() New CDatabaseManagerMySQL().Open()))
+        Finally
+            Singletons.CSettingsManager.SaveRegistrySetting("Database", "DB_Password", "")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UnknownDatabaseTypeIsReported()
         TestDatabase.NewDatabase(TestDatabase.FireBird)
         Singletons.CSettingsManager.GetInstance.SaveSetting(Singletons.CSettingsManager.SettingTypes.DatabaseType, "Paradox")
@@ -89,6 +100,8 @@ Public Class ChooserTests
         Dim settings = Singletons.CSettingsManager.GetInstance
         Dim good As String = CStr(settings.GetSetting(Singletons.CSettingsManager.SettingTypes.DatabaseLocation))
         settings.SaveSetting(Singletons.CSettingsManager.SettingTypes.DatabaseServer, "no-such-host")
+        ' Closing the chooser unchanged gives up, and the manager that failed is not kept.
+        TestEnvironment.CloseDialogs(Sub() Assert.Throws(Of CDatabaseManager.CDatabaseOpeningException)(Function() CDatabaseManager.GetInstance))
         Dim shown = TestEnvironment.HandleDialogs(Sub() Assert.NotNull(CDatabaseManager.GetInstance), Function(f) ChooseFireBirdFile(f, good))
         Assert.Contains(shown, Function(s) s.StartsWith("Raldatix Error!"))
         Assert.Equal("localhost", settings.GetSetting(Singletons.CSettingsManager.SettingTypes.DatabaseServer))

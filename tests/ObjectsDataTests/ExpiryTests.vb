@@ -16,6 +16,18 @@ Public Class ExpiryTests
         Assert.Equal(New String() {"WithinPeriod 7", "AfterPeriod 7"}, changes)
         Assert.Equal(Descriptor.AfterPeriod, period.PeriodDescriptor)
 
+        ' A self-checking period, once started, marks its own start and end.
+        changes.Clear()
+        Dim selfChecking As New CPeriodSelfChecking(Now.AddMilliseconds(300), Now.AddMilliseconds(600), 8)
+        AddHandler selfChecking.PeriodStatusChanged, Sub(sender, e)
+                                                         SyncLock changes
+                                                             changes.Add(e.Descriptor.ToString & " " & e.Counter)
+                                                         End SyncLock
+                                                     End Sub
+        selfChecking.Start()
+        Assert.True(TestEnvironment.WaitFor(Function() changes.Count = 2))
+        Assert.Equal(New String() {"WithinPeriod 8", "AfterPeriod 8"}, changes)
+
         ' A date moved back into the future clears the expiry and says so.
         Dim heard As New List(Of String)
         Dim expiry As New CTimedExpiry(Now.AddHours(-1))

@@ -143,6 +143,11 @@ Public Class FactoryTests
         Assert.Equal(CComBootloaderTargetBootup.DeviceStatusEnum.DeviceOn, Assert.IsType(Of CComBootloaderTargetBootup)(CFactory.CreateCommands(Wire.Frame(5, &HC0, 1, &H32))).DeviceStatus)
         Assert.IsType(Of CComBootloaderEraseEntireProgramMemory)(CFactory.CreateCommands(Wire.Frame(5, &HD7)))
         Assert.IsType(Of CComNullCommand)(CFactory.CreateCommands(Wire.Frame(5, &H7F)))
+
+        ' A synchronise response read from a frame gives the answer it carries.
+        Assert.Equal(CCommandFrame.Responses.Ack, New CComSynchroniseReaderResponse(Wire.Frame(5, &H83, 1)).Response)
+        Assert.Equal(CCommandFrame.Responses.Ack, New CComSynchroniseSystemSettingsResponse(Wire.Frame(5, &H89, 1)).Response)
+        Assert.Equal(CCommandFrame.Responses.Ack, New CComSynchroniseTagResponse(Wire.Frame(5, &H82, 1)).Response)
     End Sub
 
     <Fact>
@@ -329,6 +334,16 @@ Public Class ThreadSafeTests
         Assert.True(tag.SyncToController)
         Assert.False(tag.SyncToDatabase)
         Assert.Equal(3, tag.CounterPreviousValue(1))
+
+        ' A reader record flags changes to its offline association and timed APB fields too.
+        Dim record As New CTagReaderRecord(1L, 3, False)
+        Dim recordRaised As New List(Of String)
+        AddHandler record.RecordChangedSyncToController, Sub() recordRaised.Add("controller")
+        AddHandler record.RecordChangedSyncToDB, Sub() recordRaised.Add("database")
+        record.OfflineAssociation(CThreadSafeMember.ChangeSourceEnum.Controller) = True
+        record.TimedAPBEnabled(CThreadSafeMember.ChangeSourceEnum.Database) = True
+        record.TimedAPBTime(CThreadSafeMember.ChangeSourceEnum.Controller) = New Date(2026, 1, 2)
+        Assert.Equal(New String() {"database", "controller", "database"}, recordRaised)
     End Sub
 
     <Fact>

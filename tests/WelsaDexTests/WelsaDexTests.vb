@@ -175,7 +175,28 @@ Public Class VersionsDialogTests
     Public Sub TheSummaryDialogListsTheVersionsFilesBelowTheFolder()
         Dim root As String = Packages.Folder()
         dlgCreateVersionsFile.CreateVersionsFiles(root, True)
+        ' A folder that doesn't exist is reported, and the dialog stays open.
+        Dim missing As String = Path.Combine(root, "missing")
         Dim shown = Packages.HandleDialogs(
+            Sub()
+                Using dialog As New dlgCreateSummaryFile
+                    dialog.ShowDialog()
+                End Using
+            End Sub,
+            Function(f)
+                Dim dialog = TryCast(f, dlgCreateSummaryFile)
+                If dialog Is Nothing Then Return False
+                dialog.txtSelectedFolder.Text = missing
+                dialog.OK_Button.PerformClick()
+                Assert.True(dialog.Visible)
+                dialog.Cancel_Button.PerformClick()
+                Return True
+            End Function)
+        Assert.Equal(2, shown.Count)
+        Assert.StartsWith("Error!: ", shown(1))
+        Assert.Contains(missing, shown(1))
+
+        shown = Packages.HandleDialogs(
             Sub()
                 Using dialog As New dlgCreateSummaryFile
                     dialog.ShowDialog()

@@ -16,8 +16,8 @@ Namespace Commands
         PushPayload(CInt(response), 1)
     End Sub
     Public Sub New(ByVal FrameBytes As CFrame)
-        ' Parsing pushes no payload in this class.
         MyBase.New(FrameBytes, False)
+        PushPayload(FrameBytes.GetByteArray(1, 1))
     End Sub
 
 #End Region

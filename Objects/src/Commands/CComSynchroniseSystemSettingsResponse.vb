@@ -17,8 +17,8 @@ Namespace Commands
         PushPayload(CInt(response), 1)
     End Sub
     Public Sub New(ByVal FrameBytes As CFrame)
-        ' Unlike the reply class, this constructor pushes no payload of its own.
         MyBase.New(FrameBytes)
+        PushPayload(FrameBytes.GetByteArray(1, 1))
     End Sub
 #End Region
 

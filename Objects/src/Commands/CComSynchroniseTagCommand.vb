@@ -393,6 +393,7 @@ End Class
   End Sub
   Public Sub New(ByVal FrameBytes As CFrame)
     MyBase.New(FrameBytes, False)
+    PushPayload(FrameBytes.GetByteArray(1, 1))
   End Sub
 #End Region
 #Region "Methods"
