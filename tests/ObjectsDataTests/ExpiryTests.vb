@@ -3,11 +3,12 @@ Public Class ExpiryTests
     Public Sub APeriodRaisesItsEventsAsItStartsAndEnds()
         Dim changes As New List(Of String)
         Dim period As New CPeriod(Now.AddMilliseconds(600), Now.AddMilliseconds(300), 7)
-        AddHandler period.PeriodStatusChanged, Sub(sender, e)
-                                                   SyncLock changes
-                                                       changes.Add(e.Descriptor.ToString & " " & e.Counter)
-                                                   End SyncLock
-                                               End Sub
+        Dim record As CPeriod.PeriodStatusChangedEventHandler = Sub(sender, e)
+                                                                    SyncLock changes
+                                                                        changes.Add(e.Descriptor.ToString & " " & e.Counter)
+                                                                    End SyncLock
+                                                                End Sub
+        AddHandler period.PeriodStatusChanged, record
         Assert.Equal(Descriptor.BeforePeriod, period.PeriodDescriptor)
         Assert.True(period.DateFrom < period.DateTo)
         Dim periods As New CPeriods
@@ -19,11 +20,7 @@ Public Class ExpiryTests
         ' A self-checking period, once started, marks its own start and end.
         changes.Clear()
         Dim selfChecking As New CPeriodSelfChecking(Now.AddMilliseconds(300), Now.AddMilliseconds(600), 8)
-        AddHandler selfChecking.PeriodStatusChanged, Sub(sender, e)
-                                                         SyncLock changes
-                                                             changes.Add(e.Descriptor.ToString & " " & e.Counter)
-                                                         End SyncLock
-                                                     End Sub
+        AddHandler selfChecking.PeriodStatusChanged, record
         selfChecking.Start()
         Assert.True(TestEnvironment.WaitFor(Function() changes.Count = 2))
         Assert.Equal(New String() {"WithinPeriod 8", "AfterPeriod 8"}, changes)

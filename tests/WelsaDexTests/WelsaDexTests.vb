@@ -177,12 +177,12 @@ Public Class VersionsDialogTests
         dlgCreateVersionsFile.CreateVersionsFiles(root, True)
         ' A folder that doesn't exist is reported, and the dialog stays open.
         Dim missing As String = Path.Combine(root, "missing")
-        Dim shown = Packages.HandleDialogs(
-            Sub()
-                Using dialog As New dlgCreateSummaryFile
-                    dialog.ShowDialog()
-                End Using
-            End Sub,
+        Dim showDialog As Action = Sub()
+                                       Using dialog As New dlgCreateSummaryFile
+                                           dialog.ShowDialog()
+                                       End Using
+                                   End Sub
+        Dim shown = Packages.HandleDialogs(showDialog,
             Function(f)
                 Dim dialog = TryCast(f, dlgCreateSummaryFile)
                 If dialog Is Nothing Then Return False
@@ -196,12 +196,7 @@ Public Class VersionsDialogTests
         Assert.StartsWith("Error!: ", shown(1))
         Assert.Contains(missing, shown(1))
 
-        shown = Packages.HandleDialogs(
-            Sub()
-                Using dialog As New dlgCreateSummaryFile
-                    dialog.ShowDialog()
-                End Using
-            End Sub,
+        shown = Packages.HandleDialogs(showDialog,
             Function(f)
                 Dim dialog = CType(f, dlgCreateSummaryFile)
                 dialog.txtSelectedFolder.Text = root
