@@ -280,7 +280,7 @@ Imports Singletons
                             "  INNER JOIN TIMEPERIODS on TIMEPERIODS.ID = ACCESS.TIMEPERIODID " & _
                             "ORDER BY EMPTAGS.TAGNO, READERS.HEADNUMBER ", getConnection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
                             While Not rs.EOF
-                                Me.Execute("Insert into " & tableName & " (tagno, headnumber, timeperiodid) values (" & rs("tagno") & ", " & rs("HeadNumber") & ", " & rs("TimePeriodID") & ")")
+                                If Not Me.Execute("Insert into " & tableName & " (tagno, headnumber, timeperiodid) values (" & rs("tagno") & ", " & rs("HeadNumber") & ", " & rs("TimePeriodID") & ")") Then Exit Try
                                 rs.MoveNext()
                             End While
                             rs.Close()

@@ -108,9 +108,11 @@ Partial Public Class CProgressStatusWithAlarms
         End Try
     End Function
     Protected Overrides Sub OnPanelClick(ByVal e As System.Windows.Forms.StatusBarPanelClickEventArgs)
-        ' AndAlso short-circuits, so Panels(_AlarmPanelIndex) is read only for left double-clicks.
+        MyBase.OnPanelClick(e)
+        ' AndAlso short-circuits, so Panels(_AlarmPanelIndex) is read only for left double-clicks
+        ' once an alarm panel is set.
         If e.Clicks = 2 AndAlso (e.Button And MouseButtons.Left) = MouseButtons.Left AndAlso _
-            e.StatusBarPanel Is Me.Panels(_AlarmPanelIndex) Then
+            _AlarmPanelIndex >= 0 AndAlso e.StatusBarPanel Is Me.Panels(_AlarmPanelIndex) Then
             RaiseEvent AlarmPanelDoubleClicked(Me, e)
         End If
     End Sub

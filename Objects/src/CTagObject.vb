@@ -540,9 +540,10 @@ Imports Objects.CThreadSafeMember
 
                     End If
                 Catch ex As Exception
-                    ' A failure for one head is logged, and the remaining heads are still
-                    ' processed.
+                    ' A failure for one head is logged and leaves the tag to be written again, and
+                    ' the remaining heads are still processed.
                     Singletons.CErrorManager.WriteToFile("TagNo:" & TagNumber() & " ReaderID=" & intHeadNumber & " " & ex.Message & vbNewLine & ex.StackTrace, "c:\WriteInfoToTagsReaders2.txt")
+                    SyncToDatabase(ChangeSourceEnum.Neither) = True
                 End Try
             Next
             If blnDoUpdate Then
@@ -552,6 +553,7 @@ Imports Objects.CThreadSafeMember
             RS = Nothing
         Catch ex As Exception
             Singletons.CErrorManager.WriteToFile(ex.Message & vbNewLine & ex.StackTrace, "c:\WriteInfoToTagsReaders2.txt")
+            SyncToDatabase(ChangeSourceEnum.Neither) = True
         End Try
     End Sub
 
@@ -601,6 +603,7 @@ Imports Objects.CThreadSafeMember
             RS = Nothing
         Catch ex As Exception
             Singletons.CErrorManager.WriteToFile(ex.Message & vbNewLine & ex.StackTrace, "c:\WriteInfoToTagsCounters.txt")
+            SyncToDatabase(ChangeSourceEnum.Neither) = True
         End Try
     End Sub
 
@@ -624,8 +627,9 @@ Imports Objects.CThreadSafeMember
     ''' successful delete returns DeleteTag without looking at SyncToDatabase. A failed delete
     ''' writes nothing and falls through to report the flag. Otherwise the three tables are written
     ''' in order. The emptags step clears SyncToDatabase, but a reader record created by
-    ''' GetReaderSettings in the tagsreaders step sets it again. So SyncToDatabaseIsTrue reflects
-    ''' changes made after the emptags write.
+    ''' GetReaderSettings in the tagsreaders step sets it again, as does a failed tagsreaders or
+    ''' tagscounters write. So SyncToDatabaseIsTrue reflects changes made after the emptags write
+    ''' and rows still to be written.
     ''' </summary>
     Friend Function WriteToDatabase() As WriteToDatabaseResultEnum
         ' Deleted on its own is just a field written to emptags; both flags are needed before any
@@ -1344,14 +1348,14 @@ Imports Objects.CThreadSafeMember
     Private Sub subSyncToController() Handles _EmpID.SyncToController, _TagRights.SyncToController, _TagNo.SyncToController, _
         _IdentityNumber.SyncToController, _TagIndex.SyncToController, _Deleted.SyncToController, _CurrentAPBLevel.SyncToController, _
         _SyncToController.SyncToController, _SyncToDatabase.SyncToController, _Suspended.SyncToController, _OneFreeAPBPass.SyncToController, _
-        _TagExpiryEnabled.SyncToController, _TagValidFrom.SyncToController, _TagValidTo.SyncToController
+        _TagExpiryEnabled.SyncToController, _TagValidFrom.SyncToController, _TagValidTo.SyncToController, _TimeBarringEnabled.SyncToController
         RecordChangedSyncToController()
     End Sub
 
     Private Sub subSyncToDatabase() Handles _EmpID.SyncToDatabase, _TagRights.SyncToDatabase, _TagNo.SyncToDatabase, _
         _IdentityNumber.SyncToDatabase, _TagIndex.SyncToDatabase, _Deleted.SyncToDatabase, _CurrentAPBLevel.SyncToDatabase, _
         _SyncToController.SyncToDatabase, _SyncToDatabase.SyncToDatabase, _Suspended.SyncToDatabase, _OneFreeAPBPass.SyncToDatabase, _
-        _TagExpiryEnabled.SyncToDatabase, _TagValidFrom.SyncToDatabase, _TagValidTo.SyncToDatabase
+        _TagExpiryEnabled.SyncToDatabase, _TagValidFrom.SyncToDatabase, _TagValidTo.SyncToDatabase, _TimeBarringEnabled.SyncToDatabase
         RecordChangedSyncToDB()
     End Sub
     ''' <summary>

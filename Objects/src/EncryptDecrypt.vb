@@ -62,7 +62,7 @@ Public Class EncryptDecrypt
         Dim IVBytes() As Byte = {1, 2, 3, 4, 5, 6, 7, 8}
         Dim EData() As Byte
 
-        Dim SecondKey(password.Length) As Byte
+        Dim SecondKey(Math.Max(password.Length, System.Text.Encoding.UTF8.GetByteCount(password) - 1)) As Byte
         CharacterHandlerService = New System.Text.UTF8Encoding
         CharacterHandlerService.GetBytes(password, 0, password.Length, SecondKey, 0)
         SHA1CryptoService = New System.Security.Cryptography.SHA1CryptoServiceProvider
@@ -131,7 +131,7 @@ Public Class EncryptDecrypt
         Dim ByteOutputArray() As Byte
 
 
-        Dim SecondKey(password.Length) As Byte
+        Dim SecondKey(Math.Max(password.Length, System.Text.Encoding.UTF8.GetByteCount(password) - 1)) As Byte
         CharacterHandlerService = New System.Text.UTF8Encoding
         CharacterHandlerService.GetBytes(password, 0, password.Length, SecondKey, 0)
         SHA1CryptoService = New System.Security.Cryptography.SHA1CryptoServiceProvider
@@ -272,7 +272,9 @@ Public Class EncryptDecrypt
             CodelessByte = LShiftThroughCarry(CodelessByte)
             For Byte_Renamed = 0 To ToDecode.Length - 1
                 CodelessByte(Byte_Renamed) = CircularLShift(CodelessByte(Byte_Renamed))
-                CodelessByte(Byte_Renamed) = CodeByte(Byte_Renamed) Xor CodelessByte(Byte_Renamed)
+                If Byte_Renamed <= CodeByte.GetUpperBound(0) Then
+                    CodelessByte(Byte_Renamed) = CodeByte(Byte_Renamed) Xor CodelessByte(Byte_Renamed)
+                End If
                 CodelessByte(Byte_Renamed) = CircularLShift(CodelessByte(Byte_Renamed))
                 CodelessByte(Byte_Renamed) = CByte(NLTranspose(CodelessByte(Byte_Renamed), True))
             Next Byte_Renamed

@@ -120,9 +120,12 @@ Public Class CTimedExpirySelfChecking
     ''' </summary>
     Private Sub Waiting()
         If Me.CheckExpiry Then Exit Sub
-        ' The wait length is fixed from _Date at this moment, so changing the date later does
-        ' not shorten or extend it.
-        _ManualEvent.WaitOne(_Date.Subtract(Now), False)
+        ' The end of the wait is fixed from _Date at this moment, so changing the date later does
+        ' not shorten or extend it. One wait lasts at most Int32.MaxValue ms (about 24.8 days).
+        Dim WaitEnd As Date = _Date
+        Do While Now < WaitEnd
+            _ManualEvent.WaitOne(CInt(Math.Max(0, Math.Min(WaitEnd.Subtract(Now).TotalMilliseconds, Integer.MaxValue))), False)
+        Loop
         _Expired = True
     End Sub
 

@@ -119,6 +119,17 @@ Public Class StatusBarTests
             status.AlarmingReaders = New ArrayList
             Assert.False(status.Alarming)
             Assert.True(TestEnvironment.WaitFor(Function() status.Panels(0).Text = "No alarms"))
+
+            ' A double-click on the alarm panel reaches PanelClick too; on a bar with no alarm panel it is only a click.
+            Dim heard As New List(Of String)
+            AddHandler status.PanelClick, Sub(sender, e) heard.Add("click")
+            AddHandler status.AlarmPanelDoubleClicked, Sub(sender, e) heard.Add("alarm")
+            Dim click As Reflection.MethodInfo = GetType(StatusBar).GetMethod("OnPanelClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            click.Invoke(status, New Object() {New StatusBarPanelClickEventArgs(status.Panels(0), MouseButtons.Left, 2, 0, 0)})
+            Assert.Equal(New String() {"click", "alarm"}, heard)
+            Dim plain As New CProgressStatusWithAlarms
+            plain.Panels.Add(New StatusBarPanel)
+            click.Invoke(plain, New Object() {New StatusBarPanelClickEventArgs(plain.Panels(0), MouseButtons.Left, 2, 0, 0)})
         End Using
     End Sub
 End Class

@@ -24,6 +24,12 @@ Public Class ExpiryTests
         selfChecking.Start()
         Assert.True(TestEnvironment.WaitFor(Function() changes.Count = 2))
         Assert.Equal(New String() {"WithinPeriod 8", "AfterPeriod 8"}, changes)
+        ' An expiry weeks ahead waits longer than a single wait can: its thread is still waiting.
+        Dim distant As New CTimedExpirySelfChecking(Now.AddDays(30))
+        distant.Start()
+        Threading.Thread.Sleep(200)
+        Dim waiting = GetType(CTimedExpirySelfChecking).GetField("_aThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.True(CType(waiting.GetValue(distant), Threading.Thread).IsAlive)
 
         ' A date moved back into the future clears the expiry and says so.
         Dim heard As New List(Of String)

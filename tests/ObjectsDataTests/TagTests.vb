@@ -94,6 +94,12 @@ Public Class TagTests
                 Assert.Equal("0", Site.Scalar("select count(*) from emptags where tagno = " & Site.Ben))
                 Assert.True(tags.DeleteTag(1003))
                 Assert.Null(tags.GetTag(1003))
+
+                ' Firebird refuses a counter name too long for its column, and the tag stays to be
+                ' written; MariaDB (not in strict mode) cuts the name to fit.
+                anna.CounterName(3, ChangeSource.Controller) = New String("x"c, 60)
+                tags.WriteInfoToDatabase(Nothing)
+                Assert.Equal(engine = TestDatabase.FireBird, anna.SyncToDatabase)
             End Sub)
         Assert.Empty(shown)
     End Sub

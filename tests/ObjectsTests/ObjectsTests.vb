@@ -259,6 +259,9 @@ Public Class SerialAndCipherTests
         Dim text As String = EncryptDecrypt.Encrypt("hello", "pw")
         Assert.Matches("^\d+(,\d+)+$", text)
         Assert.Equal("hello", EncryptDecrypt.Decrypt(text, "pw"))
+        ' A password of non-ASCII characters, and a code of more than four bytes.
+        Assert.Equal("hello", EncryptDecrypt.Decrypt(EncryptDecrypt.Encrypt("hello", "ñé"), "ñé"))
+        Assert.Equal(5, EncryptDecrypt.Decrypt2(clear, 1147570346).Length)
     End Sub
 End Class
 
@@ -334,6 +337,8 @@ Public Class ThreadSafeTests
         Assert.True(tag.SyncToController)
         Assert.False(tag.SyncToDatabase)
         Assert.Equal(3, tag.CounterPreviousValue(1))
+        tag.TimeBarringEnabled(CThreadSafeMember.ChangeSourceEnum.Controller) = True
+        Assert.True(tag.SyncToDatabase)
 
         ' A reader record flags changes to its offline association and timed APB fields too.
         Dim record As New CTagReaderRecord(1L, 3, False)
