@@ -718,7 +718,9 @@ Public Class CDeviceInterface
         _Sending = True
         _VersionInfo = VersionInfo
         If pTargetAddress >= 0 Then
-            _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, SenderAddress)
+            SyncLock CSendData.Starting
+                _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, SenderAddress)
+            End SyncLock
         Else
             ' With no target nothing is sent, and the transfer ends at once as failed.
             _Sending = False
@@ -731,7 +733,9 @@ Public Class CDeviceInterface
         _VersionInfo = VersionInfo
         If Me.TargetAddress >= 0 Then
             ' 176 is the sender address used when the caller gives none.
-            _DataSender = New CSendData(Data, _AppLayer, Me.TargetAddress, _PerformErase, 176)
+            SyncLock CSendData.Starting
+                _DataSender = New CSendData(Data, _AppLayer, Me.TargetAddress, _PerformErase, 176)
+            End SyncLock
         Else
             _Sending = False
             OnSendingComplete(New SendingCompleteEventArgs("Sending failed: no target address chosen" & vbCrLf, False))
@@ -743,7 +747,9 @@ Public Class CDeviceInterface
         _VersionInfo = VersionInfo
         ' Uses pTargetAddress directly with no check for a negative address, and leaves
         ' TargetAddress unchanged.
-        _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, 176)
+        SyncLock CSendData.Starting
+            _DataSender = New CSendData(Data, _AppLayer, pTargetAddress, _PerformErase, 176)
+        End SyncLock
     End Sub
 
     Public WriteOnly Property CancelSending() As Boolean

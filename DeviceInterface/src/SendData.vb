@@ -4,6 +4,11 @@ Public Class CSendData
     Private _AppLayer As CommsLayers.CApplicationLayer
     Private _alData As ArrayList
     Private _Thread As System.Threading.Thread
+    ''' <summary>
+    ''' Held by the device interface while it takes a new sender, so the send raises no event
+    ''' before the sender's handlers are bound.
+    ''' </summary>
+    Friend Shared ReadOnly Starting As New Object
     Private __Continue As Boolean = True
     Private __TargetAddress As Integer
 #End Region
@@ -208,7 +213,7 @@ Public Class CSendData
             _AppLayer = AppLayer
             _SenderAddress = SenderAddress
             ' Sending starts on this thread before the constructor returns. Results arrive through
-            ' the events, which are raised on this thread.
+            ' the events, which are raised on this thread once Starting is free.
             _Thread = New Threading.Thread(New Threading.ThreadStart(AddressOf SendArrayData))
             _Thread.Name = "Send Data Thread"
             ' A background thread does not keep the process alive.
@@ -606,6 +611,8 @@ Public Class CSendData
         Dim _RestartDeviceBootloadAttempt As Integer = -1 'Used to rememeber the last erase frame before we started loading. As after erase(s), loading is complete, we no longer need any;thing before this frame if we need to roll-back.
         Dim RollBackOccurred As Boolean = False 'Used to flag when a roll-back occurs before a load of a page.
 
+        SyncLock Starting
+        End SyncLock
         Try
             ' The empty message clears the error text and numbering. The flag itself keeps any
             ' earlier False.

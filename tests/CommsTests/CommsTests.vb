@@ -315,9 +315,8 @@ Public Class DeviceInterfaceTests
         Dim target As Target = _Bus.Devices.Target(6)
         Assert.Equal(Host.Hex(lines), target.Lines)
         Assert.Equal(lines.Count, acks)
-        ' Two polls while the erase runs, the third finds it complete. CSendData starts sending in
-        ' its constructor, before the handlers are hooked, so only the last poll is sure to be seen.
-        Assert.Equal(3, erasing.Last)
+        ' Two polls while the erase runs, the third finds it complete.
+        Assert.Equal({1, 2, 3}, erasing)
         Assert.Contains("Erase complete.", messages.ToString)
         Assert.False(target.Locked)
         Assert.Equal("NEW", target.ProductCode)
@@ -331,7 +330,7 @@ Public Class DeviceInterfaceTests
         Dim lines As ArrayList = Host.UpgradeLines(Enumerable.Range(0, 100).Select(Function(i) "D3 00 " & i.ToString("X2") & " 11 22").ToArray)
         Dim device As New CDeviceInterface(_Layer, 8, True)
         Dim complete As CDeviceInterface.SendingCompleteEventArgs = Nothing
-        ' Cancels on the fifth line's ack (an early ack can be missed, see above).
+        ' Cancels on the fifth line's ack.
         AddHandler device.Ack, Sub(s, e)
                                    If e.SentFrame Is lines(4) Then device.CancelSending = True
                                End Sub
